@@ -1,0 +1,32 @@
+Imports DAL.DALConn
+
+Public Class Emails
+    Private Shared MinhaInstancia As Emails
+
+    Public Shared Function GetInstance() As Emails
+        If MinhaInstancia Is Nothing Then
+            MinhaInstancia = New Emails
+        End If
+        Return MinhaInstancia
+    End Function
+
+    Sub Enviar(ByVal umEmail As Classes.Email)
+        Using oCnn As New SqlClient.SqlConnection(DALConn.StringCnn)
+            oCnn.Open()
+            ' If ExecuteNonQuery throws, Commit is never reached and disposing the transaction
+            ' rolls the write back.
+            Using updateTR As SqlClient.SqlTransaction = oCnn.BeginTransaction
+                Using cmdCliente As New SqlClient.SqlCommand("RegistarEnvioEmail", oCnn, updateTR)
+                    cmdCliente.CommandType = CommandType.StoredProcedure
+                    ' The whole message travels as one serialized parameter, typed by AddWithValue
+                    ' from that value.
+                    cmdCliente.Parameters.AddWithValue("@umEmail", Transportes.Global.Common.TextFormat.TextFormatHelper.SerializeObject(Of Classes.Email)(umEmail))
+                    cmdCliente.ExecuteNonQuery()
+                End Using
+                updateTR.Commit()
+            End Using
+        End Using
+    End Sub
+
+
+End Class
