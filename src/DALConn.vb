@@ -9,6 +9,13 @@ Shared _StringCnn As String
     ''' set once.
     ''' </summary>
     Public Shared defaultDB As Global.Microsoft.Practices.EnterpriseLibrary.Data.Database
+    ''' <summary>
+    ''' Builds defaultDB from PackGestConnection, when the .config file holds it, before any DAL
+    ''' class or shared method reads defaultDB.
+    ''' </summary>
+    Shared Sub New()
+        If System.Configuration.ConfigurationManager.ConnectionStrings("PackGestConnection") IsNot Nothing Then StringCnn.ToString()
+    End Sub
     Public Shared Property StringCnn() As String
         Get
             ' An empty value counts as unset, so the connection string is read again from
