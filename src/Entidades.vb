@@ -59,7 +59,7 @@ Public Class Entidades
                     uma = DAL.DALConn.getFicha(Of Classes.Entidade)(Dados.Tables(0))
                     If (uma IsNot Nothing) Then
                         uma.AreasNegocio = (From x As DataRow In Dados.Tables(1)
-                                Select New String(x("Area"))).ToList()
+                                Select New String(CType(x("Area"), Char()))).ToList()
 
                         uma.Morada = (From x As DataRow In Dados.Tables(2)
                             Select New Classes.EntidadeMorada With {.Entidade = NullValue(x("Entidade")), .Tipo = NullValue(x("Tipo")), .Descricao = NullValue(x("Descricao")),
@@ -77,7 +77,7 @@ Public Class Entidades
                         uma.Utilizadores = DALConn.getLista(Of Classes.clsUtilizadores)(Dados.Tables(8))
                         uma.FichaDataBase = DALConn.getFicha(Of Classes.DataBaseFicha)(Dados.Tables(9))
                         uma.LinksDataBase = (From x In Dados.Tables(10).Rows
-                                             Select New String(x("Ficheiro"))).ToList()
+                                             Select New String(CType(x("Ficheiro"), Char()))).ToList()
 
                         uma.DiasRecolha = DALConn.getLista(Of Classes.UtilizadorDiaRecolha)(Dados.Tables(11))
 
@@ -190,7 +190,7 @@ Public Class Entidades
 
             If (dt IsNot Nothing) Then
                 If (dt.Rows.Count > 0) Then
-                    Devolver = (From x In dt.Rows Select New String(x("Area"))).ToList()
+                    Devolver = (From x In dt.Rows Select New String(CType(x("Area"), Char()))).ToList()
                 End If
             End If
         End Using
@@ -435,7 +435,7 @@ Public Class Entidades
                     cmdLista.Fill(dt)
                 End Using
             End Using
-            Devolver = (From x In dt.Rows Select New String(x.item("Situacao"))).ToList()
+            Devolver = (From x In dt.Rows Select New String(CType(x.item("Situacao"), Char()))).ToList()
         End Using
         Return Devolver
 

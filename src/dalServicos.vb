@@ -422,7 +422,7 @@ Public Class dalServicos : Inherits dalBase
                         .Pais = CStr(x("Pais")),
                         .Nome = CStr(x("Nome"))}).ToList
 
-                        servicoZona.CodigosPostais = (From x In ds.Tables(5) Where x("ServicoZona") = servicoZona.ServicoZona Select New String(x("CodigoPostal"))).ToList
+                        servicoZona.CodigosPostais = (From x In ds.Tables(5) Where x("ServicoZona") = servicoZona.ServicoZona Select New String(CType(x("CodigoPostal"), Char()))).ToList
 
                     Next
 

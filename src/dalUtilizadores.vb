@@ -368,7 +368,7 @@ Public Class dalUtilizadores
                         ' Permissions serialize as their ToString values: 1 and 4 give
                         ' "<Permissoes><Permissao>1</Permissao><Permissao>4</Permissao></Permissoes>".
                         ' An empty list sends "".
-                        permissoes = "<Permissoes><Permissao>" & String.Join("</Permissao><Permissao>", (From x In umUtilizador.Permissoes Select x.Permissao.ToString)) & "</Permissao></Permissoes>"
+                        permissoes = "<Permissoes><Permissao>" & String.Join("</Permissao><Permissao>", (From x In umUtilizador.Permissoes Select (x.Permissao.ToString))) & "</Permissao></Permissoes>"
                     End If
                     SQLcommand.Parameters.AddWithValue("@Permissoes", DALConn.NullValueDB(permissoes))
 
