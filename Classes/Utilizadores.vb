@@ -425,8 +425,8 @@ End Class
 #Region "Entidades"
 
 Public Enum TiposEntidade
-    Cliente = 1
-    Fornecedor = 2
+    Cliente
+    Fornecedor
 End Enum
 
 Public Class Entidade
