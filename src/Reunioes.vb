@@ -129,7 +129,7 @@ Public Class Reunioes
             End Using
 
             If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
-                Result = (From x In dt.Rows Select New String(x("Tipo"))).ToList
+                Result = (From x In dt.Rows Select New String(CType(x("Tipo"), Char()))).ToList
             End If
         End Using
 
@@ -152,7 +152,7 @@ Public Class Reunioes
             End Using
 
             If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
-                Result = (From x In dt.Rows Select New String(x("Metodo"))).ToList
+                Result = (From x In dt.Rows Select New String(CType(x("Metodo"), Char()))).ToList
             End If
         End Using
 

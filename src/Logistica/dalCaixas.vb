@@ -173,7 +173,7 @@ Public Class dalCaixas
             End Using
 
             If myDataTable IsNot Nothing Then
-                lResultado = myDataTable.AsEnumerable().Select(Function(x) New String(DALConn.NullValue(x("Localizador")))).ToList
+                lResultado = myDataTable.AsEnumerable().Select(Function(x) New String(CType(DALConn.NullValue(x("Localizador")), Char()))).ToList
             End If
         End Using
 
@@ -199,7 +199,7 @@ Public Class dalCaixas
             End Using
 
             If myDataTable IsNot Nothing Then
-                lResultado = myDataTable.AsEnumerable().Select(Function(x) New String(DALConn.NullValue(x("PedidoCliente")))).ToList
+                lResultado = myDataTable.AsEnumerable().Select(Function(x) New String(CType(DALConn.NullValue(x("PedidoCliente")), Char()))).ToList
             End If
         End Using
 
@@ -224,7 +224,7 @@ Public Class dalCaixas
             End Using
 
             If myDataTable IsNot Nothing Then
-                lResultado = myDataTable.AsEnumerable().Select(Function(x) New String(DALConn.NullValue(x("PackingList")))).ToList
+                lResultado = myDataTable.AsEnumerable().Select(Function(x) New String(CType(DALConn.NullValue(x("PackingList")), Char()))).ToList
             End If
         End Using
 
@@ -249,7 +249,7 @@ Public Class dalCaixas
             End Using
 
             If myDataTable IsNot Nothing Then
-                lResultado = myDataTable.AsEnumerable().Select(Function(x) New String(DALConn.NullValue(x("PackingList")))).ToList
+                lResultado = myDataTable.AsEnumerable().Select(Function(x) New String(CType(DALConn.NullValue(x("PackingList")), Char()))).ToList
             End If
         End Using
 
@@ -568,14 +568,14 @@ Public Class dalCaixas
 
             If myDataTable IsNot Nothing Then
                 ' Produces one entry per distinct packing list, in order of first appearance.
-                Call (From x In myDataTable.Rows Select New String(x("PackingList")) Distinct).ToList.ForEach(
+                Call (From x In myDataTable.Rows Select New String(CType(x("PackingList"), Char())) Distinct).ToList.ForEach(
                     Sub(PackingList)
                         Dim plBarcodes As New PackingListBarcodes
                         plBarcodes.PackingList = PackingList
                         ' DataEntrada is the Data of the first row of that packing list. The
                         ' barcodes below are de-duplicated.
                         plBarcodes.DataEntrada = (From x In myDataTable.Rows Where x("PackingList") = PackingList Select x("Data")).FirstOrDefault
-                        plBarcodes.Barcodes = (From x In myDataTable.Rows Where x("PackingList") = PackingList Select New String(x("Barcode"))).Distinct.ToList
+                        plBarcodes.Barcodes = (From x In myDataTable.Rows Where x("PackingList") = PackingList Select New String(CType(x("Barcode"), Char()))).Distinct.ToList
                         listaTotal.Add(plBarcodes)
                     End Sub
                 )
