@@ -65,7 +65,7 @@ Partial Public Class dalCartas_Porte
             End Using
 
             If dt IsNot Nothing Then
-                lista = (From x In dt.Rows Select New String(x("CartaPorte"))).ToList
+                lista = (From x In dt.Rows Select New String(CType(x("CartaPorte"), Char()))).ToList
             End If
 
         End Using

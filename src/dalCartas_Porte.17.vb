@@ -177,7 +177,7 @@ Partial Public Class dalCartas_Porte
             If dt Is Nothing Then Return Nothing
             ' One string per row, taken from the Extra column. No rows gives an empty list, not
             ' Nothing.
-            Return (From x In dt.Rows() Select New String(x("Extra"))).ToList
+            Return (From x In dt.Rows() Select New String(CType(x("Extra"), Char()))).ToList
         End Using
     End Function
     Public Function getCartasPorteAvisosRedur(CodigoPostalDestino As String, PaisDestino As String) As List(Of String)
@@ -193,7 +193,7 @@ Partial Public Class dalCartas_Porte
                 cn.Close()
             End Using
             If dt Is Nothing Then Return Nothing
-            Return (From x In dt.Rows() Select New String(x("Extra"))).ToList
+            Return (From x In dt.Rows() Select New String(CType(x("Extra"), Char()))).ToList
         End Using
     End Function
     Public Function getSeZonaExtentidaUPS(CodigoPostalDestino As String, LocalidadeDestino As String, PaisDestino As String) As Boolean

@@ -48,6 +48,12 @@ Namespace Microsoft.Practices.EnterpriseLibrary.Data
             End Using
         End Function
 
+        Public Function ExecuteNonQuery(command As DbCommand, transaction As DbTransaction) As Integer
+            command.Connection = transaction.Connection
+            command.Transaction = transaction
+            Return command.ExecuteNonQuery()
+        End Function
+
         Public Function ExecuteScalar(command As DbCommand) As Object
             Using connection = OpenConnection(command)
                 Return command.ExecuteScalar()

@@ -365,6 +365,10 @@ Namespace System.Data.SqlClient
             End Using
         End Function
 
+        Public Shadows Function ExecuteReader() As SqlDataReader
+            Return New SqlDataReader(ExecuteDbDataReader(CommandBehavior.Default))
+        End Function
+
         Protected Overrides Function ExecuteDbDataReader(behavior As CommandBehavior) As DbDataReader
             Dim c = Build()
             If Not _parameters.Cast(Of SqlParameter).Any(Function(p) p.Direction <> ParameterDirection.Input) Then Return c.ExecuteReader(behavior)
@@ -418,6 +422,37 @@ Namespace System.Data.SqlClient
             For Each p As SqlParameter In _parameters
                 If p.Direction <> ParameterDirection.Input Then p.Value = c.Parameters(p.ParameterName.TrimStart("@"c)).Value
             Next
+        End Sub
+    End Class
+
+    ''' <summary>The rows of SqlCommand.ExecuteReader, read one by one.</summary>
+    Public NotInheritable Class SqlDataReader
+        Implements IDisposable
+
+        Private ReadOnly Inner As DbDataReader
+
+        Friend Sub New(inner As DbDataReader)
+            Me.Inner = inner
+        End Sub
+
+        Public Function Read() As Boolean
+            Return Inner.Read()
+        End Function
+
+        Default Public ReadOnly Property Item(ordinal As Integer) As Object
+            Get
+                Return Inner(ordinal)
+            End Get
+        End Property
+
+        Default Public ReadOnly Property Item(name As String) As Object
+            Get
+                Return Inner(name)
+            End Get
+        End Property
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Inner.Dispose()
         End Sub
     End Class
 
