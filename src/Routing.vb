@@ -35,10 +35,10 @@ Public Class Routing
                               If i > 0 Then
                                   Try
                                       InserirObjectTrackingTable(Linhas)
+                                  Catch ex As Exception
+                                  Finally
                                       i = 0
                                       Linhas.Rows.Clear()
-                                  Catch ex As Exception
-
                                   End Try
                               End If
                           End If

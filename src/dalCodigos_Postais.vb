@@ -105,7 +105,7 @@ Public Class dalCodigos_Postais
     Public Function Ficha(Pais As String, Codigo_Postal As String, Localidade As String) As clsCodigos_Postais
         Dim MedidaProduto As clsCodigos_Postais = Nothing
 
-        Using comando As DbCommand = defaultDB.GetStoredProcCommand("ver_Servicos")
+        Using comando As DbCommand = defaultDB.GetStoredProcCommand("ver_Codigo_Postal")
             defaultDB.AddInParameter(comando, "Pais", DbType.String, If(Not String.IsNullOrEmpty(Pais), Pais, DBNull.Value))
             defaultDB.AddInParameter(comando, "Codigo_Postal", DbType.String, If(Not String.IsNullOrEmpty(Codigo_Postal), Codigo_Postal, DBNull.Value))
             defaultDB.AddInParameter(comando, "Localidade", DbType.String, If(Not String.IsNullOrEmpty(Localidade), Localidade, DBNull.Value))

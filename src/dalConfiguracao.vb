@@ -18,14 +18,15 @@ Inherits dalBase
 	End Function
 
 	''' <summary>
-	''' Runs Inserir_Configuracao with one parameter named after the setting key and carrying its
-	''' value. Every call shares the caller's connection and transaction, so all of them commit or
+	''' Runs Inserir_Configuracao with the setting key as Propriedade and its value as Valor. Every
+	''' call shares the caller's connection and transaction, so all of them commit or
 	''' roll back together.
 	''' </summary>
 	Private Sub InserirParametro(ByVal cnn As SqlConnection, ByVal trans As SqlTransaction, ByVal Propriedade As String, ByVal Valor As String)
 		Using cmd As New SqlCommand("Inserir_Configuracao", cnn, trans)
 			cmd.CommandType = CommandType.StoredProcedure
-			cmd.Parameters.AddWithValue(Propriedade, Valor)
+			cmd.Parameters.AddWithValue("@Propriedade", Propriedade)
+			cmd.Parameters.AddWithValue("@Valor", Valor)
 			cmd.ExecuteNonQuery()
 		End Using
 	End Sub
