@@ -136,6 +136,10 @@ CREATE TABLE GoExpressPODs (
 
 DELIMITER //
 
+-- The text of an XML element as ExtractValue gives it, with the XML escapes undone.
+CREATE FUNCTION TextoXML(t TEXT) RETURNS TEXT DETERMINISTIC
+    RETURN REPLACE(REPLACE(REPLACE(REPLACE(REPLACE(t, '&lt;', '<'), '&gt;', '>'), '&quot;', '"'), '&apos;', "'"), '&amp;', '&') //
+
 CREATE PROCEDURE Inserir_Configuracao(Propriedade VARCHAR(100), Valor TEXT)
 BEGIN
     INSERT INTO Configuracoes (Propriedade, Valor) VALUES (Propriedade, Valor);
@@ -297,7 +301,7 @@ BEGIN
     WHILE i <= n DO
         INSERT INTO CodigosPostaisInternos (CodigoPostal, Localidade, Filial, Rota)
         VALUES (ExtractValue(CodigosPostaisInternos, '/ArrayOfCodigoPostalInterno/CodigoPostalInterno[$i]/CodigoPostal'),
-                NULLIF(ExtractValue(CodigosPostaisInternos, '/ArrayOfCodigoPostalInterno/CodigoPostalInterno[$i]/Localidade'), ''),
+                TextoXML(NULLIF(ExtractValue(CodigosPostaisInternos, '/ArrayOfCodigoPostalInterno/CodigoPostalInterno[$i]/Localidade'), '')),
                 NULLIF(ExtractValue(CodigosPostaisInternos, '/ArrayOfCodigoPostalInterno/CodigoPostalInterno[$i]/Filial'), ''),
                 NULLIF(ExtractValue(CodigosPostaisInternos, '/ArrayOfCodigoPostalInterno/CodigoPostalInterno[$i]/Rota'), ''));
         SET i = i + 1;
@@ -363,7 +367,7 @@ END //
 CREATE PROCEDURE RegistarEnvioEmail(umEmail TEXT)
 BEGIN
     INSERT INTO Emails (Para, Assunto, Corpo, Data)
-    VALUES (ExtractValue(umEmail, '/Email/Para'), ExtractValue(umEmail, '/Email/Assunto'), ExtractValue(umEmail, '/Email/Corpo'), NOW());
+    VALUES (TextoXML(ExtractValue(umEmail, '/Email/Para')), TextoXML(ExtractValue(umEmail, '/Email/Assunto')), TextoXML(ExtractValue(umEmail, '/Email/Corpo')), NOW());
 END //
 
 CREATE PROCEDURE getContasEnvialia()
@@ -393,9 +397,9 @@ BEGIN
                 CAST(LEFT(ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/EventOn'), 19) AS DATETIME),
                 ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/ScanCode'),
                 NULLIF(ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/BookingNumber'), ''),
-                NULLIF(ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/Observations'), ''),
-                NULLIF(ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/PODLink'), ''),
-                NULLIF(ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/DNLink'), ''),
+                TextoXML(NULLIF(ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/Observations'), '')),
+                TextoXML(NULLIF(ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/PODLink'), '')),
+                TextoXML(NULLIF(ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/DNLink'), '')),
                 NULLIF(ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/RowVersion'), ''),
                 ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/IsDeleted') = 'true');
         SET i = i + 1;
@@ -422,7 +426,7 @@ BEGIN
         VALUES (ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/Pais'),
                 ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/CodigoPostal'),
                 ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/Servico'),
-                NULLIF(ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/Localizacao'), ''),
+                TextoXML(NULLIF(ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/Localizacao'), '')),
                 NULLIF(ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/DeliveryOfficeCode'), ''),
                 NULLIF(ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/RouteCode'), ''),
                 HoraRouting(ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/PickupCutOff')),

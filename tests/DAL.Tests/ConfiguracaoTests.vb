@@ -1,5 +1,21 @@
 Imports MySqlConnector
 
+''' <summary>Reads back what no lookup of the DAL reads.</summary>
+Friend Module Consultas
+    ''' <summary>The first column of each row the query gives.</summary>
+    Function Valores(query As String) As List(Of String)
+        Valores = New List(Of String)
+        Using c As New MySqlConnection(Cnn), cmd As New MySqlCommand(query, c)
+            c.Open()
+            Using r = cmd.ExecuteReader()
+                While r.Read()
+                    Valores.Add(r(0).ToString())
+                End While
+            End Using
+        End Using
+    End Function
+End Module
+
 Public Class ConfiguracaoTests
 
     Public Sub New()
@@ -113,8 +129,8 @@ Public Class CodigosPostaisTests
 
     <Fact>
     Public Sub InternalPostalCodes()
-        Dim dal = dalCodigos_Postais.GetInstance()
         Sql()
+        Dim dal = dalCodigos_Postais.GetInstance()
         dal.GravarInternos(New List(Of CodigoPostalInterno) From {
             New CodigoPostalInterno With {.CodigoPostal = "1000-001", .Localidade = "Lisboa", .Filial = "LIS", .Rota = "R1"},
             New CodigoPostalInterno With {.CodigoPostal = "4000-001", .Localidade = "Porto", .Filial = "POR", .Rota = "ES"},
@@ -132,19 +148,6 @@ Public Class CodigosPostaisTests
 End Class
 
 Public Class OutrosTests
-
-    ''' <summary>The first column of each row the query gives.</summary>
-    Private Shared Function Valores(query As String) As List(Of String)
-        Valores = New List(Of String)
-        Using c As New MySqlConnection(Cnn), cmd As New MySqlCommand(query, c)
-            c.Open()
-            Using r = cmd.ExecuteReader()
-                While r.Read()
-                    Valores.Add(r(0).ToString())
-                End While
-            End Using
-        End Using
-    End Function
 
     <Fact>
     Public Sub OptionsLogsHolidaysAndPaymentMethods()
@@ -201,8 +204,9 @@ Public Class RoutingTests
 
     <Fact>
     Public Sub ImportRoutingAndHandOutChanges()
-        Sql("DELETE FROM TransportaRouting", "DELETE FROM EnvialiaAgencias",
-            "INSERT INTO EnvialiaAgencias (Agencia, Nome, DataAtualizacao) VALUES ('028', 'Madrid', '2026-01-10'), ('008', 'Barcelona', '2026-03-10')")
+        Sql("DELETE FROM TransportaRouting", "DELETE FROM EnvialiaAgencias", "DELETE FROM EnvialiaCodigosPostaisAgencias",
+            "INSERT INTO EnvialiaAgencias (Agencia, Nome, DataAtualizacao) VALUES ('028', 'Madrid', '2026-01-10'), ('008', 'Barcelona', '2026-03-10')",
+            "INSERT INTO EnvialiaCodigosPostaisAgencias (CodigoPostal, Agencia, DataAtualizacao) VALUES ('28001', '028', '2026-03-10'), ('08001', '008', '2026-01-10')")
         Dim dal = Routing.GetInstance()
         dal.Inserir(New List(Of TransportaRouting) From {
             New TransportaRouting With {.Pais = "PT", .CodigoPostal = "1000", .Servico = "24", .RouteCode = "R1", .PickupCutOff = #1/1/2000 5:30:00 PM#},
@@ -215,6 +219,7 @@ Public Class RoutingTests
         Assert.True(rotas(1).IsDeleted)
         Assert.Empty(dal.ListaAtualizacaoRouting(Date.Today.AddDays(1)))
         Assert.Equal({"008"}, dal.ListaAtualizacaoEnvialiaAgencias(#3/1/2026#).Select(Function(a) a.Agencia))
+        Assert.Equal({"28001"}, dal.ListaAtualizacaoEnvialiaCodigosPostaisAgencias(#3/1/2026#).Select(Function(c) c.CodigoPostal))
     End Sub
 
     <Fact>
