@@ -23,9 +23,39 @@ CREATE TABLE Paises_Estados (
 );
 
 -- Services, and the zones of a service with the countries each zone covers.
+-- Servicos: Conversao is the volumetric factor (kg per cubic metre); Empresa and Empresa_Servico
+-- are the carrier and its own code for the service; ServicoTaxa is the service that carries its tax.
 CREATE TABLE Servicos (
     Servico VARCHAR(10) NOT NULL PRIMARY KEY,
-    Nome VARCHAR(100) NULL
+    Nome VARCHAR(100) NULL,
+    Descricao VARCHAR(255) NULL,
+    Tipo VARCHAR(1) NULL,
+    Conversao DECIMAL(12,4) NULL,
+    Taxa_Combustivel DECIMAL(12,4) NULL,
+    Peso_Max DECIMAL(10,3) NULL,
+    Largura_MAX DECIMAL(10,2) NULL,
+    Altura_MAX DECIMAL(10,2) NULL,
+    Comprimento_MAX DECIMAL(10,2) NULL,
+    Empresa VARCHAR(10) NULL,
+    Empresa_Servico VARCHAR(20) NULL,
+    Recolha_Entrega BOOLEAN NOT NULL DEFAULT 0,
+    N_Volumes_MAX INT NULL,
+    Volumetria_MAX DECIMAL(12,4) NULL,
+    Peso_Max_CP DECIMAL(10,3) NULL,
+    Volumetria_Max_CP DECIMAL(12,4) NULL,
+    Entrega_Sabado BOOLEAN NOT NULL DEFAULT 0,
+    Cobranca BOOLEAN NOT NULL DEFAULT 0,
+    ModoFaturacao INT NOT NULL DEFAULT 0,
+    AgendamentoEntrega BOOLEAN NOT NULL DEFAULT 0,
+    Ativo BOOLEAN NOT NULL DEFAULT 1,
+    DAC BOOLEAN NOT NULL DEFAULT 0,
+    AgendamentoRecolha BOOLEAN NOT NULL DEFAULT 0,
+    ForcaMedidas BOOLEAN NOT NULL DEFAULT 0,
+    Seguro BOOLEAN NOT NULL DEFAULT 0,
+    ServicoTaxa VARCHAR(10) NULL,
+    PerimetroMAX DECIMAL(10,2) NULL,
+    PerimetroFormulaCalculo INT NULL,
+    Perimetro DECIMAL(10,2) NULL
 );
 
 CREATE TABLE Servicos_Zonas (
