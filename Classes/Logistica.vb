@@ -218,6 +218,7 @@ Public Class SessaoPicagem
     Public Property Sessao As String
     Public Property Operador As String
     Public Property Empresa As String
+    Public Property Filial As String
     Public Property Erros As List(Of SessaoPicagemErro)
     Public Property CartasPorte As List(Of SessaoPicagemCartaPorte)
 End Class
@@ -245,6 +246,9 @@ End Class
 #Region "TransTalk"
 Public Class Task
     Public Property Id As Guid
+    Public Property Tipo As String
+    Public Property Data As Date
+    Public Property Estado As Integer
     Public Property Erro As String
 End Class
 

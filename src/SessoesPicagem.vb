@@ -17,6 +17,7 @@ Public Class SessoesPicagem
                 cmd.CommandType = Data.CommandType.StoredProcedure
                 cmd.Parameters.AddWithValue("@Operador", umaSesso.Operador)
                 cmd.Parameters.AddWithValue("@Empresa", umaSesso.Empresa)
+                cmd.Parameters.AddWithValue("@Filial", umaSesso.Filial)
                 umaSesso.Sessao = CType(cmd.ExecuteScalar, String)
             End Using
             cnn.Close()
