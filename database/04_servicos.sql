@@ -68,28 +68,6 @@ CREATE TABLE Clientes_Volumetria (
     PRIMARY KEY (Cliente, Servico)
 );
 
--- The least of a waybill and its packages that fixing its weights needs; the waybills' area
--- extends them. Volumetria is the factor its volumetric weights were worked out with.
-CREATE TABLE Cartas_Porte (
-    Carta_Porte INT NOT NULL,
-    Serie VARCHAR(10) NOT NULL,
-    Total_Kgs DECIMAL(10,3) NOT NULL DEFAULT 0,
-    Volumetria DECIMAL(12,4) NULL,
-    PRIMARY KEY (Carta_Porte, Serie)
-);
-
-CREATE TABLE Cartas_Porte_Pacotes (
-    Carta_Porte INT NOT NULL,
-    Serie VARCHAR(10) NOT NULL,
-    Id_Pacote SMALLINT NOT NULL,
-    Peso DECIMAL(10,3) NOT NULL DEFAULT 0,
-    Comprimento DECIMAL(10,2) NOT NULL DEFAULT 0,
-    Largura DECIMAL(10,2) NOT NULL DEFAULT 0,
-    Altura DECIMAL(10,2) NOT NULL DEFAULT 0,
-    PesoV DECIMAL(10,3) NOT NULL DEFAULT 0,
-    PRIMARY KEY (Carta_Porte, Serie, Id_Pacote)
-);
-
 DELIMITER //
 
 -- The client's zone for the country, else the service's zone of the type that covers it.

@@ -131,7 +131,7 @@ Partial Public Class dalCartas_Porte
                                       ' The second table is matched to each note by ID, comparing
                                       ' the row value with the string ID set above. Only the first
                                       ' matching row is used.
-                                      Dim dr1 = (From dr As DataRow In ds.Tables(1).Rows Where dr("ID") = c.ID).FirstOrDefault
+                                      Dim dr1 = (From dr As DataRow In ds.Tables(1).Rows Where dr("ID").ToString() = c.ID).FirstOrDefault
 
                                       If dr1 IsNot Nothing Then
 

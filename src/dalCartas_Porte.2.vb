@@ -53,6 +53,7 @@ Partial Public Class dalCartas_Porte
                 ' waybill if the procedure fails.
                 If Not String.IsNullOrEmpty(umaCarta_Porte.AccessPointID) Then
                     dalMoradas.GetInstance.Gravar(umaCarta_Porte.AccessPointMorada, cnn, transaction)
+                    umaCarta_Porte.AccessPointMoradaID = umaCarta_Porte.AccessPointMorada.Morada
                 End If
 
                 Using myCommand As New SqlCommand("Alterar_Carta_Porte", cnn, transaction)
@@ -111,7 +112,7 @@ Partial Public Class dalCartas_Porte
                         .AddWithValue("@Pedido_Documento", umaCarta_Porte.Pedido_Documento)
                         .AddWithValue("@Pedido_Documento_Observacoes", If(Not String.IsNullOrEmpty(umaCarta_Porte.Pedido_Documento_Observacoes), umaCarta_Porte.Pedido_Documento_Observacoes, DBNull.Value))
                         .AddWithValue("@Forma_Irregular", umaCarta_Porte.Forma_Irregular)
-                        .AddWithValue("@Valor_Forma_Irregular ", umaCarta_Porte.Valor_Forma_Irregular)
+                        .AddWithValue("@Valor_Forma_Irregular", umaCarta_Porte.Valor_Forma_Irregular)
                         .AddWithValue("@Seguro", umaCarta_Porte.Seguro)
                         .AddWithValue("@Valor_Mercadoria", umaCarta_Porte.Valor_Mercadoria)
                         .AddWithValue("@Seguro_Valor", umaCarta_Porte.Seguro_Valor)

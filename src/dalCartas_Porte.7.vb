@@ -107,7 +107,7 @@ Partial Public Class dalCartas_Porte
             ' Result sets are read by position. Table 0 is the header row, 1 the packages, 2 the
             ' status history and 3 the pickup-point address. Reordering the procedure's SELECTs
             ' breaks this mapping.
-            If Not ds Is Nothing AndAlso ds.Tables.Count > 1 Then
+            If Not ds Is Nothing AndAlso ds.Tables.Count > 3 Then
                 ' An empty header table leaves res as Nothing, even if the other tables have rows.
                 If ds.Tables(0).Rows.Count > 0 Then
                     res = New clsCartas_Porte

@@ -32,6 +32,7 @@ Partial Public Class dalCartas_Porte
                     ' The address is written before the waybill, on the same connection and
                     ' transaction, so it rolls back with a failed insert.
                     dalMoradas.GetInstance.Gravar(mor, CN, trans)
+                    umaCarta_Porte.AccessPointMoradaID = mor.Morada
                 End If
 
                 ' The command must be given the open transaction; SqlClient rejects a command run

@@ -19,8 +19,8 @@ Public Class dalMoradas
         ' must belong to it. With the default Nothing connection, ExecuteNonQuery throws.
         Using comm As New SqlCommand("Inserir_Morada", conn, trans)
             comm.CommandType = CommandType.StoredProcedure
-            ' When Morada has no value a new Guid is sent, but it is not written back to umMorada,
-            ' so the caller cannot read the key that was stored.
+            ' When Morada has no value a new Guid is given to umMorada and sent.
+            If umMorada.Morada Is Nothing Then umMorada.Morada = Guid.NewGuid
             comm.Parameters.AddWithValue("@Morada", If(umMorada.Morada, Guid.NewGuid))
             ' String.IsNullOrEmpty sends both Nothing and "" as DBNull, so an empty field is
             ' stored as NULL, never as an empty string. The same rule applies to every text field
@@ -46,6 +46,7 @@ Public Class dalMoradas
         ' caller's open conn and trans.
         Using comm As New SqlCommand("GravarMorada", conn, trans)
             comm.CommandType = CommandType.StoredProcedure
+            If umMorada.Morada Is Nothing Then umMorada.Morada = Guid.NewGuid
             comm.Parameters.AddWithValue("@Morada", If(umMorada.Morada, Guid.NewGuid))
             comm.Parameters.AddWithValue("@Nome", IIf(String.IsNullOrEmpty(umMorada.Nome), DBNull.Value, umMorada.Nome))
             comm.Parameters.AddWithValue("@Contacto", IIf(String.IsNullOrEmpty(umMorada.Contacto), DBNull.Value, umMorada.Contacto))
