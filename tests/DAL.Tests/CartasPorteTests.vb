@@ -212,7 +212,7 @@ Public Class CartasPorteTests
         Dim b = Carta("rui", "Rita", 3)
         Sql($"UPDATE Cartas_Porte_Pacotes SET Tipo_Pacote = 'PAL' WHERE Carta_Porte = {a.Carta_Porte}",
             $"UPDATE Cartas_Porte SET Num_Carta_Porte_Ext = '1Z999' WHERE Carta_Porte = {b.Carta_Porte}")
-        Assert.Equal({a.CartaPorte}, dal.Lista_UPS().Select(Function(c) c.CartaPorte))
+        Assert.Equal({a.Carta_Porte}, dal.Lista_UPS().Select(Function(c) c.Carta_Porte))
         Assert.Equal("11", dal.Lista_UPS().Single().Servico_UPS)
         Assert.Equal(b.CartaPorte, dal.PesquisaNumeroCartaPorteExt("1Z999", "UPS").CartaPorte)
         Assert.Null(dal.PesquisaNumeroCartaPorteExt("1Z999", "DHL"))
