@@ -288,9 +288,8 @@ END //
 -- A new packing list for the client; its code is always returned.
 CREATE PROCEDURE CriarPackingListCaixas(Cliente VARCHAR(20), OUT PackingList VARCHAR(20))
 BEGIN
-    INSERT INTO PackingLists (PackingList, Cliente, Data) VALUES (UUID(), Cliente, NOW());
-    SET PackingList = CONCAT('PL', LPAD(LAST_INSERT_ID(), 8, '0'));
-    UPDATE PackingLists p SET p.PackingList = PackingList WHERE p.ID = LAST_INSERT_ID();
+    SET PackingList = (SELECT CONCAT('PL', LPAD(IFNULL(MAX(p.ID), 0) + 1, 8, '0')) FROM PackingLists p);
+    INSERT INTO PackingLists (PackingList, Cliente, Data) VALUES (PackingList, Cliente, NOW());
 END //
 
 -- Closes the packing list, with the barcode scanned to close it.
@@ -447,7 +446,7 @@ BEGIN
     SELECT p.*, m.Morada AS Moradas_Morada, m.Nome AS Moradas_Nome, m.Contacto AS Moradas_Contacto, m.Telefone AS Moradas_Telefone,
         m.Telemovel AS Moradas_Telemovel, m.Morada1 AS Moradas_Morada1, m.Morada2 AS Moradas_Morada2, m.CodigoPostal AS Moradas_CodigoPostal,
         m.Cidade AS Moradas_Cidade, m.Pais AS Moradas_Pais, m.Estado AS Moradas_Estado, m.Email AS Moradas_Email,
-        u.Username AS Utilizadores_Username, u.Nome AS Utilizadores_Nome
+        p.Cliente AS Utilizadores_Username, u.Nome AS Utilizadores_Nome
     FROM Logistica_Pedidos s JOIN Pedidos_Expedicao p ON p.Pedido_Expedicao = s.Pedido_Expedicao
     LEFT JOIN Moradas m ON m.Morada = p.Morada
     LEFT JOIN Utilizadores u ON u.Username = p.Cliente

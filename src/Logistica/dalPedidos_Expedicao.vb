@@ -112,6 +112,10 @@ Public Class dalPedidos_Expedicao
                                                 command.Parameters.AddWithValue("@Morada", DALConn.NullValueDB(umPedido_Expedicao.Morada.Morada))
                                                 command.Parameters.AddWithValue("@Referencia", DALConn.NullValueDB(umPedido_Expedicao.Referencia))
                                                 command.Parameters.AddWithValue("@SemExpedicao", umPedido_Expedicao.SemExpedicao)
+                                                command.Parameters.AddWithValue("@Operador", umPedido_Expedicao.Operador)
+                                                command.Parameters.AddWithValue("@ValorCobranca", umPedido_Expedicao.ValorCobranca)
+                                                command.Parameters.AddWithValue("@CobrancaDinheiro", umPedido_Expedicao.CobrancaDinheiro)
+                                                command.Parameters.AddWithValue("@Observacoes", DALConn.NullValueDB(umPedido_Expedicao.Observacoes))
                                                 Dim param As New SqlParameter("@Numero", SqlDbType.BigInt)
                                                 param.Value = umPedido_Expedicao.Numero
                                                 param.Direction = ParameterDirection.Output
@@ -572,11 +576,9 @@ Public Class dalPedidos_Expedicao
             If ds IsNot Nothing Then
                 Dim ListaExpedicoes As List(Of PedidoExpedicaoHistorico) = getLista(Of PedidoExpedicaoHistorico)(ds.Tables(0), "")
                 If ListaExpedicoes IsNot Nothing Then
-                    ' Every request in the first result set needs at least one matching row in the
-                    ' second, because CopyToDataTable throws InvalidOperationException when Select
-                    ' finds none. The filter compares the column against the GUID in its
-                    ' hyphenated text form.
-                    ListaExpedicoes.ForEach(Sub(Pedido) Pedido.Caixas = getLista(Of clsCaixa)(ds.Tables(1).Select($"Pedido_Expedicao = '{Pedido.Pedido_Expedicao}'").CopyToDataTable(), ""))
+                    ' A request with no matching row in the second result set gets an empty list.
+                    ' The filter compares the column against the GUID in its hyphenated text form.
+                    ListaExpedicoes.ForEach(Sub(Pedido) Pedido.Caixas = getLista(Of clsCaixa)(New DataView(ds.Tables(1), $"Pedido_Expedicao = '{Pedido.Pedido_Expedicao}'", "", DataViewRowState.CurrentRows).ToTable(), ""))
                     Return ListaExpedicoes
                 End If
             End If

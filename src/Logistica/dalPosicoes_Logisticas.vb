@@ -115,7 +115,7 @@ Public Class dalPosicoes_Logisticas
                 cnn.Open()
                 Using da As New SqlDataAdapter("ver_Posicao_Logistica", cnn)
                     da.SelectCommand.CommandType = CommandType.StoredProcedure
-                    da.SelectCommand.Parameters.AddWithValue("@Morada", Posicao_Logistica)
+                    da.SelectCommand.Parameters.AddWithValue("@Posicao_Logistica", Posicao_Logistica)
                     da.Fill(dt)
                     cnn.Close()
                 End Using
