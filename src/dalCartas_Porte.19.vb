@@ -137,7 +137,7 @@ Partial Public Class dalCartas_Porte
                 res.DataRecolha = If(r.Item("DataRecolha") Is DBNull.Value, Nothing, r.Item("DataRecolha"))
                 res.Recolhida = If(r.Item("Recolhida") Is DBNull.Value, Nothing, r.Item("Recolhida"))
 
-                res.TrackingURL = If(r.Item("TrackingURL") Is DBNull.Value, False, r.Item("TrackingURL"))
+                res.TrackingURL = If(r.Item("TrackingURL") Is DBNull.Value, Nothing, r.Item("TrackingURL"))
 
                 If Not lista Is Nothing Then
                     ' Matches on the string form of the ID set above. A waybill with no matching

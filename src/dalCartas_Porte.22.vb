@@ -187,7 +187,7 @@ Partial Public Class dalCartas_Porte
         Using cn As New SqlConnection(StringCnn)
             cn.Open()
             result = Nothing
-            Using cmm As New SqlClient.SqlCommand("Ver_Cartas_Porte_DACs_Registadas_Carta", cn)
+            Using cmm As New SqlClient.SqlCommand("Ver_Numero_CP_Espera_Guias", cn)
                 cmm.CommandType = CommandType.StoredProcedure
                 result = cmm.ExecuteScalar()
             End Using

@@ -117,7 +117,7 @@ Partial Public Class dalCartas_Porte
                     ' The whole selection goes to the procedure as one serialized text parameter,
                     ' so it is recorded in a single call.
                     cmd.Parameters.AddWithValue("@CartasPorte", TextFormatHelper.SerializeObject(cp))
-                    cmd.ExecuteNonQuery()
+                    ID = cmd.ExecuteScalar()
                 End Using
 
             End Using

@@ -64,10 +64,13 @@ Partial Public Class dalCartas_Porte
                     Dim param1 As New SqlClient.SqlParameter("@CartaPorte", SqlDbType.Int)
                     param1.Value = umaCarta_Porte.Num_Carta_Porte_Ext
                     mySQLCommand.Parameters.Add(param1)
+                    Dim param2 As New SqlClient.SqlParameter("@Filial", SqlDbType.NVarChar, 10)
+                    param2.Direction = ParameterDirection.Output
+                    mySQLCommand.Parameters.Add(param2)
 
                     mySQLCommand.ExecuteNonQuery()
 
-                    umaCarta_Porte.Filial = param1.Value
+                    umaCarta_Porte.Filial = If(param2.Value Is DBNull.Value, Nothing, param2.Value)
                     trans.Commit()
                 End Using
             End Using
@@ -107,8 +110,8 @@ Partial Public Class dalCartas_Porte
 
             Using SqlComm As Common.DbCommand = defaultDB.GetStoredProcCommand("Alterar_Carta_Porte_Empresa_Externa")
 
-                defaultDB.AddInParameter(SqlComm, "Serie", DbType.Int32, If(String.IsNullOrEmpty(Serie), DBNull.Value, Serie))
-                defaultDB.AddInParameter(SqlComm, "Carta_Porte", DbType.String, Carta_Porte)
+                defaultDB.AddInParameter(SqlComm, "Serie", DbType.String, If(String.IsNullOrEmpty(Serie), DBNull.Value, Serie))
+                defaultDB.AddInParameter(SqlComm, "Carta_Porte", DbType.Int32, Carta_Porte)
                 defaultDB.AddInParameter(SqlComm, "Empresa_Externa", DbType.String, If(String.IsNullOrEmpty(Empresa_Externa), DBNull.Value, Empresa_Externa))
                 defaultDB.AddInParameter(SqlComm, "Num_Carta_Porte_Ext", DbType.String, If(String.IsNullOrEmpty(Num_Carta_Porte_Ext), DBNull.Value, Num_Carta_Porte_Ext))
                 defaultDB.AddInParameter(SqlComm, "Servico_Ext", DbType.String, If(String.IsNullOrEmpty(Servico_Ext), DBNull.Value, Servico_Ext))
