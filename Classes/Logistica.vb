@@ -36,6 +36,14 @@ Public Class Recolha
     Public Property RecolhaExt As String
     Public Property NCaixasMarcadas As Integer
     Public Property Operador As String
+    ''' <summary>
+    ''' The client, day, branch and company that the office lists select by (verRecolhasCliente,
+    ''' verRecolhasDia, verRecolhasEstadoEmpresa).
+    ''' </summary>
+    Public Property Cliente As String
+    Public Property Data As Date
+    Public Property Filial As String
+    Public Property Empresa As String
 End Class
 
 ''' <summary>
@@ -276,6 +284,14 @@ Public Class Reuniao
     Public Property Reuniao As Guid
     Public Property Novo As Boolean
     Public Property DataReuniao As Date
+    ''' <summary>
+    ''' The salesperson, entity, type and method that getComercialDiaReunioes, Entidade.Reunioes,
+    ''' getTiposReuniao and getMetodosReuniao imply.
+    ''' </summary>
+    Public Property Comercial As Guid
+    Public Property Entidade As Guid?
+    Public Property Tipo As String
+    Public Property Metodo As String
 End Class
 
 Public Class DiaReunioes
