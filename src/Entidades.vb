@@ -54,7 +54,7 @@ Public Class Entidades
     Public Function CarregarDadosEntidade(Dados As DataSet) As Classes.Entidade
         Dim uma As Classes.Entidade = Nothing
         If (Dados IsNot Nothing) Then
-            If (Dados.Tables.Count > 10) Then
+            If (Dados.Tables.Count > 11) Then
                 If (Dados.Tables(0).Rows.Count > 0) Then
                     uma = DAL.DALConn.getFicha(Of Classes.Entidade)(Dados.Tables(0))
                     If (uma IsNot Nothing) Then
@@ -419,7 +419,7 @@ Public Class Entidades
                 com.Parameters.AddWithValue("@contacto", Registo.Morada.Morada.Contacto)
                 com.Parameters.AddWithValue("@NIF", Registo.NIF)
                 com.Parameters.AddWithValue("@Particular", Registo.Particular)
-                com.ExecuteNonQuery()
+                Return com.ExecuteNonQuery() > 0
             End Using
         End Using
     End Function

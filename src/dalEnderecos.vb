@@ -21,8 +21,8 @@ Public Class dalEnderecos
     End Function
 
     ''' <summary>
-    ''' The list is only read here, even though it is passed ByRef. Addresses are deleted by
-    ''' Username but inserted with each item's own Cliente value.
+    ''' The list is only read here, even though it is passed ByRef. Username's addresses are
+    ''' replaced by the list's, each saved under Username.
     ''' </summary>
     Public Sub Inserir_Lista(ByRef lista As List(Of clsEnderecos), ByVal Username As String)
         Using cn As Common.DbConnection = defaultDB.CreateConnection
@@ -35,6 +35,7 @@ Public Class dalEnderecos
                 ' removed.
                 Me.Eliminar_Todos(Username, t)
                 For Each item As clsEnderecos In lista
+                    item.Cliente = Username
                     Me.Inserir(item, t)
                 Next
                 t.Commit()
