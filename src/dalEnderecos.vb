@@ -21,8 +21,8 @@ Public Class dalEnderecos
     End Function
 
     ''' <summary>
-    ''' The list is only read here, even though it is passed ByRef. Username's addresses are
-    ''' replaced by the list's, each saved under Username.
+    ''' The list itself is not changed, even though it is passed ByRef. Username's addresses are
+    ''' replaced by the list's, each item's Cliente set to Username.
     ''' </summary>
     Public Sub Inserir_Lista(ByRef lista As List(Of clsEnderecos), ByVal Username As String)
         Using cn As Common.DbConnection = defaultDB.CreateConnection
