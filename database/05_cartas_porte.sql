@@ -542,7 +542,7 @@ BEGIN
 END //
 
 -- The whole waybill, in eleven sets: the waybill, packages, extras, COD, DAC, states, billing
--- alerts, volume audits, claim, claim attachments (the claims' area fills these four) and the
+-- alerts, volume audits, claim, claim attachments and the
 -- pickup point's address.
 CREATE PROCEDURE verFichaCartaPorte(ID CHAR(36))
 BEGIN
@@ -559,10 +559,15 @@ BEGIN
     SELECT d.* FROM Cartas_Porte_DACs d JOIN Cartas_Porte c ON c.Carta_Porte = d.Carta_Porte AND c.Serie = d.Serie WHERE c.ID = ID;
     SELECT e.Carta_Porte, e.Serie, e.Estado, e.observacoes AS Observacoes, e.data AS Data, e.Operador
     FROM Cartas_Porte_Estados e JOIN Cartas_Porte c ON c.Carta_Porte = e.Carta_Porte AND c.Serie = e.Serie WHERE c.ID = ID ORDER BY e.data, e.ID;
-    SELECT NULL AS Alerta FROM DUAL WHERE FALSE;
-    SELECT NULL AS Auditoria FROM DUAL WHERE FALSE;
-    SELECT NULL AS Reclamacao FROM DUAL WHERE FALSE;
-    SELECT NULL AS Anexo FROM DUAL WHERE FALSE;
+    -- Its billing alerts and volume audits (06_faturacao.sql), and its complaint, which bears the
+    -- waybill's ID, with the complaint's type and packaging, and the attachments (12_recolhas.sql).
+    SELECT a.CartaPorte, a.Alerta, a.Operador, a.Observacoes FROM Cartas_Porte_Alertas a WHERE a.CartaPorte = ID ORDER BY a.Alerta;
+    SELECT a.Operador, a.Barcode, a.Peso, a.Comprimento, a.Largura, a.Altura
+    FROM Cartas_Porte_Auditorias a JOIN Cartas_Porte c ON c.Carta_Porte = a.Carta_Porte AND c.Serie = a.Serie WHERE c.ID = ID ORDER BY a.Barcode;
+    SELECT r.Id, r.Numero, r.ObservacoesFecho, r.Operador, t.Tipo AS TiposReclamacaoTipo, t.Descricao AS TiposReclamacaoDescricao,
+        p.Pacote AS Tipos_PacotePacote, p.Descricao AS Tipos_PacoteDescricao, p.Codigo_UPS AS Tipos_PacoteCodigo_UPS
+    FROM Reclamacoes r LEFT JOIN TiposReclamacao t ON t.Tipo = r.Tipo LEFT JOIN Tipos_Pacote p ON p.Pacote = r.TipoEmbalagem WHERE r.Id = ID;
+    SELECT a.Anexo, a.Reclamacao, a.Nome, a.Caminho, a.Operador FROM Reclamacoes_Anexos a WHERE a.Reclamacao = ID ORDER BY a.Anexo;
     SELECT m.* FROM Moradas m JOIN Cartas_Porte c ON c.AccessPointMoradaID = m.Morada WHERE c.ID = ID;
 END //
 

@@ -1,7 +1,7 @@
 -- Pickups (Recolhas): the pickup, its two addresses (Moradas), volumes and state history, its
 -- courier and the courier's reads; the waybills handed to an external carrier for pickup.
 -- Complaints (Reclamacoes) with their types and attachments. Sales meetings (Reunioes) with their
--- types and methods, and the entities (Entidades) they are held with.
+-- types and methods, held with the entities of 09_entidades.sql.
 
 -- The pickup, by its Guid; Recolha is its number in text (Numero); EstadoRecolha the
 -- RecolhaEstados value, Estado its name. Estafeta and Rota once assigned; EstafetaLeitura once the
@@ -82,18 +82,6 @@ CREATE TABLE Reclamacoes_Anexos (
     Data DATETIME NOT NULL,
     KEY (Reclamacao)
 );
-
--- The entities (clients and suppliers, TiposEntidade) that meetings are held with; the entities'
--- area completes them.
-CREATE TABLE IF NOT EXISTS Entidades (
-    Entidade CHAR(36) NOT NULL PRIMARY KEY
-);
-ALTER TABLE Entidades
-    ADD COLUMN IF NOT EXISTS Codigo VARCHAR(20) NULL,
-    ADD COLUMN IF NOT EXISTS Tipo INT NOT NULL DEFAULT 0,
-    ADD COLUMN IF NOT EXISTS Nome VARCHAR(100) NULL,
-    ADD COLUMN IF NOT EXISTS NIF VARCHAR(20) NULL,
-    ADD COLUMN IF NOT EXISTS Particular BOOLEAN NOT NULL DEFAULT 0;
 
 -- A salesperson's (Comercial) meeting with an entity.
 CREATE TABLE IF NOT EXISTS Reunioes (
@@ -506,12 +494,6 @@ END //
 CREATE PROCEDURE getReuniao(Reuniao CHAR(36))
 BEGIN
     SELECT r.Reuniao, r.Comercial, r.Entidade, r.DataReuniao, r.Tipo, r.Metodo FROM Reunioes r WHERE r.Reuniao = Reuniao;
-END //
-
--- The entities of a TiposEntidade value, or all (NULL); the entities' area may give its own.
-CREATE PROCEDURE IF NOT EXISTS getEntidades(Tipo INT)
-BEGIN
-    SELECT e.Entidade, e.Codigo, e.Tipo, e.Nome, e.NIF, e.Particular FROM Entidades e WHERE Tipo IS NULL OR e.Tipo = Tipo ORDER BY e.Nome;
 END //
 
 CREATE PROCEDURE getTiposReuniao()

@@ -70,15 +70,32 @@ Public Class CartasPorteTests
     End Sub
 
     <Fact>
-    Public Sub CodAndDacRows()
+    Public Sub CodDacAlertsAuditsAndComplaintInFull()
         Dim a = Carta("ana", "Joana", 1)
         Sql($"INSERT INTO Cartas_Porte_CODs (Carta_Porte, Serie, Meio_Pagamento_Entrada, Caso) VALUES ({a.Carta_Porte}, 'CPA', 'MB', 'C1')",
-            $"INSERT INTO Cartas_Porte_DACs (Carta_Porte, Serie, Caso, Documento_Assinado) VALUES ({a.Carta_Porte}, 'CPA', 'D1', 1)")
+            $"INSERT INTO Cartas_Porte_DACs (Carta_Porte, Serie, Caso, Documento_Assinado) VALUES ({a.Carta_Porte}, 'CPA', 'D1', 1)",
+            "DELETE FROM Cartas_Porte_Alertas", "DELETE FROM Cartas_Porte_Auditorias", "DELETE FROM Reclamacoes", "DELETE FROM Reclamacoes_Anexos",
+            "DELETE FROM TiposReclamacao", "DELETE FROM Tipos_Pacote", "INSERT INTO TiposReclamacao (Tipo, Descricao) VALUES (1, 'Dano')",
+            "INSERT INTO Tipos_Pacote (Pacote, Descricao) VALUES ('PK', 'Pacote')",
+            $"INSERT INTO Cartas_Porte_Auditorias (Barcode, Carta_Porte, Serie, Id_Pacote, Operador, Peso, Data) VALUES ('X1', {a.Carta_Porte}, 'CPA', 1, 'op', 2.5, NOW())")
         dalCartas_Porte.Carregar_CODs(a)
         dalCartas_Porte.Carregar_DACs(a)
         Assert.Equal("MB", a.Cods.Meio_Pagamento_Entrada)
         Assert.True(a.Dacs.Documento_Assinado)
-        Assert.Equal("D1", dalCartas_Porte.GetInstance().Ficha(a.Carta_Porte, "CPA").Dacs.Caso)
+        Dim dal = dalCartas_Porte.GetInstance()
+        dal.gravarAlerta(New CartaPorteAlertaFaturacao With {.CartaPorte = New Guid(a.ID), .Alerta = 2, .Operador = "op", .Observacoes = "Peso"})
+        Dim queixa As New Reclamacao With {.Id = New Guid(a.ID), .Novo = True, .Tipo = New TipoReclamacao With {.Tipo = 1}, .TipoEmbalagem = New clsTipos_Pacote With {.Pacote = "PK"}}
+        Reclamacoes.GetInstance().Gravar(queixa)
+        Reclamacoes.GetInstance().InserirAnexo(New ReclamacaoAnexo With {.Reclamacao = queixa.Id, .Nome = "foto.jpg", .Caminho = "/anexos"})
+
+        Dim ficha = dal.Ficha(a.Carta_Porte, "CPA")
+        Assert.Equal("D1", ficha.Dacs.Caso)
+        Assert.Equal(2, ficha.Alertas.Single().Alerta)
+        Assert.Equal(2.5D, ficha.Auditorias.Single().Peso)
+        Assert.Equal("Dano", ficha.Reclamacao.Tipo.Descricao)
+        Assert.Equal("Pacote", ficha.Reclamacao.TipoEmbalagem.Descricao)
+        Assert.Equal("foto.jpg", ficha.Reclamacao.Anexos.Single().Nome)
+        Assert.Null(dal.Ficha(Carta("rui", "Joana", 1).Carta_Porte, "CPA").Reclamacao)
     End Sub
 
     <Fact>
