@@ -182,35 +182,22 @@ CREATE TABLE Registo_Clientes (
     Particular BOOLEAN NOT NULL DEFAULT 0
 );
 
--- A customer's address book (the addresses' area completes it) and its pickups (the pickups' area
--- completes them): only what the copy and the history read.
-CREATE TABLE IF NOT EXISTS Enderecos (
-    ID_Endereco CHAR(36) NOT NULL PRIMARY KEY
+-- A customer's address book (dalEnderecos).
+CREATE TABLE Enderecos (
+    ID_Endereco CHAR(36) NOT NULL PRIMARY KEY,
+    Cliente VARCHAR(20) NULL,
+    Codigo VARCHAR(20) NULL,
+    Nome VARCHAR(100) NULL,
+    Contacto VARCHAR(100) NULL,
+    Telefone VARCHAR(30) NULL,
+    Morada1 VARCHAR(100) NULL,
+    Morada2 VARCHAR(100) NULL,
+    CodigoPostal VARCHAR(20) NULL,
+    Cidade VARCHAR(100) NULL,
+    Pais VARCHAR(3) NULL,
+    Email VARCHAR(255) NULL,
+    USA_Estado VARCHAR(10) NULL
 );
-ALTER TABLE Enderecos
-    ADD COLUMN IF NOT EXISTS Cliente VARCHAR(20) NULL,
-    ADD COLUMN IF NOT EXISTS Codigo VARCHAR(20) NULL,
-    ADD COLUMN IF NOT EXISTS Nome VARCHAR(100) NULL,
-    ADD COLUMN IF NOT EXISTS Contacto VARCHAR(100) NULL,
-    ADD COLUMN IF NOT EXISTS Telefone VARCHAR(30) NULL,
-    ADD COLUMN IF NOT EXISTS Morada1 VARCHAR(100) NULL,
-    ADD COLUMN IF NOT EXISTS Morada2 VARCHAR(100) NULL,
-    ADD COLUMN IF NOT EXISTS CodigoPostal VARCHAR(20) NULL,
-    ADD COLUMN IF NOT EXISTS Cidade VARCHAR(100) NULL,
-    ADD COLUMN IF NOT EXISTS Pais VARCHAR(3) NULL,
-    ADD COLUMN IF NOT EXISTS Email VARCHAR(255) NULL,
-    ADD COLUMN IF NOT EXISTS USA_Estado VARCHAR(10) NULL;
-
-CREATE TABLE IF NOT EXISTS Recolhas (
-    ID CHAR(36) NOT NULL PRIMARY KEY
-);
-ALTER TABLE Recolhas
-    ADD COLUMN IF NOT EXISTS Recolha VARCHAR(20) NULL,
-    ADD COLUMN IF NOT EXISTS Cliente VARCHAR(20) NULL,
-    ADD COLUMN IF NOT EXISTS Data DATETIME NULL,
-    ADD COLUMN IF NOT EXISTS Estado VARCHAR(50) NULL,
-    ADD COLUMN IF NOT EXISTS ServicoMarcado VARCHAR(10) NULL,
-    ADD COLUMN IF NOT EXISTS NCaixasMarcadas INT NULL;
 
 -- A customer's fields as ver_Utilizadores, ver_Utilizador and ver_Utilizador_Completo give them.
 CREATE VIEW vUtilizadores_Ficha AS

@@ -106,14 +106,6 @@ CREATE TABLE Entidades_PedidosConversao (
     Convertido BOOLEAN NOT NULL DEFAULT 0
 );
 
--- Meetings with an entity (the meetings' area completes them): what an entity's card reads.
-CREATE TABLE IF NOT EXISTS Reunioes (
-    Reuniao CHAR(36) NOT NULL PRIMARY KEY
-);
-ALTER TABLE Reunioes
-    ADD COLUMN IF NOT EXISTS Entidade CHAR(36) NULL,
-    ADD COLUMN IF NOT EXISTS DataReuniao DATETIME NULL;
-
 DELIMITER //
 
 CREATE PROCEDURE Entidades_Log(Operador VARCHAR(50), Descricao TEXT)

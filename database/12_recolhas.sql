@@ -6,30 +6,29 @@
 -- The pickup, by its Guid; Recolha is its number in text (Numero); EstadoRecolha the
 -- RecolhaEstados value, Estado its name. Estafeta and Rota once assigned; EstafetaLeitura once the
 -- courier has read it.
-CREATE TABLE IF NOT EXISTS Recolhas (
-    ID CHAR(36) NOT NULL PRIMARY KEY
+CREATE TABLE Recolhas (
+    ID CHAR(36) NOT NULL PRIMARY KEY,
+    Recolha VARCHAR(20) NULL,
+    Cliente VARCHAR(20) NULL,
+    Data DATETIME NULL,
+    Estado VARCHAR(50) NULL,
+    ServicoMarcado VARCHAR(10) NULL,
+    NCaixasMarcadas INT NULL,
+    Numero INT NULL,
+    EstadoRecolha INT NOT NULL DEFAULT 0,
+    Filial VARCHAR(10) NULL,
+    Empresa VARCHAR(10) NULL,
+    MoradaEntrega CHAR(36) NULL,
+    MoradaRecolha CHAR(36) NULL,
+    CartaPorteExt VARCHAR(50) NULL,
+    RecolhaExt VARCHAR(50) NULL,
+    Operador VARCHAR(20) NULL,
+    Estafeta VARCHAR(20) NULL,
+    Rota VARCHAR(20) NULL,
+    PorDefeito BOOLEAN NOT NULL DEFAULT 0,
+    EstafetaLeitura BOOLEAN NOT NULL DEFAULT 0,
+    DataLeitura DATETIME NULL
 );
-ALTER TABLE Recolhas
-    ADD COLUMN IF NOT EXISTS Recolha VARCHAR(20) NULL,
-    ADD COLUMN IF NOT EXISTS Cliente VARCHAR(20) NULL,
-    ADD COLUMN IF NOT EXISTS Data DATETIME NULL,
-    ADD COLUMN IF NOT EXISTS Estado VARCHAR(50) NULL,
-    ADD COLUMN IF NOT EXISTS ServicoMarcado VARCHAR(10) NULL,
-    ADD COLUMN IF NOT EXISTS NCaixasMarcadas INT NULL,
-    ADD COLUMN IF NOT EXISTS Numero INT NULL,
-    ADD COLUMN IF NOT EXISTS EstadoRecolha INT NOT NULL DEFAULT 0,
-    ADD COLUMN IF NOT EXISTS Filial VARCHAR(10) NULL,
-    ADD COLUMN IF NOT EXISTS Empresa VARCHAR(10) NULL,
-    ADD COLUMN IF NOT EXISTS MoradaEntrega CHAR(36) NULL,
-    ADD COLUMN IF NOT EXISTS MoradaRecolha CHAR(36) NULL,
-    ADD COLUMN IF NOT EXISTS CartaPorteExt VARCHAR(50) NULL,
-    ADD COLUMN IF NOT EXISTS RecolhaExt VARCHAR(50) NULL,
-    ADD COLUMN IF NOT EXISTS Operador VARCHAR(20) NULL,
-    ADD COLUMN IF NOT EXISTS Estafeta VARCHAR(20) NULL,
-    ADD COLUMN IF NOT EXISTS Rota VARCHAR(20) NULL,
-    ADD COLUMN IF NOT EXISTS PorDefeito BOOLEAN NOT NULL DEFAULT 0,
-    ADD COLUMN IF NOT EXISTS EstafetaLeitura BOOLEAN NOT NULL DEFAULT 0,
-    ADD COLUMN IF NOT EXISTS DataLeitura DATETIME NULL;
 
 CREATE TABLE Recolhas_Volumes (
     Recolha CHAR(36) NOT NULL,
@@ -84,15 +83,14 @@ CREATE TABLE Reclamacoes_Anexos (
 );
 
 -- A salesperson's (Comercial) meeting with an entity.
-CREATE TABLE IF NOT EXISTS Reunioes (
-    Reuniao CHAR(36) NOT NULL PRIMARY KEY
+CREATE TABLE Reunioes (
+    Reuniao CHAR(36) NOT NULL PRIMARY KEY,
+    Comercial CHAR(36) NULL,
+    Entidade CHAR(36) NULL,
+    DataReuniao DATETIME NULL,
+    Tipo VARCHAR(50) NULL,
+    Metodo VARCHAR(50) NULL
 );
-ALTER TABLE Reunioes
-    ADD COLUMN IF NOT EXISTS Comercial CHAR(36) NULL,
-    ADD COLUMN IF NOT EXISTS Entidade CHAR(36) NULL,
-    ADD COLUMN IF NOT EXISTS DataReuniao DATETIME NULL,
-    ADD COLUMN IF NOT EXISTS Tipo VARCHAR(50) NULL,
-    ADD COLUMN IF NOT EXISTS Metodo VARCHAR(50) NULL;
 
 CREATE TABLE Reunioes_Tipos (
     Tipo VARCHAR(50) NOT NULL PRIMARY KEY
