@@ -189,8 +189,8 @@ Partial Public Class dalCartas_Porte
                     ls.Add(cp)
                 Next
                 ' The second result set, when it has rows, replaces each note's Total_Pacotes with
-                ' the sum of Numero_Paletes over rows whose Carta_Porte and Serie match (a note with none keeps its own), so the value read
-                ' from the first set does not survive.
+                ' the sum of Numero_Paletes over rows whose Carta_Porte and Serie match, so the value
+                ' read from the first set does not survive; a note with no such row keeps its own.
                 If dsCartas.Tables(1).Rows.Count > 0 Then
                     'RELACIONA ENCOMENDAS
                     ls.ForEach(Sub(cp As clsCarta_Porte_Cliente) cp.Total_Pacotes = If(NullValue(dsCartas.Tables(1).Compute("SUM(Numero_Paletes)", $"Carta_Porte={cp.Carta_Porte} AND Serie='{cp.Serie}'")), cp.Total_Pacotes))
