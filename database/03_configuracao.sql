@@ -385,58 +385,33 @@ BEGIN
     SELECT c.Conta, c.Nome FROM ContasGoExpress c ORDER BY c.Conta;
 END //
 
--- Saves the events, the XML that DataTable.WriteXml makes of the rows: a row already there by
+-- Saves the events, the JSON that the SqlClient stand-in makes of the rows: a row already there by
 -- object, time and scan is replaced.
 CREATE PROCEDURE InserirTransportaObjectTracking(Linhas LONGTEXT)
 BEGIN
-    DECLARE n INT DEFAULT ExtractValue(Linhas, 'count(/DocumentElement/Linhas)');
-    DECLARE i INT DEFAULT 1;
-    WHILE i <= n DO
-        REPLACE INTO TransportaObjectTracking (ObjectIdentifier, EventOn, ScanCode, BookingNumber, Observations, PODLink, DNLink, RowVersion, IsDeleted)
-        VALUES (ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/ObjectIdentifier'),
-                CAST(LEFT(ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/EventOn'), 19) AS DATETIME),
-                ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/ScanCode'),
-                NULLIF(ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/BookingNumber'), ''),
-                TextoXML(NULLIF(ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/Observations'), '')),
-                TextoXML(NULLIF(ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/PODLink'), '')),
-                TextoXML(NULLIF(ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/DNLink'), '')),
-                NULLIF(ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/RowVersion'), ''),
-                ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/IsDeleted') = 'true');
-        SET i = i + 1;
-    END WHILE;
+    REPLACE INTO TransportaObjectTracking (ObjectIdentifier, EventOn, ScanCode, BookingNumber, Observations, PODLink, DNLink, RowVersion, IsDeleted)
+    SELECT l.ObjectIdentifier, CAST(LEFT(l.EventOn, 19) AS DATETIME), IFNULL(l.ScanCode, ''), NULLIF(l.BookingNumber, ''),
+           NULLIF(l.Observations, ''), NULLIF(l.PODLink, ''), NULLIF(l.DNLink, ''), NULLIF(l.RowVersion, ''), l.IsDeleted = 'true'
+    FROM JSON_TABLE(Linhas, '$[*]' COLUMNS (ObjectIdentifier TEXT PATH '$.ObjectIdentifier', EventOn VARCHAR(40) PATH '$.EventOn',
+        ScanCode TEXT PATH '$.ScanCode', BookingNumber TEXT PATH '$.BookingNumber', Observations TEXT PATH '$.Observations',
+        PODLink TEXT PATH '$.PODLink', DNLink TEXT PATH '$.DNLink', RowVersion TEXT PATH '$.RowVersion',
+        IsDeleted VARCHAR(5) PATH '$.IsDeleted')) l;
 END //
 
--- A time of the XML (an xs:duration such as PT10H30M) as a DATETIME on 1900-01-01.
-CREATE FUNCTION HoraRouting(d VARCHAR(40)) RETURNS DATETIME DETERMINISTIC
-BEGIN
-    IF IFNULL(d, '') = '' THEN RETURN NULL; END IF;
-    RETURN TIMESTAMP('1900-01-01', MAKETIME(IFNULL(NULLIF(REGEXP_SUBSTR(d, '[0-9]+(?=H)'), ''), 0),
-        IFNULL(NULLIF(REGEXP_SUBSTR(d, '[0-9]+(?=M)'), ''), 0), IFNULL(NULLIF(REGEXP_SUBSTR(d, '[0-9.]+(?=S)'), ''), 0)));
-END //
-
--- Saves the routing rows, the XML that DataTable.WriteXml makes of them, by country, postcode and
--- service, and marks them changed now.
+-- Saves the routing rows (the JSON that the SqlClient stand-in makes of the DataTable) by country,
+-- postcode and service, and marks them changed now. A pickup time becomes a DATETIME on 1900-01-01.
 CREATE PROCEDURE InserirTransportaRouting(Linhas LONGTEXT)
 BEGIN
-    DECLARE n INT DEFAULT ExtractValue(Linhas, 'count(/DocumentElement/Linhas)');
-    DECLARE i INT DEFAULT 1;
-    WHILE i <= n DO
-        REPLACE INTO TransportaRouting (Pais, CodigoPostal, Servico, Localizacao, DeliveryOfficeCode, RouteCode,
-            PickupCutOff, PickupWindowsStart, PickupWindowsEnd, RowVersion, IsDeleted, DataAtualizacao)
-        VALUES (ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/Pais'),
-                ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/CodigoPostal'),
-                ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/Servico'),
-                TextoXML(NULLIF(ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/Localizacao'), '')),
-                NULLIF(ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/DeliveryOfficeCode'), ''),
-                NULLIF(ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/RouteCode'), ''),
-                HoraRouting(ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/PickupCutOff')),
-                HoraRouting(ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/PickupWindowsStart')),
-                HoraRouting(ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/PickupWindowsEnd')),
-                NULLIF(ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/RowVersion'), ''),
-                ExtractValue(Linhas, '/DocumentElement/Linhas[$i]/IsDeleted') = 'true',
-                NOW());
-        SET i = i + 1;
-    END WHILE;
+    REPLACE INTO TransportaRouting (Pais, CodigoPostal, Servico, Localizacao, DeliveryOfficeCode, RouteCode,
+        PickupCutOff, PickupWindowsStart, PickupWindowsEnd, RowVersion, IsDeleted, DataAtualizacao)
+    SELECT IFNULL(l.Pais, ''), IFNULL(l.CodigoPostal, ''), IFNULL(l.Servico, ''), NULLIF(l.Localizacao, ''),
+           NULLIF(l.DeliveryOfficeCode, ''), NULLIF(l.RouteCode, ''),
+           TIMESTAMP('1900-01-01', l.PickupCutOff), TIMESTAMP('1900-01-01', l.PickupWindowsStart),
+           TIMESTAMP('1900-01-01', l.PickupWindowsEnd), NULLIF(l.RowVersion, ''), l.IsDeleted = 'true', NOW()
+    FROM JSON_TABLE(Linhas, '$[*]' COLUMNS (Pais TEXT PATH '$.Pais', CodigoPostal TEXT PATH '$.CodigoPostal',
+        Servico TEXT PATH '$.Servico', Localizacao TEXT PATH '$.Localizacao', DeliveryOfficeCode TEXT PATH '$.DeliveryOfficeCode',
+        RouteCode TEXT PATH '$.RouteCode', PickupCutOff TIME PATH '$.PickupCutOff', PickupWindowsStart TIME PATH '$.PickupWindowsStart',
+        PickupWindowsEnd TIME PATH '$.PickupWindowsEnd', RowVersion TEXT PATH '$.RowVersion', IsDeleted VARCHAR(5) PATH '$.IsDeleted')) l;
 END //
 
 CREATE PROCEDURE getListaAtualizacaoRouting(Data DATETIME)

@@ -2,7 +2,7 @@
 ' MySqlConnector against MariaDB, SQL Server's replacement. Only the members the DAL calls.
 ' Kept from SQL Server: a Text command that is only a procedure name runs that procedure, a
 ' procedure parameter that is not sent (or sent as Nothing) is NULL, and a Structured value (a
-' DataTable) reaches the procedure as the XML text of DataTable.WriteXml.
+' DataTable) reaches the procedure as JSON text: an array of its rows, each an object of its columns.
 Imports System.Collections.Concurrent
 Imports System.Data
 Imports System.Data.Common
@@ -167,10 +167,9 @@ Namespace System.Data.SqlClient
             If Value Is Nothing Then Return DBNull.Value
             If TypeOf Value Is Char Then Return Value.ToString()
             If TypeOf Value Is DataTable Then
-                Using w As New IO.StringWriter()
-                    CType(Value, DataTable).WriteXml(w)
-                    Return w.ToString()
-                End Using
+                Dim t = CType(Value, DataTable)
+                Return Text.Json.JsonSerializer.Serialize(t.Rows.Cast(Of DataRow).Select(
+                    Function(r) t.Columns.Cast(Of DataColumn).ToDictionary(Function(c) c.ColumnName, Function(c) If(r.IsNull(c), Nothing, r(c)))))
             End If
             Return Value
         End Function

@@ -208,13 +208,17 @@ Public Class RoutingTests
             "INSERT INTO EnvialiaAgencias (Agencia, Nome, DataAtualizacao) VALUES ('028', 'Madrid', '2026-01-10'), ('008', 'Barcelona', '2026-03-10')",
             "INSERT INTO EnvialiaCodigosPostaisAgencias (CodigoPostal, Agencia, DataAtualizacao) VALUES ('28001', '028', '2026-03-10'), ('08001', '008', '2026-01-10')")
         Dim dal = Routing.GetInstance()
-        dal.Inserir(New List(Of TransportaRouting) From {
-            New TransportaRouting With {.Pais = "PT", .CodigoPostal = "1000", .Servico = "24", .RouteCode = "R1", .PickupCutOff = #1/1/2000 5:30:00 PM#},
-            New TransportaRouting With {.Pais = "PT", .CodigoPostal = "4000", .Servico = "24", .RouteCode = "R2"}})
+        ' More rows than one batch of the class (2001), so it sends two.
+        dal.Inserir(Enumerable.Range(1, 2001).Select(Function(i) New TransportaRouting With {.Pais = "ES", .CodigoPostal = $"{i:00000}", .Servico = "24"}).Concat({
+            New TransportaRouting With {.Pais = "PT", .CodigoPostal = "1000", .Servico = "24", .RouteCode = "R1", .Localizacao = "Porto & Gaia <N>", .PickupCutOff = #1/1/2000 5:30:00 PM#},
+            New TransportaRouting With {.Pais = "PT", .CodigoPostal = "4000", .Servico = "24", .RouteCode = "R2"}}).ToList())
         dal.Inserir(New List(Of TransportaRouting) From {New TransportaRouting With {.Pais = "PT", .CodigoPostal = "4000", .Servico = "24", .RouteCode = "R2", .IsDeleted = True}})
 
-        Dim rotas = dal.ListaAtualizacaoRouting(Date.Today)
+        Dim todas = dal.ListaAtualizacaoRouting(Date.Today)
+        Assert.Equal(2003, todas.Count)
+        Dim rotas = todas.Where(Function(r) r.Pais = "PT").ToList()
         Assert.Equal({"R1", "R2"}, rotas.Select(Function(r) r.RouteCode))
+        Assert.Equal("Porto & Gaia <N>", rotas(0).Localizacao)
         Assert.Equal(New TimeSpan(17, 30, 0), rotas(0).PickupCutOff.TimeOfDay)
         Assert.True(rotas(1).IsDeleted)
         Assert.Empty(dal.ListaAtualizacaoRouting(Date.Today.AddDays(1)))
