@@ -112,8 +112,8 @@ BEGIN
         INSERT INTO Servicos (Servico) VALUES (vServico);
     END IF;
     UPDATE Servicos s SET
-        s.Nome = NULLIF(ExtractValue(umServico, '/clsServicos/Nome'), ''),
-        s.Descricao = NULLIF(ExtractValue(umServico, '/clsServicos/Descricao'), ''),
+        s.Nome = NULLIF(TextoXML(ExtractValue(umServico, '/clsServicos/Nome')), ''),
+        s.Descricao = NULLIF(TextoXML(ExtractValue(umServico, '/clsServicos/Descricao')), ''),
         s.Tipo = NULLIF(ExtractValue(umServico, '/clsServicos/Tipo'), ''),
         s.Conversao = NULLIF(ExtractValue(umServico, '/clsServicos/Conversao'), ''),
         s.Taxa_Combustivel = NULLIF(ExtractValue(umServico, '/clsServicos/Taxa_Combustivel'), ''),

@@ -165,7 +165,7 @@ BEGIN
         SIGNAL SQLSTATE '45000' SET MESSAGE_TEXT = 'Viatura sem matrícula';
     END IF;
     INSERT INTO Viaturas (Matricula, Descricao, Filial, Operacional)
-    VALUES (vMatricula, NULLIF(ExtractValue(umaViatura, '/Viatura/Descricao'), ''),
+    VALUES (vMatricula, NULLIF(TextoXML(ExtractValue(umaViatura, '/Viatura/Descricao')), ''),
         NULLIF(ExtractValue(umaViatura, '/Viatura/Filial'), ''), ExtractValue(umaViatura, '/Viatura/Operacional') = 'true')
     ON DUPLICATE KEY UPDATE Descricao = VALUES(Descricao), Filial = VALUES(Filial), Operacional = VALUES(Operacional);
 END //
@@ -254,7 +254,7 @@ BEGIN
         SIGNAL SQLSTATE '45000' SET MESSAGE_TEXT = 'Rota sem código';
     END IF;
     INSERT INTO Rotas (Rota, Descricao, Tipo, Filial)
-    VALUES (vRota, NULLIF(ExtractValue(umaRota, '/Rota/Descricao'), ''), IF(ExtractValue(umaRota, '/Rota/Tipo') = 'Entrega', 1, 0),
+    VALUES (vRota, NULLIF(TextoXML(ExtractValue(umaRota, '/Rota/Descricao')), ''), IF(ExtractValue(umaRota, '/Rota/Tipo') = 'Entrega', 1, 0),
         NULLIF(ExtractValue(umaRota, '/Rota/Filial'), ''))
     ON DUPLICATE KEY UPDATE Descricao = VALUES(Descricao), Tipo = VALUES(Tipo), Filial = VALUES(Filial);
 END //
@@ -357,7 +357,7 @@ BEGIN
     CREATE TEMPORARY TABLE IF NOT EXISTS Picagens_Erros (Erro VARCHAR(100), BarCode VARCHAR(70));
     DELETE FROM Picagens_Erros;
     WHILE i <= ExtractValue(Picagens, 'count(/ArrayOfPicagem/Picagem)') DO
-        SET vBarcode = ExtractValue(Picagens, '/ArrayOfPicagem/Picagem[$i]/Barcode');
+        SET vBarcode = TextoXML(ExtractValue(Picagens, '/ArrayOfPicagem/Picagem[$i]/Barcode'));
         SET vData = CAST(LEFT(ExtractValue(Picagens, '/ArrayOfPicagem/Picagem[$i]/Data'), 19) AS DATETIME);
         IF vBarcode = '' THEN
             INSERT INTO Picagens_Erros (Erro, BarCode) VALUES ('Picagem sem código de barras', vBarcode);
@@ -367,7 +367,7 @@ BEGIN
             INSERT INTO Picagens (Barcode, Operador, Estado, Data, Localizacao, SessaoPicagem)
             VALUES (vBarcode, NULLIF(ExtractValue(Picagens, '/ArrayOfPicagem/Picagem[$i]/Operador'), ''),
                 NULLIF(ExtractValue(Picagens, '/ArrayOfPicagem/Picagem[$i]/Estado'), ''), vData,
-                NULLIF(ExtractValue(Picagens, '/ArrayOfPicagem/Picagem[$i]/Localizacao'), ''),
+                NULLIF(TextoXML(ExtractValue(Picagens, '/ArrayOfPicagem/Picagem[$i]/Localizacao')), ''),
                 NULLIF(ExtractValue(Picagens, '/ArrayOfPicagem/Picagem[$i]/SessaoPicagem'), ''));
         END IF;
         SET i = i + 1;
@@ -383,7 +383,7 @@ BEGIN
     CREATE TEMPORARY TABLE IF NOT EXISTS Picagens_Verificar (BarCode VARCHAR(70));
     DELETE FROM Picagens_Verificar;
     WHILE i <= ExtractValue(BarCodes, 'count(/ArrayOfString/string)') DO
-        INSERT INTO Picagens_Verificar (BarCode) VALUES (ExtractValue(BarCodes, '/ArrayOfString/string[$i]'));
+        INSERT INTO Picagens_Verificar (BarCode) VALUES (TextoXML(ExtractValue(BarCodes, '/ArrayOfString/string[$i]')));
         SET i = i + 1;
     END WHILE;
     SELECT DISTINCT v.BarCode FROM Picagens_Verificar v
@@ -480,7 +480,7 @@ BEGIN
     DECLARE vData VARCHAR(19) DEFAULT NULLIF(LEFT(ExtractValue(task, '/Task/Data'), 19), '0001-01-01T00:00:00');
     INSERT INTO TransTalk_Tasks (Id, Tipo, Data, Estado, Erro)
     VALUES (IFNULL(vId, UUID()), NULLIF(ExtractValue(task, '/Task/Tipo'), ''), IFNULL(CAST(vData AS DATETIME), NOW()),
-        IFNULL(NULLIF(ExtractValue(task, '/Task/Estado'), ''), 0), NULLIF(ExtractValue(task, '/Task/Erro'), ''))
+        IFNULL(NULLIF(ExtractValue(task, '/Task/Estado'), ''), 0), NULLIF(TextoXML(ExtractValue(task, '/Task/Erro')), ''))
     ON DUPLICATE KEY UPDATE Tipo = VALUES(Tipo), Data = VALUES(Data), Estado = VALUES(Estado), Erro = VALUES(Erro);
 END //
 
@@ -561,7 +561,7 @@ CREATE PROCEDURE GravarTransTalkSchedule(task TEXT)
 BEGIN
     DECLARE vID CHAR(36) DEFAULT NULLIF(ExtractValue(task, '/TalkSchedule/ID'), '00000000-0000-0000-0000-000000000000');
     INSERT INTO TransTalk_Agendamentos (ID, Tipo, Descricao, Hora)
-    VALUES (IFNULL(vID, UUID()), ExtractValue(task, '/TalkSchedule/Tipo'), NULLIF(ExtractValue(task, '/TalkSchedule/Descricao'), ''),
+    VALUES (IFNULL(vID, UUID()), ExtractValue(task, '/TalkSchedule/Tipo'), NULLIF(TextoXML(ExtractValue(task, '/TalkSchedule/Descricao')), ''),
         CAST(LEFT(ExtractValue(task, '/TalkSchedule/Hora'), 19) AS DATETIME))
     ON DUPLICATE KEY UPDATE Tipo = VALUES(Tipo), Descricao = VALUES(Descricao), Hora = VALUES(Hora);
 END //

@@ -51,6 +51,19 @@ Public Class ServicosTests
     End Sub
 
     <Fact>
+    Public Sub TextKeepsXmlCharacters()
+        Dim dal = dalServicos.GetInstance()
+        Dim carga = Servico("48H", "Carga & Volumes")
+        carga.Descricao = "Sul & Ilhas <48h>"
+        dal.Inserir(carga)
+        ' Saved again as read back, the text is not escaped twice.
+        dal.Alterar(dal.Ficha("48H"))
+        Dim ficha = dal.Ficha("48H")
+        Assert.Equal("Carga & Volumes", ficha.Nome)
+        Assert.Equal("Sul & Ilhas <48h>", ficha.Descricao)
+    End Sub
+
+    <Fact>
     Public Sub ListServices()
         Dim dal As New dalServicos()
         dal.Inserir(Servico("24H", "Expresso 24h"))
