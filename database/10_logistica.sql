@@ -107,14 +107,17 @@ CREATE TABLE Pedidos_Expedicao_Estados (
     DataEnvio DATETIME NULL
 );
 
--- A box's columns as the callers read them: the request as its number, in text.
+-- A box's columns as the callers read them: the request as its number, in text; the final
+-- client's entry of the client's address book (Enderecos, by its code).
 CREATE VIEW vCaixas AS
 SELECT c.Caixa, c.Cliente, u.Nome AS ClienteNome, c.Localizador, c.Numero, c.Posicao_Logistica, p.Descricao,
     c.Data_Entrada, c.Data_Saida, c.Encomenda, c.Fornecedor, c.Cliente_Final, c.Palete, c.PackingList, c.BarCode,
     c.PedidoCliente, c.Observacoes, CAST(pe.Numero AS CHAR) AS PedidoExpedicao, pe.Referencia AS PedidoExpedicaoReferencia,
-    c.Itens, c.DataPicagem, c.Pedido_Expedicao
+    c.Itens, c.DataPicagem, c.Pedido_Expedicao,
+    e.ID_Endereco, e.Nome, e.Contacto, e.Telefone, e.Morada1, e.Morada2, e.CodigoPostal, e.Cidade, e.Pais, e.Email, e.USA_Estado
 FROM Caixas c
 LEFT JOIN Utilizadores u ON u.Username = c.Cliente
+LEFT JOIN Enderecos e ON e.Cliente = c.Cliente AND e.Codigo = c.Cliente_Final
 LEFT JOIN Posicoes_Logisticas p ON p.Posicao_Logistica = c.Posicao_Logistica
 LEFT JOIN Pedidos_Expedicao pe ON pe.Pedido_Expedicao = c.Pedido_Expedicao;
 

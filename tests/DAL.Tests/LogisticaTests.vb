@@ -267,4 +267,19 @@ Public Class LogisticaTests
         Assert.Equal({1, 0}, historico.Select(Function(h) h.Caixas.Count).ToArray())
         Assert.Empty(dal.Historico("CLI1", Today, Today.AddDays(1), "DHL", Nothing))
     End Sub
+
+    <Fact>
+    Public Sub BoxCarriesItsFinalClientFromTheAddressBook()
+        Sql("DELETE FROM Enderecos")
+        dalEnderecos.GetInstance().Inserir(New clsEnderecos With {.Cliente = "CLI1", .Codigo = "CF1", .Nome = "Loja Final Lda", .Cidade = "Evora"})
+        dalEnderecos.GetInstance().Inserir(New clsEnderecos With {.Cliente = "CLI2", .Codigo = "CF1", .Nome = "Outra Loja"})
+        Dim dal = dalCaixas.GetInstance()
+        Dim umaCaixa = Caixa("L1")
+        umaCaixa.Cliente_Final = New clsEnderecos With {.Codigo = "CF1"}
+        dal.Inserir(umaCaixa)
+        Dim lida = dal.Lista("CLI1", "L1").Single()
+        Assert.Equal("Evora", lida.Cliente_Final.Cidade)
+        Dim final = dal.Ficha(lida.Caixa).Cliente_Final
+        Assert.Equal({"CF1", "Loja Final Lda"}, {final.Codigo, final.Nome})
+    End Sub
 End Class
