@@ -503,7 +503,8 @@ BEGIN
 END //
 
 -- A request made from a client order: the order's boxes in stock and in no request, by locator,
--- at the address given. The requests made, then the locators refused.
+-- at the address given; none when a locator of the order is on an open request (not finalized,
+-- not shipped). The requests made, then the locators refused.
 CREATE PROCEDURE InserirPedidoExpedicaoAutomatico(umPedido TEXT)
 BEGIN
     DECLARE vCliente VARCHAR(20) DEFAULT TextoXML(ExtractValue(umPedido, '/PedidoExpedicaoAutomatico/Cliente'));
@@ -515,10 +516,12 @@ BEGIN
     CREATE OR REPLACE TEMPORARY TABLE Logistica_Automatico_Erros (Localizador VARCHAR(50), Erro VARCHAR(100));
     INSERT INTO Logistica_Automatico_Erros (Localizador, Erro)
     SELECT DISTINCT c.Localizador, 'Caixas já noutro pedido de expedição' FROM Caixas c
-    WHERE c.Cliente = vCliente AND c.PedidoCliente = vPedidoCliente AND c.Data_Saida IS NULL AND c.Pedido_Expedicao IS NOT NULL;
+    JOIN Pedidos_Expedicao_Localizadores l ON l.Cliente = c.Cliente AND l.Localizador = c.Localizador AND l.PedidoCliente = c.PedidoCliente
+    JOIN Pedidos_Expedicao p ON p.Pedido_Expedicao = l.Pedido_Expedicao AND p.DataFinalizacao IS NULL AND p.Carta_Porte IS NULL
+    WHERE c.Cliente = vCliente AND c.PedidoCliente = vPedidoCliente AND c.Data_Saida IS NULL;
     IF NOT EXISTS (SELECT 1 FROM Caixas c WHERE c.Cliente = vCliente AND c.PedidoCliente = vPedidoCliente AND c.Data_Saida IS NULL AND c.Pedido_Expedicao IS NULL) THEN
         INSERT INTO Logistica_Automatico_Erros (Localizador, Erro) VALUES ('', CONCAT('Pedido ', vPedidoCliente, ' sem caixas em stock'));
-    ELSE
+    ELSEIF NOT EXISTS (SELECT 1 FROM Logistica_Automatico_Erros e) THEN
         INSERT INTO Moradas (Morada, Nome, Contacto, Telefone, Telemovel, Morada1, Morada2, CodigoPostal, Cidade, Pais, Estado, Email)
         VALUES (vMorada, NULLIF(TextoXML(ExtractValue(umPedido, '/PedidoExpedicaoAutomatico/Morada/Nome')), ''),
             NULLIF(TextoXML(ExtractValue(umPedido, '/PedidoExpedicaoAutomatico/Morada/Contacto')), ''),

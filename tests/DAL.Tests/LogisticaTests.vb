@@ -282,4 +282,19 @@ Public Class LogisticaTests
         Dim final = dal.Ficha(lida.Caixa).Cliente_Final
         Assert.Equal({"CF1", "Loja Final Lda"}, {final.Codigo, final.Nome})
     End Sub
+
+    <Fact>
+    Public Sub AutomaticRequestRefusesAnOrderOnAnOpenRequest()
+        dalCaixas.GetInstance().Inserir(New List(Of clsCaixa) From {Caixa("L1", "PCA"), Caixa("L1", "PCA"), Caixa("L2", "PCA")})
+        Dim dal = dalPedidos_Expedicao.GetInstance()
+        Dim pedido = New PedidoExpedicaoAutomatico With {.Cliente = "CLI1", .PedidoCliente = "PCA", .Morada = New clsMorada With {.Nome = "Loja"}}
+        Dim primeiro = dal.InserirPedidoExpedicaoAutomatico(pedido).Pedidos.Single()
+        Dim segundo = dal.InserirPedidoExpedicaoAutomatico(pedido)
+        Assert.Empty(segundo.Pedidos)
+        Assert.Equal({"L1", "L2"}, segundo.Erros.Select(Function(e) e.Localizador).OrderBy(Function(l) l))
+        Assert.Single(dal.Lista())
+        ' Once the first request is finalized, the order can be asked for again.
+        dal.Finalizar(primeiro, "ana")
+        Assert.Single(dal.InserirPedidoExpedicaoAutomatico(pedido).Pedidos)
+    End Sub
 End Class
