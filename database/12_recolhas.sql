@@ -248,7 +248,7 @@ END //
 
 CREATE PROCEDURE verRecolhasCliente(Cliente VARCHAR(20), DataInicial DATETIME, DataFinal DATETIME)
 BEGIN
-    SELECT v.* FROM vRecolhas v WHERE v.Cliente = Cliente AND v.Data BETWEEN DataInicial AND DataFinal ORDER BY v.Data, v.Recolha;
+    SELECT v.* FROM vRecolhas v WHERE v.Cliente = Cliente AND DATE(v.Data) BETWEEN DATE(DataInicial) AND DATE(DataFinal) ORDER BY v.Data, v.Recolha;
 END //
 
 -- The booking with the carrier: service, its waybill and pickup numbers, boxes.
@@ -464,7 +464,7 @@ END //
 
 CREATE PROCEDURE getReclamacoesHistorico(DataInicio DATETIME, DataFim DATETIME)
 BEGIN
-    SELECT v.* FROM vReclamacoes v WHERE v.Data BETWEEN DataInicio AND DataFim ORDER BY v.Numero;
+    SELECT v.* FROM vReclamacoes v WHERE DATE(v.Data) BETWEEN DATE(DataInicio) AND DATE(DataFim) ORDER BY v.Numero;
 END //
 
 -- Meetings: a new key when the meeting has none; inserted when the key is not there yet.

@@ -171,7 +171,7 @@ Public Class Reclamacoes
     End Function
 
     ''' <summary>
-    ''' Both dates are sent as received, so any time part is included. The caller owns the returned
+    ''' Both dates are sent as received, and whole days are counted. The caller owns the returned
     ''' table.
     ''' </summary>
     Public Function ListaHistorico(DataInicio As Date, DataFim As Date) As DataTable

@@ -43,6 +43,19 @@ Public Class ReclamacoesReunioesTests
     End Sub
 
     <Fact>
+    Public Sub ComplaintHistoryCountsWholeDays()
+        Dim dal = Reclamacoes.GetInstance()
+        Dim hoje = New Reclamacao With {.Id = Guid.NewGuid, .Operador = "ana"}
+        Dim ontem = New Reclamacao With {.Id = Guid.NewGuid, .Operador = "ana"}
+        For Each r In {hoje, ontem}
+            dal.Inserir(r)
+            dal.Gravar(r)
+        Next
+        Sql($"UPDATE Reclamacoes SET Data = NOW() - INTERVAL 1 DAY WHERE Id = '{ontem.Id}'")
+        Assert.Equal(hoje.Id, CType(dal.ListaHistorico(Today, Today).Rows.Cast(Of DataRow).Single()("ID"), Guid))
+    End Sub
+
+    <Fact>
     Public Sub Meetings()
         Dim cliente = Guid.NewGuid
         Sql("INSERT INTO Reunioes_Tipos (Tipo) VALUES ('Prospeção'), ('Acompanhamento')", "INSERT INTO Reunioes_Metodos (Metodo) VALUES ('Presencial'), ('Telefone')",

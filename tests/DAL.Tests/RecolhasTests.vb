@@ -43,6 +43,15 @@ Public Class RecolhasTests
     End Sub
 
     <Fact>
+    Public Sub ClientPickupsCountWholeDays()
+        Dim dal = Recolhas.GetInstance()
+        Dim hoje = Recolha("C1", Today.AddHours(10))
+        dal.Inserir(hoje)
+        dal.Inserir(Recolha("C1", Today.AddDays(-1)))
+        Assert.Equal(hoje.ID, dal.Lista("C1", Today, Today).Single().ID)
+    End Sub
+
+    <Fact>
     Public Sub ListPickupsForTheOffice()
         Sql("INSERT INTO Recolhas_TiposVolume (Tipo, Descricao) VALUES ('CX', 'Caixa'), ('PAL', 'Palete')")
         Dim dal = Recolhas.GetInstance()
