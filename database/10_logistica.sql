@@ -107,14 +107,17 @@ CREATE TABLE Pedidos_Expedicao_Estados (
     DataEnvio DATETIME NULL
 );
 
--- A box's columns as the callers read them: the request as its number, in text.
+-- A box's columns as the callers read them: the request as its number, in text; the final
+-- client's entry of the client's address book (Enderecos, by its code).
 CREATE VIEW vCaixas AS
 SELECT c.Caixa, c.Cliente, u.Nome AS ClienteNome, c.Localizador, c.Numero, c.Posicao_Logistica, p.Descricao,
     c.Data_Entrada, c.Data_Saida, c.Encomenda, c.Fornecedor, c.Cliente_Final, c.Palete, c.PackingList, c.BarCode,
     c.PedidoCliente, c.Observacoes, CAST(pe.Numero AS CHAR) AS PedidoExpedicao, pe.Referencia AS PedidoExpedicaoReferencia,
-    c.Itens, c.DataPicagem, c.Pedido_Expedicao
+    c.Itens, c.DataPicagem, c.Pedido_Expedicao,
+    e.ID_Endereco, e.Nome, e.Contacto, e.Telefone, e.Morada1, e.Morada2, e.CodigoPostal, e.Cidade, e.Pais, e.Email, e.USA_Estado
 FROM Caixas c
 LEFT JOIN Utilizadores u ON u.Username = c.Cliente
+LEFT JOIN Enderecos e ON e.Cliente = c.Cliente AND e.Codigo = c.Cliente_Final
 LEFT JOIN Posicoes_Logisticas p ON p.Posicao_Logistica = c.Posicao_Logistica
 LEFT JOIN Pedidos_Expedicao pe ON pe.Pedido_Expedicao = c.Pedido_Expedicao;
 
@@ -500,7 +503,8 @@ BEGIN
 END //
 
 -- A request made from a client order: the order's boxes in stock and in no request, by locator,
--- at the address given. The requests made, then the locators refused.
+-- at the address given; none when a locator of the order is on an open request (not finalized,
+-- not shipped). The requests made, then the locators refused.
 CREATE PROCEDURE InserirPedidoExpedicaoAutomatico(umPedido TEXT)
 BEGIN
     DECLARE vCliente VARCHAR(20) DEFAULT TextoXML(ExtractValue(umPedido, '/PedidoExpedicaoAutomatico/Cliente'));
@@ -512,10 +516,12 @@ BEGIN
     CREATE OR REPLACE TEMPORARY TABLE Logistica_Automatico_Erros (Localizador VARCHAR(50), Erro VARCHAR(100));
     INSERT INTO Logistica_Automatico_Erros (Localizador, Erro)
     SELECT DISTINCT c.Localizador, 'Caixas já noutro pedido de expedição' FROM Caixas c
-    WHERE c.Cliente = vCliente AND c.PedidoCliente = vPedidoCliente AND c.Data_Saida IS NULL AND c.Pedido_Expedicao IS NOT NULL;
+    JOIN Pedidos_Expedicao_Localizadores l ON l.Cliente = c.Cliente AND l.Localizador = c.Localizador AND l.PedidoCliente = c.PedidoCliente
+    JOIN Pedidos_Expedicao p ON p.Pedido_Expedicao = l.Pedido_Expedicao AND p.DataFinalizacao IS NULL AND p.Carta_Porte IS NULL
+    WHERE c.Cliente = vCliente AND c.PedidoCliente = vPedidoCliente AND c.Data_Saida IS NULL;
     IF NOT EXISTS (SELECT 1 FROM Caixas c WHERE c.Cliente = vCliente AND c.PedidoCliente = vPedidoCliente AND c.Data_Saida IS NULL AND c.Pedido_Expedicao IS NULL) THEN
         INSERT INTO Logistica_Automatico_Erros (Localizador, Erro) VALUES ('', CONCAT('Pedido ', vPedidoCliente, ' sem caixas em stock'));
-    ELSE
+    ELSEIF NOT EXISTS (SELECT 1 FROM Logistica_Automatico_Erros e) THEN
         INSERT INTO Moradas (Morada, Nome, Contacto, Telefone, Telemovel, Morada1, Morada2, CodigoPostal, Cidade, Pais, Estado, Email)
         VALUES (vMorada, NULLIF(TextoXML(ExtractValue(umPedido, '/PedidoExpedicaoAutomatico/Morada/Nome')), ''),
             NULLIF(TextoXML(ExtractValue(umPedido, '/PedidoExpedicaoAutomatico/Morada/Contacto')), ''),
