@@ -599,7 +599,7 @@ CREATE PROCEDURE getCartaPorteProximoNumero()
 BEGIN
     DECLARE s VARCHAR(10);
     SET s = (SELECT r.Serie FROM Series r ORDER BY r.Por_Defeito DESC, r.Serie LIMIT 1);
-    SELECT CONCAT(s, LPAD((SELECT IFNULL(MAX(c.Carta_Porte), 0) + 1 FROM Cartas_Porte c WHERE c.Serie = s), 5, '0')) AS CartaPorte;
+    SELECT CONCAT(s, LPAD(Serie_Proximo_Numero(s), 5, '0')) AS CartaPorte;
 END //
 
 -- Search (a serialized PesquisaCartasPorte: client, part of the code, carrier number or reference,

@@ -24,7 +24,7 @@ ALTER TABLE Cartas_Porte_CODs
 ALTER TABLE Cartas_Porte_DACs
     ADD COLUMN IF NOT EXISTS Data_Envio DATETIME NULL;
 
--- The last number handed out in each series by getCartaPorteNextNumber.
+-- The last number reserved (getCartaPorteNextNumber) or taken (Inserir_Carta_Porte) in each series.
 ALTER TABLE Series
     ADD COLUMN IF NOT EXISTS Ultimo_Numero INT NOT NULL DEFAULT 0;
 
@@ -312,11 +312,17 @@ END //
 
 -- Numbering and validation ------------------------------------------------------------------
 
+-- The next number of a series, past every number reserved or used in it: the one rule of
+-- getCartaPorteNextNumber, Inserir_Carta_Porte, getCartaPorteProximoNumero and Ver_Cp_Next_Cod.
+CREATE FUNCTION Serie_Proximo_Numero(Serie VARCHAR(10)) RETURNS INT READS SQL DATA
+    RETURN GREATEST(IFNULL((SELECT s.Ultimo_Numero FROM Series s WHERE s.Serie = Serie), 0),
+        IFNULL((SELECT MAX(c.Carta_Porte) FROM Cartas_Porte c WHERE c.Serie = Serie), 0)) + 1 //
+
 -- Reserves the next number of the series (the default series when none is given).
 CREATE PROCEDURE getCartaPorteNextNumber(OUT Carta_Porte INT, INOUT Serie VARCHAR(10), OUT CartaPorte VARCHAR(20))
 BEGIN
     SET Serie = IFNULL(Serie, (SELECT s.Serie FROM Series s ORDER BY s.Por_Defeito DESC, s.Serie LIMIT 1));
-    SELECT GREATEST(s.Ultimo_Numero, IFNULL((SELECT MAX(c.Carta_Porte) FROM Cartas_Porte c WHERE c.Serie = s.Serie), 0)) + 1
+    SELECT Serie_Proximo_Numero(s.Serie)
     INTO Carta_Porte FROM Series s WHERE s.Serie = Serie FOR UPDATE;
     UPDATE Series s SET s.Ultimo_Numero = Carta_Porte WHERE s.Serie = Serie;
     SET CartaPorte = CONCAT(Serie, LPAD(Carta_Porte, 5, '0'));
@@ -353,7 +359,7 @@ END //
 -- The number the next waybill of the series gets.
 CREATE PROCEDURE Ver_Cp_Next_Cod(Serie VARCHAR(10))
 BEGIN
-    SELECT CAST(IFNULL(MAX(c.Carta_Porte), 0) + 1 AS INT) AS Numero FROM Cartas_Porte c WHERE c.Serie = Serie;
+    SELECT Serie_Proximo_Numero(Serie) AS Numero;
 END //
 
 -- External carriers -------------------------------------------------------------------------

@@ -117,7 +117,7 @@ Public Class CartasPorteSeguimentoTests
         Assert.Equal($"CPA{a.Carta_Porte + 2:00000}", n3.CartaPorte)
         Assert.Equal("CPB00001", n2.CartaPorte)
         Assert.Equal("CPA", dal.Serie_Defeito())
-        Assert.Equal(a.Carta_Porte + 1, dal.NextCod("CPA"))
+        Assert.Equal(a.Carta_Porte + 3, dal.NextCod("CPA"))
 
         Sql($"UPDATE Cartas_Porte SET Filial = 'LIS', Num_Carta_Porte_Ext = '777' WHERE Carta_Porte = {a.Carta_Porte}")
         Dim ext As New clsCartas_Porte With {.Num_Carta_Porte_Ext = "777"}
@@ -126,6 +126,18 @@ Public Class CartasPorteSeguimentoTests
 
         dal.Validar(New clsCartas_Porte With {.Cliente = "rui", .PaisDestinatario = "PT", .ReferenciaCliente = "R1"})
         Assert.ThrowsAny(Of Exception)(Sub() dal.Validar(New clsCartas_Porte With {.Cliente = "zeca", .PaisDestinatario = "PT"}))
+    End Sub
+
+    <Fact>
+    Public Sub ReservedNumberIsNotReused()
+        Dim dal = dalCartas_Porte.GetInstance()
+        Dim reservada As New clsCartas_Porte
+        dal.getNextNumber(reservada)
+        Dim proximo = dal.NextCod("CPA")
+        Assert.Equal($"CPA{proximo:00000}", dal.ProximoNumero())
+        Dim c = Carta("ana", "Joana")
+        Assert.NotEqual(reservada.Carta_Porte, c.Carta_Porte)
+        Assert.Equal(proximo, c.Carta_Porte)
     End Sub
 
     <Fact>
