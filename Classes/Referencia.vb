@@ -122,27 +122,27 @@ Public Class clsParametros
     Public Property UPS_NIF As String
     Public Property UPS_Conta_UPS As String
     Public Property UPS_PastaXML As String
-    Public Property UPS_Contas As List(Of String)
+    Public Property UPS_Contas As New List(Of String)
     Public Property UPS_User As String
     Public Property UPS_Password As String
 
-    Public Property Envialia_Contas As List(Of String)
+    Public Property Envialia_Contas As New List(Of String)
 
-    Public Property Chronopost_Contas As List(Of String)
+    Public Property Chronopost_Contas As New List(Of String)
     Public Property ChronopostFolder As String
 
-    Public Property Ochoa_Contas As List(Of String)
+    Public Property Ochoa_Contas As New List(Of String)
     Public Property Ochoa_Conta As String
     Public Property Ochoa_Password As String
 
     Public Property Medur_Conta As String
     Public Property Medur_Praca As String
 
-    Public Property Transporta_Contas As List(Of String)
+    Public Property Transporta_Contas As New List(Of String)
     Public Property TransportaContaDAC As String
     Public Property TransportaFolder As String
 
-    Public Property Redur_Contas As List(Of String)
+    Public Property Redur_Contas As New List(Of String)
     Public Property Redur_Prefixo_Cliente As String
     Public Property Redur_Codigo_Cliente As String
     Public Property Redur_Codigo_Remetente As String
@@ -151,7 +151,7 @@ Public Class clsParametros
     Public Property Redur_TipodeMercancia As String
     Public Property RedurFolder As String
 
-    Public Property GLS_Contas As List(Of String)
+    Public Property GLS_Contas As New List(Of String)
     Public Property GLSFile As String
     Public Property GLSFolder As String
 
@@ -174,10 +174,10 @@ Public Class clsParametros
     Public Property EmpresaLocalidade As String
     Public Property EmpresaPais As String
 
-    Public Property ImpressaoEspLevDireto As List(Of String)
+    Public Property ImpressaoEspLevDireto As New List(Of String)
     Public Property PastaTabelas As String
     Public Property PastaAnexos As String
-    Public Property AprovacaoFreteClienteContas As List(Of String)
+    Public Property AprovacaoFreteClienteContas As New List(Of String)
 End Class
 
 Public Class clsEmpresas

@@ -155,12 +155,6 @@ BEGIN
     DELETE FROM Configuracoes WHERE Configuracoes.Propriedade = Propriedade;
 END //
 
--- Before the parameters are saved anew.
-CREATE PROCEDURE Eliminar_Configuracoes()
-BEGIN
-    DELETE FROM Configuracoes;
-END //
-
 -- One setting; with no key, all of them.
 CREATE PROCEDURE ver_Configuracao(Propriedade VARCHAR(100))
 BEGIN

@@ -18,11 +18,16 @@ Inherits dalBase
 	End Function
 
 	''' <summary>
-	''' Runs Inserir_Configuracao with the setting key as Propriedade and its value as Valor. Every
+	''' Replaces the setting Propriedade with Valor: Eliminar_Configuracao, then Inserir_Configuracao. Every
 	''' call shares the caller's connection and transaction, so all of them commit or
 	''' roll back together.
 	''' </summary>
 	Private Sub InserirParametro(ByVal cnn As SqlConnection, ByVal trans As SqlTransaction, ByVal Propriedade As String, ByVal Valor As String)
+		Using cmd As New SqlCommand("Eliminar_Configuracao", cnn, trans)
+			cmd.CommandType = CommandType.StoredProcedure
+			cmd.Parameters.AddWithValue("@Propriedade", Propriedade)
+			cmd.ExecuteNonQuery()
+		End Using
 		Using cmd As New SqlCommand("Inserir_Configuracao", cnn, trans)
 			cmd.CommandType = CommandType.StoredProcedure
 			cmd.Parameters.AddWithValue("@Propriedade", Propriedade)
@@ -32,22 +37,14 @@ Inherits dalBase
 	End Sub
 
 	''' <summary>
-	''' Replaces the whole stored configuration with the values in Parametros as a single
-	''' transaction.
+	''' Replaces the settings of the values in Parametros as a single transaction; every other
+	''' setting stays.
 	''' </summary>
 	Public Sub Inserir(ByVal Parametros As clsParametros)
 
 		Using cnn As New SqlConnection(DALConn.StringCnn)
 			cnn.Open()
 			Using trans As SqlTransaction = cnn.BeginTransaction
-				' Deleting every setting happens in the same transaction as the inserts. If any
-				' insert throws, the transaction is disposed without Commit and the previous
-				' settings are kept.
-				Using cmd As New SqlCommand("Eliminar_Configuracoes", cnn, trans)
-					cmd.CommandType = CommandType.StoredProcedure
-					cmd.ExecuteNonQuery()
-				End Using
-
 				Dim zsLista As String = ""
 
 				InserirParametro(cnn, trans, "SMTP_Server", Parametros.SMTP_Server)

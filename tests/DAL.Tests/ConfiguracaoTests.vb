@@ -62,6 +62,16 @@ Public Class ConfiguracaoTests
         Assert.Equal({"A1", "B2"}, lido.UPS_Contas)
         Assert.Equal(2.5D, lido.Caixa_Irregular_Valor)
     End Sub
+
+    <Fact>
+    Public Sub SavingParametersKeepsOtherSettings()
+        Dim dal = dalConfiguracao.GetInstance()
+        dal.Inserir(New clsConfiguracao With {.Propriedade = "PastaTabelas", .Valor = "Tabelas\Precos"})
+        dal.Inserir(New clsParametros With {.SMTP_Server = "x"})
+        Dim lido = dal.Parametros()
+        Assert.Equal("Tabelas\Precos", lido.PastaTabelas)
+        Assert.Equal("x", lido.SMTP_Server)
+    End Sub
 End Class
 
 Public Class EmpresasTests
