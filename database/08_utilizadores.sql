@@ -617,14 +617,15 @@ END //
 
 -- A quote (PedidoCotacao): each active service's price to the destination country for the weight,
 -- then the additional costs and the extra volume types of those services, the customer's values
--- where set.
+-- where set. A service priced per package type gets the lowest of those types' prices.
 CREATE PROCEDURE PedirCotacaoDev(Pedido TEXT)
 BEGIN
     DECLARE vCliente VARCHAR(20) DEFAULT NULLIF(ExtractValue(Pedido, '/PedidoCotacao/Cliente'), '');
     DECLARE vPais VARCHAR(3) DEFAULT ExtractValue(Pedido, '/PedidoCotacao/PaisDestino');
     DECLARE vPeso DECIMAL(10,3) DEFAULT CAST(NULLIF(ExtractValue(Pedido, '/PedidoCotacao/Peso'), '') AS DECIMAL(10,3));
     CREATE OR REPLACE TEMPORARY TABLE Utilizadores_Cotacao AS
-    SELECT s.Servico, s.Nome, precoServico(vCliente, s.Servico, vPais, NULL, vPeso, 'E') AS Valor FROM Servicos s WHERE s.Ativo = 1;
+    SELECT s.Servico, s.Nome, MIN(precoServico(vCliente, s.Servico, vPais, p.Pacote, vPeso, 'E')) AS Valor
+    FROM Servicos s JOIN (SELECT DISTINCT zp.Servico, zp.Pacote FROM Zonas_Precos zp) p ON p.Servico = s.Servico WHERE s.Ativo = 1 GROUP BY s.Servico, s.Nome;
     DELETE FROM Utilizadores_Cotacao WHERE Valor IS NULL;
     SELECT q.Servico, q.Nome, q.Valor FROM Utilizadores_Cotacao q ORDER BY q.Valor, q.Servico;
     SELECT c.Servico, c.CustoAdicional, IFNULL(cc.Valor, c.Valor) AS Valor

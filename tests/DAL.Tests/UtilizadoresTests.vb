@@ -198,6 +198,17 @@ Public Class UtilizadoresTests
     End Sub
 
     <Fact>
+    Public Sub QuoteAServicePricedPerPackage()
+        Sql("DELETE FROM Servicos", "DELETE FROM Zonas_Paises", "DELETE FROM Zonas_Precos", "DELETE FROM Zona_Preco_KG",
+            "INSERT INTO Servicos (Servico, Nome) VALUES ('VS1', 'Expresso')",
+            "INSERT INTO Zonas_Paises (Servico, Pais, Zona) VALUES ('VS1', 'PT', 'Z1')",
+            "INSERT INTO Zonas_Precos (Servico, Zona, Cliente, Pacote, Peso, Preco_E) VALUES ('VS1', 'Z1', NULL, 'ENV', 5, 7.25), ('VS1', 'Z1', NULL, 'PK', 5, 9), ('VS1', 'Z1', 'C1', 'PK', 5, 6)")
+        Dim dal = dalUtilizadores.GetInstance()
+        Assert.Equal(7.25D, dal.PedirCotacao(New PedidoCotacao With {.Cliente = "C2", .PaisDestino = "PT", .Peso = 3}).Single().Valor)
+        Assert.Equal(6D, dal.PedirCotacao(New PedidoCotacao With {.Cliente = "C1", .PaisDestino = "PT", .Peso = 3}).Single().Valor)
+    End Sub
+
+    <Fact>
     Public Sub SignUpRequestsBecomeCustomers()
         Dim dal = dalRegisto_Clientes.GetInstance()
         dal.Inserir(New clsRegisto_Clientes With {.Nome = "Loja Azul", .Pais = "PT", .email = "azul@x.pt", .Data = New Date(2026, 1, 10)})
