@@ -397,7 +397,7 @@ BEGIN
 END //
 
 -- Saves the client's table for one service, as getServicoPesosECustosAdicionais gives it, in one
--- transaction. With no client, the service's own table.
+-- transaction. With no client, the service's own table. The rows rewritten keep their import prices.
 CREATE PROCEDURE gravarServicoClientePesosECustosAdicionaisPrecos(Precos TEXT, Operador VARCHAR(50))
 BEGIN
     DECLARE vCliente VARCHAR(20) DEFAULT NULLIF(ExtractValue(Precos, '/ClienteServicoPrecos/Cliente'), '');
@@ -407,6 +407,9 @@ BEGIN
     DECLARE t, z, p, w, i INT DEFAULT 1;
     DECLARE EXIT HANDLER FOR SQLEXCEPTION BEGIN ROLLBACK; RESIGNAL; END;
     START TRANSACTION;
+    CREATE OR REPLACE TEMPORARY TABLE tmpPrecosR AS
+    SELECT zp.Zona, zp.Pacote, zp.Peso, zp.Preco_R FROM Zonas_Precos zp WHERE zp.Servico = vServico AND zp.Cliente <=> vCliente
+    UNION ALL SELECT k.Zona, k.Pacote, NULL, k.Preco_R FROM Zona_Preco_KG k WHERE k.Servico = vServico AND k.Cliente <=> vCliente;
     WHILE t <= ExtractValue(Precos, 'count(/ClienteServicoPrecos/Tipos/TipoZona)') DO
         SET z = 1;
         WHILE z <= ExtractValue(Precos, 'count(/ClienteServicoPrecos/Tipos/TipoZona[$t]/Zonas/ZonaPacotes)') DO
@@ -417,18 +420,21 @@ BEGIN
                     WHERE sp.ServicoPacote = ExtractValue(Precos, '/ClienteServicoPrecos/Tipos/TipoZona[$t]/Zonas/ZonaPacotes[$z]/Pacotes/PacotePesos[$p]/ServicoPacote'));
                 DELETE FROM Zona_Preco_KG
                 WHERE Zona_Preco_KG.Servico = vServico AND Zona_Preco_KG.Zona = vZona AND Zona_Preco_KG.Pacote = vPacote AND Zona_Preco_KG.Cliente <=> vCliente;
-                INSERT INTO Zona_Preco_KG (Servico, Zona, Cliente, Pacote, Preco_E, ValorMinimoVolume)
+                INSERT INTO Zona_Preco_KG (Servico, Zona, Cliente, Pacote, Preco_E, ValorMinimoVolume, Preco_R)
                 VALUES (vServico, vZona, vCliente, vPacote,
                     IFNULL(NULLIF(ExtractValue(Precos, '/ClienteServicoPrecos/Tipos/TipoZona[$t]/Zonas/ZonaPacotes[$z]/Pacotes/PacotePesos[$p]/PrecoAdicional'), ''), 0),
-                    IFNULL(NULLIF(ExtractValue(Precos, '/ClienteServicoPrecos/Tipos/TipoZona[$t]/Zonas/ZonaPacotes[$z]/Pacotes/PacotePesos[$p]/ValorMinimoVolume'), ''), 0));
+                    IFNULL(NULLIF(ExtractValue(Precos, '/ClienteServicoPrecos/Tipos/TipoZona[$t]/Zonas/ZonaPacotes[$z]/Pacotes/PacotePesos[$p]/ValorMinimoVolume'), ''), 0),
+                    IFNULL((SELECT r.Preco_R FROM tmpPrecosR r WHERE r.Zona = vZona AND r.Pacote = vPacote AND r.Peso IS NULL), 0));
                 DELETE FROM Zonas_Precos
                 WHERE Zonas_Precos.Servico = vServico AND Zonas_Precos.Zona = vZona AND Zonas_Precos.Pacote = vPacote AND Zonas_Precos.Cliente <=> vCliente;
                 SET w = 1;
                 WHILE w <= ExtractValue(Precos, 'count(/ClienteServicoPrecos/Tipos/TipoZona[$t]/Zonas/ZonaPacotes[$z]/Pacotes/PacotePesos[$p]/Pesos/PesoPreco)') DO
-                    INSERT INTO Zonas_Precos (Servico, Zona, Cliente, Pacote, Peso, Preco_E)
+                    INSERT INTO Zonas_Precos (Servico, Zona, Cliente, Pacote, Peso, Preco_E, Preco_R)
                     VALUES (vServico, vZona, vCliente, vPacote,
                         ExtractValue(Precos, '/ClienteServicoPrecos/Tipos/TipoZona[$t]/Zonas/ZonaPacotes[$z]/Pacotes/PacotePesos[$p]/Pesos/PesoPreco[$w]/Peso'),
-                        IFNULL(NULLIF(ExtractValue(Precos, '/ClienteServicoPrecos/Tipos/TipoZona[$t]/Zonas/ZonaPacotes[$z]/Pacotes/PacotePesos[$p]/Pesos/PesoPreco[$w]/Valor'), ''), 0));
+                        IFNULL(NULLIF(ExtractValue(Precos, '/ClienteServicoPrecos/Tipos/TipoZona[$t]/Zonas/ZonaPacotes[$z]/Pacotes/PacotePesos[$p]/Pesos/PesoPreco[$w]/Valor'), ''), 0),
+                        IFNULL((SELECT r.Preco_R FROM tmpPrecosR r WHERE r.Zona = vZona AND r.Pacote = vPacote
+                            AND r.Peso = ExtractValue(Precos, '/ClienteServicoPrecos/Tipos/TipoZona[$t]/Zonas/ZonaPacotes[$z]/Pacotes/PacotePesos[$p]/Pesos/PesoPreco[$w]/Peso')), 0));
                     SET w = w + 1;
                 END WHILE;
                 SET p = p + 1;
@@ -470,6 +476,7 @@ BEGIN
             SET i = i + 1;
         END WHILE;
     END IF;
+    DROP TEMPORARY TABLE tmpPrecosR;
     COMMIT;
 END //
 

@@ -179,6 +179,22 @@ Public Class ServicosTests
     End Sub
 
     <Fact>
+    Public Sub SavingAClientsTableKeepsItsImportPrices()
+        Dim dal = dalServicos.GetInstance()
+        ServicoComPrecos(dal)
+        Sql("INSERT INTO Zonas_Precos (Servico, Zona, Cliente, Pacote, Peso, Preco_E) VALUES ('24H', 'Z1', 'C1', 'PK', 1, 4), ('24H', 'Z1', 'C1', 'PK', 5, 7)",
+            "INSERT INTO Zona_Preco_KG (Servico, Zona, Cliente, Pacote, Preco_E, Preco_R) VALUES ('24H', 'Z1', 'C1', 'PK', 1, 2)")
+        dalZonas_Precos.GetInstance().Alterar(New clsZonas_Precos With {.Servico = "24H", .Zona = "Z1", .Cliente = "C1", .Pacote = "PK", .Peso = 5, .Preco_E = 7, .Preco_R = 19})
+
+        Dim precos = dal.getServicoPesosECustosAdicionais("24H", "C1")
+        precos.Cliente = "C1"
+        precos.Servico = "24H"
+        dal.gravarServicoClientePesosECustosAdicionaisPrecos(precos, "ana")
+        Assert.Equal(19D, dal.Ver_Preco("C1", "24H", "PT", "PK", 3, "R"))
+        Assert.Equal(23D, dal.Ver_Preco("C1", "24H", "PT", "PK", 7, "R"))
+    End Sub
+
+    <Fact>
     Public Sub PriceAShipment()
         Dim dal = dalServicos.GetInstance()
         ServicoComPrecos(dal)
