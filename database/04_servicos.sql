@@ -556,7 +556,7 @@ END //
 -- destination client, the export prices raised by PercentagemExportacao and the import prices by
 -- PercentagemImportacao (percent). EliminarTabelas first clears the destination's tables of those
 -- services. Pesos: the weights' prices; PesosAdicionais: the prices per kilo beyond them.
--- A client's discount is kept with the client, not in these tables.
+-- Desconto: the destination client gets the origin client's discounts.
 CREATE PROCEDURE CopiarTabelas(ClienteOrigem VARCHAR(20), ClienteDestino VARCHAR(20), Servicos TEXT, EliminarTabelas BOOLEAN,
     PercentagemImportacao DECIMAL(12,4), PercentagemExportacao DECIMAL(12,4), TiposVolumesExtras BOOLEAN, CustosAdicionais BOOLEAN,
     Pesos BOOLEAN, PesosAdicionais BOOLEAN, Desconto BOOLEAN)
@@ -596,6 +596,13 @@ BEGIN
         SELECT ClienteDestino, o.Servico, o.TipoVolume, o.Valor FROM Clientes_TiposVolumesExtras o
         WHERE o.Cliente = ClienteOrigem AND FIND_IN_SET(o.Servico, vLista) > 0
         ON DUPLICATE KEY UPDATE Valor = VALUES(Valor);
+    END IF;
+    IF Desconto THEN
+        UPDATE Utilizadores d JOIN Utilizadores o ON o.Username = ClienteOrigem
+        SET d.Desconto_Taxa_Combustivel = o.Desconto_Taxa_Combustivel, d.Desconto_Contra_Reembolso_Nacional = o.Desconto_Contra_Reembolso_Nacional,
+            d.Desconto_Contra_Reembolso_Internacional = o.Desconto_Contra_Reembolso_Internacional,
+            d.Desconto_Seguro_Nacional = o.Desconto_Seguro_Nacional, d.Desconto_Seguro_Internacional = o.Desconto_Seguro_Internacional
+        WHERE d.Username = ClienteDestino;
     END IF;
     COMMIT;
 END //

@@ -195,6 +195,15 @@ Public Class ServicosTests
     End Sub
 
     <Fact>
+    Public Sub CopyAClientsDiscounts()
+        Sql("DELETE FROM Utilizadores", "INSERT INTO Utilizadores (Username, Nome, Desconto_Taxa_Combustivel, Desconto_Seguro_Nacional) VALUES ('C1', 'Um', 5, 5), ('C2', 'Dois', 0, 0)")
+        dalServicos.GetInstance().CopiarTabelas("C1", "C2", New List(Of String) From {"24H"}, False, 0, 0, False, False, False, False, True)
+        Dim c2 = dalUtilizadores.GetInstance().Ficha("C2")
+        Assert.Equal(5D, c2.Desconto_Taxa_Combustivel)
+        Assert.Equal(5D, c2.Desconto_Seguro_Nacional)
+    End Sub
+
+    <Fact>
     Public Sub PriceAShipment()
         Dim dal = dalServicos.GetInstance()
         ServicoComPrecos(dal)
