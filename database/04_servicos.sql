@@ -520,8 +520,9 @@ END //
 -- again with that factor.
 CREATE PROCEDURE SetVolumetriaServico(CartaPorte VARCHAR(20), ValorVolumetria DECIMAL(12,4), Peso DECIMAL(10,3))
 BEGIN
-    UPDATE Cartas_Porte c SET c.Volumetria = ValorVolumetria, c.Total_Kgs = Peso WHERE c.Carta_Porte = CartaPorte;
-    UPDATE Cartas_Porte_Pacotes p SET p.PesoV = p.Comprimento * p.Largura * p.Altura / 1000000 * ValorVolumetria WHERE p.Carta_Porte = CartaPorte;
+    UPDATE Cartas_Porte c SET c.Volumetria = ValorVolumetria, c.Total_Kgs = Peso WHERE c.CartaPorte = CartaPorte;
+    UPDATE Cartas_Porte_Pacotes p JOIN Cartas_Porte c ON c.Carta_Porte = p.Carta_Porte AND c.Serie = p.Serie
+    SET p.PesoV = p.Comprimento * p.Largura * p.Altura / 1000000 * ValorVolumetria WHERE c.CartaPorte = CartaPorte;
 END //
 
 CREATE PROCEDURE setVolumetriaServicoCpPacotes(CartaPorte VARCHAR(20), Serie VARCHAR(10), Peso DECIMAL(10,3))

@@ -229,15 +229,16 @@ Public Class ServicosTests
 
     <Fact>
     Public Sub FixAWaybillsWeights()
-        Sql("INSERT INTO Cartas_Porte (Carta_Porte, Serie, Total_Kgs) VALUES (1, 'A', 2), (2, 'A', 3)",
-            "INSERT INTO Cartas_Porte_Pacotes (Carta_Porte, Serie, Id_Pacote, Peso, Comprimento, Largura, Altura) VALUES (1, 'A', 1, 1, 50, 40, 30), (1, 'A', 2, 1, 10, 10, 10), (2, 'A', 1, 3, 10, 10, 10)")
+        Sql("INSERT INTO Cartas_Porte (Carta_Porte, Serie, CartaPorte, Total_Kgs) VALUES (1, 'A', 'VA00001', 2), (1, 'B', 'VB00001', 3)",
+            "INSERT INTO Cartas_Porte_Pacotes (Carta_Porte, Serie, Id_Pacote, Peso, Comprimento, Largura, Altura) VALUES (1, 'A', 1, 1, 50, 40, 30), (1, 'A', 2, 1, 10, 10, 10), (1, 'B', 1, 3, 10, 10, 10)")
         Dim dal = dalServicos.GetInstance()
-        dal.UpdateValorVolumetria(200, "1", 12.2D)
+        dal.UpdateValorVolumetria(200, "VA00001", 12.2D)
         dal.UpdateValorPesoCPPacotes("A", "1", 6.1D)
 
-        Assert.Equal("12.200 200.0000", Ler("SELECT CONCAT(Total_Kgs, ' ', Volumetria) FROM Cartas_Porte WHERE Carta_Porte = 1"))
-        Assert.Equal("6.100 12.000,6.100 0.200", Ler("SELECT GROUP_CONCAT(Peso, ' ', PesoV ORDER BY Id_Pacote) FROM Cartas_Porte_Pacotes WHERE Carta_Porte = 1"))
-        Assert.Equal("3.000 0.000", Ler("SELECT CONCAT(Peso, ' ', PesoV) FROM Cartas_Porte_Pacotes WHERE Carta_Porte = 2"))
+        Assert.Equal("12.200 200.0000", Ler("SELECT CONCAT(Total_Kgs, ' ', Volumetria) FROM Cartas_Porte WHERE Serie = 'A'"))
+        Assert.Equal("6.100 12.000,6.100 0.200", Ler("SELECT GROUP_CONCAT(Peso, ' ', PesoV ORDER BY Id_Pacote) FROM Cartas_Porte_Pacotes WHERE Serie = 'A'"))
+        ' The waybill of series B with the same number stays as it was.
+        Assert.Equal("3.000 3.000 0.000", Ler("SELECT CONCAT(c.Total_Kgs, ' ', p.Peso, ' ', p.PesoV) FROM Cartas_Porte c JOIN Cartas_Porte_Pacotes p ON p.Carta_Porte = c.Carta_Porte AND p.Serie = c.Serie WHERE c.Serie = 'B'"))
     End Sub
 
     ''' <summary>The waybills' own lookups come with their area: until then, plain SQL reads them.</summary>
