@@ -560,7 +560,7 @@ BEGIN
         SET s = IFNULL(Faturacao_XML(CartasPorte, CONCAT(x, 'Serie')), (SELECT r.Serie FROM Series r ORDER BY r.Por_Defeito DESC, r.Serie LIMIT 1));
         SET n = IFNULL(Faturacao_XML(CartasPorte, CONCAT(x, 'Carta_Porte')), 0);
         IF n = 0 THEN
-            SET n = (SELECT IFNULL(MAX(c.Carta_Porte), 0) + 1 FROM Cartas_Porte c WHERE c.Serie = s);
+            SET n = Serie_Proximo_Numero(s);
         END IF;
         SET d = Faturacao_XML(CartasPorte, CONCAT(x, 'Data'));
         INSERT INTO Cartas_Porte (Carta_Porte, Serie, ID, CartaPorte, Data, Estado, Utilizador, Cliente, Servico, NomeRemetente, TelefoneRemetente, Morada1Remetente, Morada2Remetente,
@@ -579,6 +579,7 @@ BEGIN
             Faturacao_XML(CartasPorte, CONCAT(x, 'Servico_Ext')), Faturacao_XML(CartasPorte, CONCAT(x, 'Tipo_Pacote')), Faturacao_XML(CartasPorte, CONCAT(x, 'ReferenciaCliente')),
             IFNULL(Faturacao_XML(CartasPorte, CONCAT(x, 'Valor')), 0), IFNULL(Faturacao_XML(CartasPorte, CONCAT(x, 'Total_Kgs')), 0),
             ExtractValue(CartasPorte, CONCAT('count(', x, 'Pacotes/clsCP_Pacotes)')));
+        UPDATE Series r SET r.Ultimo_Numero = GREATEST(r.Ultimo_Numero, n) WHERE r.Serie = s;
         SET j = 1;
         WHILE j <= ExtractValue(CartasPorte, CONCAT('count(', x, 'Pacotes/clsCP_Pacotes)')) DO
             SET y = CONCAT(x, 'Pacotes/clsCP_Pacotes[', j, ']/');

@@ -24,7 +24,8 @@ ALTER TABLE Cartas_Porte_CODs
 ALTER TABLE Cartas_Porte_DACs
     ADD COLUMN IF NOT EXISTS Data_Envio DATETIME NULL;
 
--- The last number reserved (getCartaPorteNextNumber) or taken (Inserir_Carta_Porte) in each series.
+-- The last number reserved (getCartaPorteNextNumber) or taken (Inserir_Carta_Porte,
+-- InserirCartasPorteUPS) in each series.
 ALTER TABLE Series
     ADD COLUMN IF NOT EXISTS Ultimo_Numero INT NOT NULL DEFAULT 0;
 
@@ -313,7 +314,8 @@ END //
 -- Numbering and validation ------------------------------------------------------------------
 
 -- The next number of a series, past every number reserved or used in it: the one rule of
--- getCartaPorteNextNumber, Inserir_Carta_Porte, getCartaPorteProximoNumero and Ver_Cp_Next_Cod.
+-- getCartaPorteNextNumber, Inserir_Carta_Porte, InserirCartasPorteUPS, getCartaPorteProximoNumero
+-- and Ver_Cp_Next_Cod.
 CREATE FUNCTION Serie_Proximo_Numero(Serie VARCHAR(10)) RETURNS INT READS SQL DATA
     RETURN GREATEST(IFNULL((SELECT s.Ultimo_Numero FROM Series s WHERE s.Serie = Serie), 0),
         IFNULL((SELECT MAX(c.Carta_Porte) FROM Cartas_Porte c WHERE c.Serie = Serie), 0)) + 1 //
