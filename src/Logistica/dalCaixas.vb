@@ -607,9 +607,9 @@ Public Class dalCaixas
                 cmd.Parameters.AddWithValue("@Cliente", Cliente)
                 ' Each pair becomes
                 ' <BarcodePedidoCliente><Barcode>B1</Barcode><PedidoCliente>P1</PedidoCliente></BarcodePedidoCliente>
-                ' inside one BarcodesPedidoCliente root. Values are inserted unescaped, so they
-                ' must contain no XML markup characters.
-                cmd.Parameters.AddWithValue("@BarCodesPedidosCliente", "<BarcodesPedidoCliente><BarcodePedidoCliente>" & String.Join("</BarcodePedidoCliente><BarcodePedidoCliente>", (From x In BarCodesPedidosCliente Select String.Format("<Barcode>{0}</Barcode><PedidoCliente>{1}</PedidoCliente>", x.Barcode, x.PedidoCliente)).ToArray) & "</BarcodePedidoCliente></BarcodesPedidoCliente>")
+                ' inside one BarcodesPedidoCliente root. Values are escaped, so they may hold XML
+                ' markup characters.
+                cmd.Parameters.AddWithValue("@BarCodesPedidosCliente", "<BarcodesPedidoCliente><BarcodePedidoCliente>" & String.Join("</BarcodePedidoCliente><BarcodePedidoCliente>", (From x In BarCodesPedidosCliente Select String.Format("<Barcode>{0}</Barcode><PedidoCliente>{1}</PedidoCliente>", System.Security.SecurityElement.Escape(x.Barcode), System.Security.SecurityElement.Escape(x.PedidoCliente))).ToArray) & "</BarcodePedidoCliente></BarcodesPedidoCliente>")
                 cmd.ExecuteNonQuery()
                 conn.Close()
             End Using

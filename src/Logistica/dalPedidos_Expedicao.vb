@@ -261,10 +261,9 @@ Public Class dalPedidos_Expedicao
                 Dim caixas As List(Of clsCaixa) = getLista(Of clsCaixa)(ds.Tables(2), "")
                 If item.LocalizadorNCaixas IsNot Nothing AndAlso caixas IsNot Nothing Then
                     For Each localizador As clsLocalizadorNCaixas In item.LocalizadorNCaixas
-                        ' Here boxes are matched on Localizador alone, with no PedidoCliente check
-                        ' and no case folding, so two locators with the same code in one request
-                        ' receive the same boxes.
-                        localizador.Caixas = caixas.Where(Function(caixa) caixa.Localizador = localizador.Localizador).ToList()
+                        ' Same matching rule as the lists: Localizador and PedidoCliente must both
+                        ' agree, ignoring case.
+                        localizador.Caixas = caixas.Where(Function(caixa) caixa.Localizador.ToLower() = localizador.Localizador.ToLower() And caixa.PedidoCliente.ToLower() = localizador.PedidoCliente.ToLower()).ToList()
                     Next
                 End If
             End If
