@@ -32,7 +32,7 @@ Public NotInheritable Class Seguranca
             'Get string.
             Return Convert.ToBase64String(ms.ToArray)
         Catch exp As Exception
-            Return exp.Message
+            Return Nothing
         End Try
     End Function
     Public Shared Function Desencriptar(ByVal Texto As String) As String
@@ -63,7 +63,7 @@ Public NotInheritable Class Seguranca
             'Get string.
             Return System.Text.Encoding.UTF8.GetString(ms.ToArray)
         Catch exp As Exception
-            Return exp.Message
+            Return Nothing
         End Try
     End Function
 End Class

@@ -68,9 +68,12 @@ Public Class ConfiguracaoTests
         Dim dal = dalConfiguracao.GetInstance()
         dal.Inserir(New clsConfiguracao With {.Propriedade = "PastaTabelas", .Valor = "Tabelas\Precos"})
         dal.Inserir(New clsParametros With {.SMTP_Server = "x"})
+        ' A password stored as plain text cannot be decrypted: it loads as Nothing, not as an error.
+        dal.Alterar(New clsConfiguracao With {.Propriedade = "SMTP_Password", .Valor = "segredo"})
         Dim lido = dal.Parametros()
         Assert.Equal("Tabelas\Precos", lido.PastaTabelas)
         Assert.Equal("x", lido.SMTP_Server)
+        Assert.Null(lido.SMTP_Password)
     End Sub
 End Class
 
