@@ -253,9 +253,8 @@ Public Class dalEnderecos
                 ' that share some of these names can be loaded. Absent columns leave the property
                 ' at its default.
                 If Registo.Table.Columns.Contains("ID_Endereco") Then .ID_Endereco = If(Registo("ID_Endereco") Is DBNull.Value, Nothing, Registo("ID_Endereco").ToString)
-                ' The Cliente_Final column fills Codigo. Unlike the other columns, it has no
-                ' DBNull check.
-                If Registo.Table.Columns.Contains("Cliente_Final") Then .Codigo = Registo("Cliente_Final")
+                ' The Cliente_Final column fills Codigo.
+                If Registo.Table.Columns.Contains("Cliente_Final") Then .Codigo = If(Registo("Cliente_Final") Is DBNull.Value, Nothing, Registo("Cliente_Final"))
                 If Registo.Table.Columns.Contains("Nome") Then .Nome = If(Registo("Nome") Is DBNull.Value, Nothing, Registo("Nome"))
                 If Registo.Table.Columns.Contains("Contacto") Then .Contacto = If(Registo("Contacto") Is DBNull.Value, Nothing, Registo("Contacto"))
                 If Registo.Table.Columns.Contains("Telefone") Then .Telefone = If(Registo("Telefone") Is DBNull.Value, Nothing, Registo("Telefone"))

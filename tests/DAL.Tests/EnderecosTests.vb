@@ -42,10 +42,12 @@ Public Class EnderecosTests
             dt.Columns.Add("Nome")
             dt.Columns.Add("Cidade")
             dt.Rows.Add("FINAL1", "Ana", DBNull.Value)
+            dt.Rows.Add(DBNull.Value, "Rui", "Porto")
             Dim e = dalEnderecos.Load(dt.Rows(0), "")
             Assert.Equal("FINAL1", e.Codigo)
             Assert.Equal("Ana", e.Nome)
             Assert.Null(e.Cidade)
+            Assert.Null(dalEnderecos.Load(dt.Rows(1), "").Codigo)
         End Using
         Assert.Null(dalEnderecos.Load(Nothing, ""))
     End Sub
