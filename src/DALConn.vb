@@ -91,7 +91,7 @@ Shared _StringCnn As String
 				' type's Nullable underlying type, or the property is an enum. DBNull never
 				' matches, and neither does an Int32 column for a Long property, so those keep
 				' their default.
-				If row(Prefixo & info.Name).GetType Is If(Nullable.GetUnderlyingType(info.PropertyType), info.PropertyType) OrElse info.PropertyType.IsEnum Then
+				If row(Prefixo & info.Name).GetType Is If(Nullable.GetUnderlyingType(info.PropertyType), info.PropertyType) OrElse (info.PropertyType.IsEnum AndAlso row(Prefixo & info.Name) IsNot DBNull.Value) Then
 					info.SetValue(item, row.Item(Prefixo & info.Name))
 				End If
 			End If

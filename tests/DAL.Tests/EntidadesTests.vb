@@ -49,6 +49,18 @@ Public Class EntidadesTests
     End Sub
 
     <Fact>
+    Public Sub ARowWithANullTypeMapsToTheDefault()
+        Using dt As New DataTable
+            dt.Columns.Add("Codigo")
+            dt.Columns.Add("Tipo", GetType(Integer))
+            dt.Rows.Add("E1", DBNull.Value)
+            Dim e = DALConn.getFicha(Of EntidadeLista)(dt)
+            Assert.Equal("E1", e.Codigo)
+            Assert.Equal(TiposEntidade.Cliente, e.Tipo)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub EntityAddresses()
         Dim dal = Entidades.GetInstance()
         dal.Gravar(Nova("E1", "Alfa", TiposEntidade.Cliente))
