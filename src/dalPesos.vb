@@ -85,7 +85,7 @@ Public Class dalPesos
         Using cmd As DbCommand = defaultDB.GetStoredProcCommand("ver_Peso")
             defaultDB.AddInParameter(cmd, "Servico", DbType.String, Servico)
             defaultDB.AddInParameter(cmd, "Pacote", DbType.String, Pacote)
-            defaultDB.AddInParameter(cmd, "Peso", DbType.String, Peso)
+            defaultDB.AddInParameter(cmd, "Peso", DbType.Decimal, Peso)
 
             Using dr As IDataReader = defaultDB.ExecuteReader(cmd)
                 If Not dr Is Nothing Then
