@@ -176,9 +176,9 @@ Public Class dalUtilizadores
 
                     Dim emails As String = ""
                     If umUtilizador.EmailQuantumView IsNot Nothing AndAlso umUtilizador.EmailQuantumView.Count > 0 Then
-                        ' One <Email> element per Quantum View entry holding Endereco, Entregue,
-                        ' Envio and Erro, with values interpolated through their ToString.
-                        emails = "<Emails><Email>" & String.Join("</Email><Email>", (From x In umUtilizador.EmailQuantumView Select New String($"<Endereco>{x.Email}</Endereco><Entregue>{x.Entregue}</Entregue><Envio>{x.Envio}</Envio><Erro>{x.Erro}</Erro>")).ToArray()) & "</Email></Emails>"
+                        ' One <Email> element per Quantum View entry holding Endereco (escaped),
+                        ' Entregue, Envio and Erro, with values interpolated through their ToString.
+                        emails = "<Emails><Email>" & String.Join("</Email><Email>", (From x In umUtilizador.EmailQuantumView Select New String($"<Endereco>{System.Security.SecurityElement.Escape(x.Email)}</Endereco><Entregue>{x.Entregue}</Entregue><Envio>{x.Envio}</Envio><Erro>{x.Erro}</Erro>")).ToArray()) & "</Email></Emails>"
                     End If
                     SQLcommand.Parameters.AddWithValue("@EmailsQW", DALConn.NullValueDB(emails))
 
@@ -196,7 +196,7 @@ Public Class dalUtilizadores
 
                     Dim contactos As String = ""
                     If umUtilizador.Contactos IsNot Nothing AndAlso umUtilizador.Contactos.Count > 0 Then
-                        contactos = "<CONTACTOS><CONTACTO>" & String.Join("</CONTACTO><CONTACTO>", (From x In umUtilizador.Contactos Select New String($"<FUNCAO>{x.Funcao}</FUNCAO><NOME>{x.Nome}</NOME><EMAIL>{x.Email}</EMAIL><TELEFONE>{x.Telefone}</TELEFONE><ATIVO>{x.Ativo}</ATIVO>")).ToArray()) & "</CONTACTO></CONTACTOS>"
+                        contactos = "<CONTACTOS><CONTACTO>" & String.Join("</CONTACTO><CONTACTO>", (From x In umUtilizador.Contactos Select New String($"<FUNCAO>{System.Security.SecurityElement.Escape(x.Funcao)}</FUNCAO><NOME>{System.Security.SecurityElement.Escape(x.Nome)}</NOME><EMAIL>{System.Security.SecurityElement.Escape(x.Email)}</EMAIL><TELEFONE>{x.Telefone}</TELEFONE><ATIVO>{x.Ativo}</ATIVO>")).ToArray()) & "</CONTACTO></CONTACTOS>"
                     End If
                     SQLcommand.Parameters.AddWithValue("@Contactos", DALConn.NullValueDB(contactos))
 
@@ -287,7 +287,7 @@ Public Class dalUtilizadores
 
                     Dim emails As String = ""
                     If umUtilizador.EmailQuantumView IsNot Nothing AndAlso umUtilizador.EmailQuantumView.Count > 0 Then
-                        emails = "<Emails><Email>" & String.Join("</Email><Email>", (From x In umUtilizador.EmailQuantumView Select New String($"<Endereco>{x.Email}</Endereco><Entregue>{x.Entregue}</Entregue><Envio>{x.Envio}</Envio><Erro>{x.Erro}</Erro>")).ToArray()) & "</Email></Emails>"
+                        emails = "<Emails><Email>" & String.Join("</Email><Email>", (From x In umUtilizador.EmailQuantumView Select New String($"<Endereco>{System.Security.SecurityElement.Escape(x.Email)}</Endereco><Entregue>{x.Entregue}</Entregue><Envio>{x.Envio}</Envio><Erro>{x.Erro}</Erro>")).ToArray()) & "</Email></Emails>"
                     End If
                     SQLcommand.Parameters.AddWithValue("@EmailsQW", DALConn.NullValueDB(emails))
 
@@ -311,7 +311,7 @@ Public Class dalUtilizadores
 
                     Dim contactos As String = ""
                     If umUtilizador.Contactos IsNot Nothing AndAlso umUtilizador.Contactos.Count > 0 Then
-                        contactos = "<CONTACTOS><CONTACTO>" & String.Join("</CONTACTO><CONTACTO>", (From x In umUtilizador.Contactos Select New String($"<FUNCAO>{x.Funcao}</FUNCAO><NOME>{x.Nome}</NOME><EMAIL>{x.Email}</EMAIL><TELEFONE>{x.Telefone}</TELEFONE><ATIVO>{x.Ativo}</ATIVO>")).ToArray()) & "</CONTACTO></CONTACTOS>"
+                        contactos = "<CONTACTOS><CONTACTO>" & String.Join("</CONTACTO><CONTACTO>", (From x In umUtilizador.Contactos Select New String($"<FUNCAO>{System.Security.SecurityElement.Escape(x.Funcao)}</FUNCAO><NOME>{System.Security.SecurityElement.Escape(x.Nome)}</NOME><EMAIL>{System.Security.SecurityElement.Escape(x.Email)}</EMAIL><TELEFONE>{x.Telefone}</TELEFONE><ATIVO>{x.Ativo}</ATIVO>")).ToArray()) & "</CONTACTO></CONTACTOS>"
                     End If
                     SQLcommand.Parameters.AddWithValue("@Contactos", DALConn.NullValueDB(contactos))
                     SQLcommand.Parameters.AddWithValue("@Visitado", DALConn.NullValueDB(umUtilizador.Visitado))
@@ -399,25 +399,28 @@ Public Class dalUtilizadores
             ' cached count, or when the last load is more than 60 minutes old. Loaded at 10:00, it
             ' reloads on the first call after 11:00. An edit that leaves the count unchanged is
             ' not seen until then.
-            If (ListaUtilizadores.Count <> mydt OrElse DataUpdate.AddMinutes(60) < Now) Then
-                ' Clear and refill act on the same list instance that earlier calls returned, so
-                ' callers still holding it see its contents change.
-                ListaUtilizadores.Clear()
-                Using dtUtilizadores As New DataTable
-                    ' Also runs as a text batch by name, like the count query above, so no
-                    ' parameters can be added to it.
-                    Using ad As New SqlDataAdapter("ver_Utilizadores", SQLconnection)
-                        ad.Fill(dtUtilizadores)
+            ' One call at a time checks and refills the shared list.
+            SyncLock Me
+                If (ListaUtilizadores.Count <> mydt OrElse DataUpdate.AddMinutes(60) < Now) Then
+                    ' Clear and refill act on the same list instance that earlier calls returned, so
+                    ' callers still holding it see its contents change.
+                    ListaUtilizadores.Clear()
+                    Using dtUtilizadores As New DataTable
+                        ' Also runs as a text batch by name, like the count query above, so no
+                        ' parameters can be added to it.
+                        Using ad As New SqlDataAdapter("ver_Utilizadores", SQLconnection)
+                            ad.Fill(dtUtilizadores)
+                        End Using
+                        SQLconnection.Close()
+                        If Not dtUtilizadores Is Nothing Then
+                            DataUpdate = Now
+                            For Each dr As DataRow In dtUtilizadores.Rows
+                                ListaUtilizadores.Add(carregar_Ficha(dr))
+                            Next
+                        End If
                     End Using
-                    SQLconnection.Close()
-                    If Not dtUtilizadores Is Nothing Then
-                        DataUpdate = Now
-                        For Each dr As DataRow In dtUtilizadores.Rows
-                            ListaUtilizadores.Add(carregar_Ficha(dr))
-                        Next
-                    End If
-                End Using
-            End If
+                End If
+            End SyncLock
         End Using
         Return ListaUtilizadores
     End Function
@@ -570,9 +573,8 @@ Public Class dalUtilizadores
                 ulst.NotificacaoSMS = ds.Tables(0).Rows(0).Item("NotificacaoSMS")
                 ulst.NotificacaoTelefone = ds.Tables(0).Rows(0).Item("NotificacaoTelefone")
 
-                ' This second assignment replaces the null-safe one a few lines up, so
-                ' AgendamentoEntrega must come back non-null as well.
-                ulst.AgendamentoEntrega = ds.Tables(0).Rows(0).Item("AgendamentoEntrega")
+                ' This second assignment repeats the null-safe one a few lines up.
+                ulst.AgendamentoEntrega = If(ds.Tables(0).Rows(0).Item("AgendamentoEntrega") Is DBNull.Value, False, ds.Tables(0).Rows(0).Item("AgendamentoEntrega"))
 
                 ulst.DeFerias = ds.Tables(0).Rows(0).Item("DeFerias")
                 ulst.Cotacao = If(ds.Tables(0).Rows(0).Item("Cotacao") Is DBNull.Value, False, ds.Tables(0).Rows(0).Item("Cotacao"))

@@ -53,11 +53,14 @@ Public Class UtilizadoresTests
         Dim c = Cliente("C1", "Cliente Um")
         c.Servicos = New List(Of clsClienteServico) From {New clsClienteServico With {.Servico = "24H"}, New clsClienteServico With {.Servico = "INT"}}
         c.DiasRecolha = New List(Of UtilizadorDiaRecolha) From {New UtilizadorDiaRecolha With {.Dia = 2}, New UtilizadorDiaRecolha With {.Dia = 5}}
+        c.Contactos = New List(Of UtilizadorContacto) From {New UtilizadorContacto With {.Funcao = "Compras & Vendas", .Nome = "Rui <rui@c1.pt>"}}
         dal.Inserir(c)
         dal.Inserir(Cliente("C2", "Cliente Dois"))
+        Dim contacto = dal.FichaCompleta("C1").Contactos.Single()
+        Assert.Equal({"Compras & Vendas", "Rui <rui@c1.pt>"}, {contacto.Funcao, contacto.Nome})
 
         c.Nome = "Cliente Um Lda"
-        c.Contactos = New List(Of UtilizadorContacto) From {New UtilizadorContacto With {.Funcao = "Compras", .Nome = "Ana", .Ativo = True}}
+        c.Contactos = New List(Of UtilizadorContacto) From {New UtilizadorContacto With {.Funcao = "Compras", .Nome = "Ana <ana@c1.pt>", .Ativo = True}}
         c.EmailQuantumView = New List(Of clsEmailQuantumView) From {New clsEmailQuantumView With {.Email = "a@b.pt", .Entregue = True}}
         c.Opcoes = New List(Of UtilizadorOpcao) From {New UtilizadorOpcao With {.Opcao = "Margem", .Valor = 12.5D}}
         c.Permissoes = New List(Of PermissaoSistema) From {New PermissaoSistema With {.Permissao = 4}}
@@ -70,6 +73,7 @@ Public Class UtilizadoresTests
         Dim fc = dal.FichaCompleta("C1")
         Assert.Equal({"24H", "INT"}, fc.Servicos.Select(Function(s) s.Servico))
         Assert.True(fc.Contactos.Single().Ativo)
+        Assert.Equal("Ana <ana@c1.pt>", fc.Contactos.Single().Nome)
         Assert.True(fc.EmailQuantumView.Single().Entregue)
         Assert.Equal(12.5D, fc.Opcoes.Single().Valor)
         Assert.Equal("Recolhas", fc.Permissoes.Single().Descricao)
