@@ -104,7 +104,7 @@ SELECT u.Username, u.Nome AS Nome_Cliente, d.Carta_Porte, d.Serie, c.Data, s.Nom
     c.Num_Carta_Porte_Ext, d.ID_Envio, d.Data_Envio, d.Data_Email, s.Empresa
 FROM Cartas_Porte_CODs d
 JOIN Cartas_Porte c ON c.Carta_Porte = d.Carta_Porte AND c.Serie = d.Serie
-JOIN Utilizadores u ON u.Username = c.Cliente
+LEFT JOIN Utilizadores u ON u.Username = c.Cliente
 LEFT JOIN Servicos s ON s.Servico = c.Servico;
 
 CREATE VIEW vSeguimento_DACs AS
@@ -113,7 +113,7 @@ SELECT u.Username, u.Nome AS Nome_Cliente, d.Carta_Porte, d.Serie, c.Data, s.Nom
     d.Assinatura, c.Pedido_Documento_Observacoes, c.Pedido_Documento_Observacoes AS DAC, d.ID_Envio, d.Data_Envio, s.Empresa
 FROM Cartas_Porte_DACs d
 JOIN Cartas_Porte c ON c.Carta_Porte = d.Carta_Porte AND c.Serie = d.Serie
-JOIN Utilizadores u ON u.Username = c.Cliente
+LEFT JOIN Utilizadores u ON u.Username = c.Cliente
 LEFT JOIN Servicos s ON s.Servico = c.Servico;
 
 DELIMITER //

@@ -74,7 +74,7 @@ Partial Public Class dalCartas_Porte
                     ' Customers are matched on lower-cased Username, so rows for "ABC" and "abc"
                     ' fall into one group. The scan is linear, so the cost grows with rows times
                     ' customers.
-                    If umCliente.Username.ToLower = If(umaRow.Item("Username") Is DBNull.Value, Nothing, umaRow.Item("Username").ToString.ToLower) Then
+                    If umCliente.Username?.ToLower = If(umaRow.Item("Username") Is DBNull.Value, Nothing, umaRow.Item("Username").ToString.ToLower) Then
                         ChaveCliente = umCliente
                         Exit For
                     End If
@@ -140,7 +140,7 @@ Partial Public Class dalCartas_Porte
                         For Each umCliente As clsCliente_Carta_Porte_DACs In Lista
                             ' Customers are grouped by lower-cased Username, kept in first-seen
                             ' order.
-                            If umCliente.Username.ToLower = If(umaRow.Item("Username") Is DBNull.Value, Nothing, umaRow.Item("Username").ToString.ToLower) Then
+                            If umCliente.Username?.ToLower = If(umaRow.Item("Username") Is DBNull.Value, Nothing, umaRow.Item("Username").ToString.ToLower) Then
                                 ChaveCliente = umCliente
                                 Exit For
                             End If
@@ -296,7 +296,7 @@ Partial Public Class dalCartas_Porte
                 For Each umCliente As clsCliente_Carta_Porte_CODs In Lista
                     ' Matching is on lower-cased Username, so usernames that differ only by case
                     ' share one group.
-                    If umCliente.Username.ToLower = If(umaRow.Item("Username") Is DBNull.Value, Nothing, umaRow.Item("Username").ToString.ToLower) Then
+                    If umCliente.Username?.ToLower = If(umaRow.Item("Username") Is DBNull.Value, Nothing, umaRow.Item("Username").ToString.ToLower) Then
                         ChaveCliente = umCliente
                         Exit For
                     End If

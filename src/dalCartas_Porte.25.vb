@@ -44,7 +44,7 @@ Partial Public Class dalCartas_Porte
                     ' Stored usernames are already lowercased, so rows whose usernames differ only
                     ' in case go to the same customer. The search is linear over the customers
                     ' found so far.
-                    If obj.Username.ToLower() = If(Row("Username") Is DBNull.Value, Nothing, Row("Username").ToString.ToLower()) Then
+                    If obj.Username?.ToLower() = If(Row("Username") Is DBNull.Value, Nothing, Row("Username").ToString.ToLower()) Then
                         objCli = obj
                         Exit For
                     End If

@@ -90,6 +90,20 @@ Public Class CartasPorteSeguimentoTests
     End Sub
 
     <Fact>
+    Public Sub RemittanceOfACustomerWithNoAccount()
+        Dim dal = dalCartas_Porte.GetInstance()
+        Dim a = Carta("ana", "Joana"), b = Carta("ana", "Pedro")
+        Sql($"UPDATE Cartas_Porte SET Cliente = 'zeca' WHERE Carta_Porte = {a.Carta_Porte}",
+            $"INSERT INTO Cartas_Porte_CODs (Carta_Porte, Serie) VALUES ({a.Carta_Porte}, 'CPA'), ({b.Carta_Porte}, 'CPA')",
+            $"INSERT INTO Cartas_Porte_DACs (Carta_Porte, Serie) VALUES ({a.Carta_Porte}, 'CPA'), ({b.Carta_Porte}, 'CPA')")
+        Assert.Equal(2, dal.Ver_Cartas_Portes_CODs_Abertas(Nothing).Count)
+        Assert.Equal(2, dal.Ver_Cartas_Portes_DACs_Abertas(Nothing).Count)
+        Sql("UPDATE Cartas_Porte_CODs SET ID_Envio = UUID()", "UPDATE Cartas_Porte_DACs SET ID_Envio = UUID()")
+        Assert.Equal(2, dal.Ver_Cartas_Portes_CODs_Falta_Assinatura(Nothing).Count)
+        Assert.Equal(2, dal.Ver_Cartas_Portes_DACs_Falta_Assinatura(Nothing).Count)
+    End Sub
+
+    <Fact>
     Public Sub Insurance()
         Dim dal = dalCartas_Porte.GetInstance()
         Carta("ana", "Joana", True)
