@@ -166,7 +166,7 @@ Public Class PedidosCartaPorte
                 ' 5 and 7 the string is
                 ' <PEDIDOS><PEDIDO><ID>5</ID><ERRO>…</ERRO></PEDIDO><PEDIDO><ID>7</ID><ERRO>…</ERRO></PEDIDO></PEDIDOS>.
                 ' An empty list still sends one empty PEDIDO element.
-                Cmd.Parameters.AddWithValue("@Erros", "<PEDIDOS><PEDIDO>" & String.Join("</PEDIDO><PEDIDO>", Lista.Select(Function(x) String.Format("<ID>{0}</ID><ERRO>{1}</ERRO>", x.ID, x.ErroExportacao)).ToArray()) & "</PEDIDO></PEDIDOS>")
+                Cmd.Parameters.AddWithValue("@Erros", "<PEDIDOS><PEDIDO>" & String.Join("</PEDIDO><PEDIDO>", Lista.Select(Function(x) String.Format("<ID>{0}</ID><ERRO>{1}</ERRO>", x.ID, System.Security.SecurityElement.Escape(x.ErroExportacao))).ToArray()) & "</PEDIDO></PEDIDOS>")
                 Cmd.ExecuteNonQuery()
             End Using
             cnn.Close()

@@ -190,12 +190,12 @@ Public Class CartasPorteSeguimentoTests
         Assert.Equal("Lisboa", pendentes(2).MoradaRemetente.Cidade)
         Assert.Equal(3.5D, pendentes(0).PesoTotal)
 
-        pendentes(0).ErroExportacao = "Serviço sem preço"
+        pendentes(0).ErroExportacao = "Peso < 1 kg & serviço sem preço"
         pedidos.RegistarErros(pendentes.Take(1).ToList())
         Assert.Equal(2, pedidos.ListaPendentes().Count)
         Dim erro = pedidos.ListaPendentesEmErro().Single()
         Assert.Equal("R1", erro.Referencia)
-        Assert.Equal("Serviço sem preço", erro.ErroExportacao)
+        Assert.Equal("Peso < 1 kg & serviço sem preço", erro.ErroExportacao)
     End Sub
 
     <Fact>
