@@ -305,11 +305,11 @@ BEGIN
     FROM Cartas_Porte_Estados e JOIN Cartas_Porte c ON c.Carta_Porte = e.Carta_Porte AND c.Serie = e.Serie WHERE c.ID = vID ORDER BY e.data, e.ID;
 END //
 
--- The client's waybills of the references <REFERENCIAS><REFERENCIA>r</REFERENCIA>...
+-- The client's waybills of the references <REFERENCIAS><REFERENCIA>r</REFERENCIA>..., each r XML-escaped.
 CREATE PROCEDURE getClienteReferenciaCartasPorte(Cliente VARCHAR(20), Referencias TEXT)
 BEGIN
     SELECT c.ReferenciaCliente AS Referencia, c.CartaPorte FROM Cartas_Porte c
-    WHERE c.Cliente = Cliente AND INSTR(Referencias, CONCAT('<REFERENCIA>', c.ReferenciaCliente, '</REFERENCIA>')) > 0
+    WHERE c.Cliente = Cliente AND INSTR(Referencias, CONCAT('<REFERENCIA>', REPLACE(REPLACE(REPLACE(REPLACE(REPLACE(c.ReferenciaCliente, '&', '&amp;'), '<', '&lt;'), '>', '&gt;'), '"', '&quot;'), "'", '&apos;'), '</REFERENCIA>')) > 0
     ORDER BY c.ReferenciaCliente, c.CartaPorte;
 END //
 

@@ -11,12 +11,12 @@ Partial Public Class dalCartas_Porte
                 Using da As New SqlDataAdapter("getClienteReferenciaCartasPorte", Conn)
                     da.SelectCommand.CommandType = CommandType.StoredProcedure
                     da.SelectCommand.Parameters.AddWithValue("@Cliente", cliente)
-                    ' The references become one XML parameter by joining them with the closing and
-                    ' opening tags. For example, {"A1","B2"} gives
+                    ' The references, escaped, become one XML parameter by joining them with the closing
+                    ' and opening tags. For example, {"A1","B2"} gives
                     ' <REFERENCIAS><REFERENCIA>A1</REFERENCIA><REFERENCIA>B2</REFERENCIA></REFERENCIAS>.
                     ' An empty list still yields one empty REFERENCIA element, and a Nothing list
-                    ' makes String.Join throw before any query runs.
-                    da.SelectCommand.Parameters.AddWithValue("@Referencias", String.Format("<REFERENCIAS><REFERENCIA>{0}</REFERENCIA></REFERENCIAS>", String.Join("</REFERENCIA><REFERENCIA>", Referencias)))
+                    ' throws before any query runs.
+                    da.SelectCommand.Parameters.AddWithValue("@Referencias", String.Format("<REFERENCIAS><REFERENCIA>{0}</REFERENCIA></REFERENCIAS>", String.Join("</REFERENCIA><REFERENCIA>", Referencias.Select(Function(x) System.Security.SecurityElement.Escape(x)))))
                     da.Fill(dt)
                     Conn.Close()
                 End Using
