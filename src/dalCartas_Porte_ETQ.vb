@@ -70,7 +70,7 @@ Partial Public Class dalCartas_Porte
 
                     mySQLCommand.ExecuteNonQuery()
 
-                    umaCarta_Porte.Filial = param2.Value
+                    umaCarta_Porte.Filial = If(param2.Value Is DBNull.Value, Nothing, param2.Value)
                     trans.Commit()
                 End Using
             End Using

@@ -137,6 +137,9 @@ Public Class CartasPorteSeguimentoTests
         Dim ext As New clsCartas_Porte With {.Num_Carta_Porte_Ext = "777"}
         dal.getFilial(ext)
         Assert.Equal("LIS", ext.Filial)
+        Dim desconhecida As New clsCartas_Porte With {.Num_Carta_Porte_Ext = "778"}
+        dal.getFilial(desconhecida)
+        Assert.Null(desconhecida.Filial)
 
         dal.Validar(New clsCartas_Porte With {.Cliente = "rui", .PaisDestinatario = "PT", .ReferenciaCliente = "R1"})
         Assert.ThrowsAny(Of Exception)(Sub() dal.Validar(New clsCartas_Porte With {.Cliente = "zeca", .PaisDestinatario = "PT"}))
