@@ -90,6 +90,20 @@ Public Class CartasPorteSeguimentoTests
     End Sub
 
     <Fact>
+    Public Sub RemittanceOfACustomerWithNoAccount()
+        Dim dal = dalCartas_Porte.GetInstance()
+        Dim a = Carta("ana", "Joana"), b = Carta("ana", "Pedro")
+        Sql($"UPDATE Cartas_Porte SET Cliente = 'zeca' WHERE Carta_Porte = {a.Carta_Porte}",
+            $"INSERT INTO Cartas_Porte_CODs (Carta_Porte, Serie) VALUES ({a.Carta_Porte}, 'CPA'), ({b.Carta_Porte}, 'CPA')",
+            $"INSERT INTO Cartas_Porte_DACs (Carta_Porte, Serie) VALUES ({a.Carta_Porte}, 'CPA'), ({b.Carta_Porte}, 'CPA')")
+        Assert.Equal(2, dal.Ver_Cartas_Portes_CODs_Abertas(Nothing).Count)
+        Assert.Equal(2, dal.Ver_Cartas_Portes_DACs_Abertas(Nothing).Count)
+        Sql("UPDATE Cartas_Porte_CODs SET ID_Envio = UUID()", "UPDATE Cartas_Porte_DACs SET ID_Envio = UUID()")
+        Assert.Equal(2, dal.Ver_Cartas_Portes_CODs_Falta_Assinatura(Nothing).Count)
+        Assert.Equal(2, dal.Ver_Cartas_Portes_DACs_Falta_Assinatura(Nothing).Count)
+    End Sub
+
+    <Fact>
     Public Sub Insurance()
         Dim dal = dalCartas_Porte.GetInstance()
         Carta("ana", "Joana", True)
@@ -123,6 +137,9 @@ Public Class CartasPorteSeguimentoTests
         Dim ext As New clsCartas_Porte With {.Num_Carta_Porte_Ext = "777"}
         dal.getFilial(ext)
         Assert.Equal("LIS", ext.Filial)
+        Dim desconhecida As New clsCartas_Porte With {.Num_Carta_Porte_Ext = "778"}
+        dal.getFilial(desconhecida)
+        Assert.Null(desconhecida.Filial)
 
         dal.Validar(New clsCartas_Porte With {.Cliente = "rui", .PaisDestinatario = "PT", .ReferenciaCliente = "R1"})
         Assert.ThrowsAny(Of Exception)(Sub() dal.Validar(New clsCartas_Porte With {.Cliente = "zeca", .PaisDestinatario = "PT"}))
@@ -176,12 +193,12 @@ Public Class CartasPorteSeguimentoTests
         Assert.Equal("Lisboa", pendentes(2).MoradaRemetente.Cidade)
         Assert.Equal(3.5D, pendentes(0).PesoTotal)
 
-        pendentes(0).ErroExportacao = "Serviço sem preço"
+        pendentes(0).ErroExportacao = "Peso < 1 kg & serviço sem preço"
         pedidos.RegistarErros(pendentes.Take(1).ToList())
         Assert.Equal(2, pedidos.ListaPendentes().Count)
         Dim erro = pedidos.ListaPendentesEmErro().Single()
         Assert.Equal("R1", erro.Referencia)
-        Assert.Equal("Serviço sem preço", erro.ErroExportacao)
+        Assert.Equal("Peso < 1 kg & serviço sem preço", erro.ErroExportacao)
     End Sub
 
     <Fact>
