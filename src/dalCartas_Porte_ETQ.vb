@@ -21,7 +21,7 @@ Partial Public Class dalCartas_Porte
 
                     mySQLCommand.CommandType = CommandType.StoredProcedure
 
-                    Dim param4 As New SqlClient.SqlParameter("@CartaPorte", SqlDbType.Int)
+                    Dim param4 As New SqlClient.SqlParameter("@CartaPorte", SqlDbType.NVarChar, 20)
                     param4.Value = umaCarta_Porte.CartaPorte
                     param4.Direction = ParameterDirection.Output
 
@@ -61,7 +61,7 @@ Partial Public Class dalCartas_Porte
 
                     mySQLCommand.CommandType = CommandType.StoredProcedure
 
-                    Dim param1 As New SqlClient.SqlParameter("@CartaPorte", SqlDbType.Int)
+                    Dim param1 As New SqlClient.SqlParameter("@CartaPorte", SqlDbType.NVarChar, 50)
                     param1.Value = umaCarta_Porte.Num_Carta_Porte_Ext
                     mySQLCommand.Parameters.Add(param1)
                     Dim param2 As New SqlClient.SqlParameter("@Filial", SqlDbType.NVarChar, 10)
