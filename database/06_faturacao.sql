@@ -308,8 +308,9 @@ END //
 -- The client's waybills of the references <REFERENCIAS><REFERENCIA>r</REFERENCIA>..., each r XML-escaped.
 CREATE PROCEDURE getClienteReferenciaCartasPorte(Cliente VARCHAR(20), Referencias TEXT)
 BEGIN
+    CALL Logistica_ValoresXML(Referencias, '/REFERENCIAS/REFERENCIA');
     SELECT c.ReferenciaCliente AS Referencia, c.CartaPorte FROM Cartas_Porte c
-    WHERE c.Cliente = Cliente AND INSTR(Referencias, CONCAT('<REFERENCIA>', REPLACE(REPLACE(REPLACE(REPLACE(REPLACE(c.ReferenciaCliente, '&', '&amp;'), '<', '&lt;'), '>', '&gt;'), '"', '&quot;'), "'", '&apos;'), '</REFERENCIA>')) > 0
+    WHERE c.Cliente = Cliente AND c.ReferenciaCliente IN (SELECT v.Valor FROM Logistica_Valores v)
     ORDER BY c.ReferenciaCliente, c.CartaPorte;
 END //
 
