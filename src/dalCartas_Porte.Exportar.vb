@@ -73,7 +73,7 @@ Partial Public Class dalCartas_Porte
                                     ' raw column value.
                                     itemCP.Selecionada = IIf(rowCP("EnviarExportacao") Is DBNull.Value, Nothing, rowCP("EnviarExportacao").ToString)
 
-                                    itemCP.ID = IIf(rowCP("ID") Is DBNull.Value, Nothing, CStr(rowCP("ID").ToString))
+                                    itemCP.ID = IIf(rowCP("ID") Is DBNull.Value, Nothing, rowCP("ID").ToString)
                                     itemCP.Carta_Porte = IIf(rowCP("Carta_Porte") Is DBNull.Value, Nothing, rowCP("Carta_Porte"))
                                     itemCP.Serie = IIf(rowCP("Serie") Is DBNull.Value, Nothing, rowCP("Serie"))
                                     itemCP.Utilizador = IIf(rowCP("Utilizador") Is DBNull.Value, Nothing, rowCP("Utilizador"))

@@ -190,7 +190,7 @@ Partial Public Class dalCartas_Porte
     ''' transaction shared with Inserir.
     ''' </summary>
     Public Sub Eliminar(ByVal Carta_Porte As Integer, ByVal Serie As String)
-        Using CM As Common.DbCommand = CType(DALConn.defaultDB.GetStoredProcCommand("Eliminar_Carta_Porte"), Common.DbCommand)
+        Using CM As Common.DbCommand = DALConn.defaultDB.GetStoredProcCommand("Eliminar_Carta_Porte")
             DALConn.defaultDB.AddInParameter(CM, "Carta_Porte", DbType.Int32, Carta_Porte)
             DALConn.defaultDB.AddInParameter(CM, "Serie", DbType.String, Serie)
             DALConn.defaultDB.ExecuteNonQuery(CM)

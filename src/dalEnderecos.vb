@@ -155,7 +155,7 @@ Public Class dalEnderecos
                     ' IIf evaluates both branches, so ToString runs even on DBNull. This is
                     ' harmless because DBNull.ToString returns an empty string, and Nothing is
                     ' still what gets assigned.
-                    Endereco.ID_Endereco = IIf(Registo("ID_Endereco") Is DBNull.Value, Nothing, CStr(Registo("ID_Endereco").ToString))
+                    Endereco.ID_Endereco = IIf(Registo("ID_Endereco") Is DBNull.Value, Nothing, Registo("ID_Endereco").ToString)
                     Endereco.Cliente = IIf(Registo("Cliente") Is DBNull.Value, Nothing, Registo("Cliente"))
                     Endereco.Codigo = IIf(Registo("Codigo") Is DBNull.Value, Nothing, Registo("Codigo"))
                     Endereco.Nome = IIf(Registo("Nome") Is DBNull.Value, Nothing, Registo("Nome"))
@@ -191,7 +191,7 @@ Public Class dalEnderecos
                 If dr IsNot Nothing AndAlso dr.Read Then
                     umEndereco = New clsEnderecos
                     ' Unlike Lista, this lookup does not fill PaisNome or EstadoNome.
-                    umEndereco.ID_Endereco = IIf(dr("ID_Endereco") Is DBNull.Value, Nothing, CStr(dr("ID_Endereco").ToString))
+                    umEndereco.ID_Endereco = IIf(dr("ID_Endereco") Is DBNull.Value, Nothing, dr("ID_Endereco").ToString)
                     umEndereco.Cliente = IIf(dr("Cliente") Is DBNull.Value, Nothing, dr("Cliente"))
                     umEndereco.Codigo = IIf(dr("Codigo") Is DBNull.Value, Nothing, dr("Codigo"))
                     umEndereco.Nome = IIf(dr("Nome") Is DBNull.Value, Nothing, dr("Nome"))
@@ -223,7 +223,7 @@ Public Class dalEnderecos
                 ' there is none.
                 If dr IsNot Nothing AndAlso dr.Read Then
                     umEndereco = New clsEnderecos
-                    umEndereco.ID_Endereco = IIf(dr("ID_Endereco") Is DBNull.Value, Nothing, CStr(dr("ID_Endereco").ToString))
+                    umEndereco.ID_Endereco = IIf(dr("ID_Endereco") Is DBNull.Value, Nothing, dr("ID_Endereco").ToString)
                     umEndereco.Cliente = IIf(dr("Cliente") Is DBNull.Value, Nothing, dr("Cliente"))
                     umEndereco.Codigo = IIf(dr("Codigo") Is DBNull.Value, Nothing, dr("Codigo"))
                     umEndereco.Nome = IIf(dr("Nome") Is DBNull.Value, Nothing, dr("Nome"))
@@ -289,7 +289,7 @@ Public Class dalEnderecos
             ' no row came back, or the mapping returned Nothing, the result is Nothing.
             umEndereco = getFicha(Of clsEnderecos)(dt, "")
             If umEndereco IsNot Nothing AndAlso dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
-                umEndereco.ID_Endereco = IIf(dt.Rows(0)("ID_Endereco") Is DBNull.Value, Nothing, CStr(dt.Rows(0)("ID_Endereco").ToString))
+                umEndereco.ID_Endereco = IIf(dt.Rows(0)("ID_Endereco") Is DBNull.Value, Nothing, dt.Rows(0)("ID_Endereco").ToString)
             End If
             Return umEndereco
         End Using

@@ -37,9 +37,7 @@ Public Class dalPedidos_Expedicao
                 ' The address key is created here, before Moradas.Inserir, so the same GUID
                 ' reaches @Morada below and the request points at the address row just written.
                 umPedido_Expedicao.Morada.Morada = Guid.NewGuid
-                Dim PedidoExpedicaoConn As SqlConnection = conn
-                Dim PedidoExpedicaoTrans As SqlTransaction = trans
-                Moradas.Inserir(umPedido_Expedicao.Morada, PedidoExpedicaoConn, PedidoExpedicaoTrans)
+                Moradas.Inserir(umPedido_Expedicao.Morada, conn, trans)
                 'Pedido_Expedicao
                 Using command As SqlCommand = New SqlCommand("Inserir_Pedido_Expedicao", conn, trans)
                     command.CommandType = CommandType.StoredProcedure
@@ -99,9 +97,7 @@ Public Class dalPedidos_Expedicao
                                             'Morada
                                             Dim Moradas As dalMoradas = dalMoradas.GetInstance()
                                             umPedido_Expedicao.Morada.Morada = Guid.NewGuid
-                                            Dim PedidoExpedicaoConn As SqlConnection = conn
-                                            Dim PedidoExpedicaoTrans As SqlTransaction = trans
-                                            Moradas.Inserir(umPedido_Expedicao.Morada, PedidoExpedicaoConn, PedidoExpedicaoTrans)
+                                            Moradas.Inserir(umPedido_Expedicao.Morada, conn, trans)
                                             'Pedido_Expedicao
                                             Using command As SqlCommand = New SqlCommand("Inserir_Pedido_Expedicao", conn, trans)
                                                 command.CommandType = CommandType.StoredProcedure
