@@ -185,9 +185,9 @@ Partial Public Class dalCartas_Porte
                         res.EmailRemetente = If(.Item("EmailRemetente") Is DBNull.Value, Nothing, .Item("EmailRemetente"))
                         res.EmailDestinatario = If(.Item("EmailDestinatario") Is DBNull.Value, Nothing, .Item("EmailDestinatario"))
                         res.ReferenciaCliente = If(.Item("ReferenciaCliente") Is DBNull.Value, Nothing, .Item("ReferenciaCliente"))
-                        ' A null PagamentoPortes defaults to 1, not Nothing. Callers therefore
-                        ' always see a payment mode even when none was stored.
-                        res.PagamentoPortes = If(.Item("PagamentoPortes") Is DBNull.Value, 1, .Item("PagamentoPortes"))
+                        ' A null PagamentoPortes defaults to Remetente, not Nothing. Callers
+                        ' therefore always see a payment mode even when none was stored.
+                        res.PagamentoPortes = If(.Item("PagamentoPortes") Is DBNull.Value, PagamentoPortesTipo.Remetente, .Item("PagamentoPortes"))
                         res.ContaTerceiros = If(.Item("ContaTerceiros") Is DBNull.Value, Nothing, .Item("ContaTerceiros"))
                         ' A null EntregaSabado is read as False.
                         res.EntregaSabado = If(.Item("EntregaSabado") Is DBNull.Value, False, .Item("EntregaSabado"))
