@@ -96,17 +96,17 @@ Public Class dalCP_Estados
             Using Reader As IDataReader = defaultDB.ExecuteReader(cmdSelect)
                 If Reader IsNot Nothing Then
                     While Reader.Read
-                        Dim dummyCP_Estado As New clsCP_Estados
+                        Dim umCP_Estado As New clsCP_Estados
                         ' The assignments rely on implicit conversion. A NULL column gives
                         ' Nothing, which becomes 0 in an Integer property or 01/01/0001 in a Date
                         ' property.
-                        dummyCP_Estado.Carta_Porte = IIf(Reader.Item("Carta_Porte") Is DBNull.Value, Nothing, Reader.Item("Carta_Porte"))
-                        dummyCP_Estado.Serie = IIf(Reader.Item("Serie") Is DBNull.Value, Nothing, Reader.Item("Serie"))
-                        dummyCP_Estado.Estado = IIf(Reader.Item("Estado") Is DBNull.Value, Nothing, Reader.Item("Estado"))
-                        dummyCP_Estado.Observacoes = IIf(Reader.Item("observacoes") Is DBNull.Value, Nothing, Reader.Item("observacoes"))
-                        dummyCP_Estado.Data = IIf(Reader.Item("data") Is DBNull.Value, Nothing, Reader.Item("data"))
-                        dummyCP_Estado.Operador = IIf(Reader.Item("Operador") Is DBNull.Value, Nothing, Reader.Item("Operador"))
-                        Lista.Add(dummyCP_Estado)
+                        umCP_Estado.Carta_Porte = IIf(Reader.Item("Carta_Porte") Is DBNull.Value, Nothing, Reader.Item("Carta_Porte"))
+                        umCP_Estado.Serie = IIf(Reader.Item("Serie") Is DBNull.Value, Nothing, Reader.Item("Serie"))
+                        umCP_Estado.Estado = IIf(Reader.Item("Estado") Is DBNull.Value, Nothing, Reader.Item("Estado"))
+                        umCP_Estado.Observacoes = IIf(Reader.Item("observacoes") Is DBNull.Value, Nothing, Reader.Item("observacoes"))
+                        umCP_Estado.Data = IIf(Reader.Item("data") Is DBNull.Value, Nothing, Reader.Item("data"))
+                        umCP_Estado.Operador = IIf(Reader.Item("Operador") Is DBNull.Value, Nothing, Reader.Item("Operador"))
+                        Lista.Add(umCP_Estado)
                     End While
                 End If
             End Using
@@ -126,13 +126,13 @@ Public Class dalCP_Estados
             Using Reader As IDataReader = defaultDB.ExecuteReader(cmdSelect)
                 If Reader IsNot Nothing Then
                     While Reader.Read
-                        Dim dummyCP_Estado As New clsCP_Estados
-                        dummyCP_Estado.Carta_Porte = IIf(Reader.Item("Carta_Porte") Is DBNull.Value, Nothing, Reader.Item("Carta_Porte"))
-                        dummyCP_Estado.Serie = IIf(Reader.Item("Serie") Is DBNull.Value, Nothing, Reader.Item("Serie"))
-                        dummyCP_Estado.Estado = IIf(Reader.Item("Estado") Is DBNull.Value, Nothing, Reader.Item("Estado"))
-                        dummyCP_Estado.Observacoes = IIf(Reader.Item("observacoes") Is DBNull.Value, Nothing, Reader.Item("observacoes"))
-                        dummyCP_Estado.Data = IIf(Reader.Item("data") Is DBNull.Value, Nothing, Reader.Item("data"))
-                        Lista.Add(dummyCP_Estado)
+                        Dim umCP_Estado As New clsCP_Estados
+                        umCP_Estado.Carta_Porte = IIf(Reader.Item("Carta_Porte") Is DBNull.Value, Nothing, Reader.Item("Carta_Porte"))
+                        umCP_Estado.Serie = IIf(Reader.Item("Serie") Is DBNull.Value, Nothing, Reader.Item("Serie"))
+                        umCP_Estado.Estado = IIf(Reader.Item("Estado") Is DBNull.Value, Nothing, Reader.Item("Estado"))
+                        umCP_Estado.Observacoes = IIf(Reader.Item("observacoes") Is DBNull.Value, Nothing, Reader.Item("observacoes"))
+                        umCP_Estado.Data = IIf(Reader.Item("data") Is DBNull.Value, Nothing, Reader.Item("data"))
+                        Lista.Add(umCP_Estado)
                     End While
                 End If
             End Using
@@ -158,15 +158,15 @@ Public Class dalCP_Estados
 			End Using
 			If dt IsNot Nothing Then
 				For Each row As DataRow In dt.Rows
-					Dim dummyCP_Estado As New clsCP_Estados
+					Dim umCP_Estado As New clsCP_Estados
 					' CInt(Nothing) gives 0 and CDate(Nothing) gives 01/01/0001 00:00:00, so a
 					' NULL carta or date never raises an error here. CStr(Nothing) stays Nothing.
-					dummyCP_Estado.Carta_Porte = CInt(IIf(row.Item("Carta_Porte") Is DBNull.Value, Nothing, row.Item("Carta_Porte")))
-					dummyCP_Estado.Serie = CStr(IIf(row.Item("Serie") Is DBNull.Value, Nothing, row.Item("Serie")))
-					dummyCP_Estado.Estado = CStr(IIf(row.Item("Estado") Is DBNull.Value, Nothing, row.Item("Estado")))
-					dummyCP_Estado.Observacoes = CStr(IIf(row.Item("observacoes") Is DBNull.Value, Nothing, row.Item("observacoes")))
-					dummyCP_Estado.Data = CDate(IIf(row.Item("data") Is DBNull.Value, Nothing, row.Item("data")))
-					Lista.Add(dummyCP_Estado)
+					umCP_Estado.Carta_Porte = CInt(IIf(row.Item("Carta_Porte") Is DBNull.Value, Nothing, row.Item("Carta_Porte")))
+					umCP_Estado.Serie = CStr(IIf(row.Item("Serie") Is DBNull.Value, Nothing, row.Item("Serie")))
+					umCP_Estado.Estado = CStr(IIf(row.Item("Estado") Is DBNull.Value, Nothing, row.Item("Estado")))
+					umCP_Estado.Observacoes = CStr(IIf(row.Item("observacoes") Is DBNull.Value, Nothing, row.Item("observacoes")))
+					umCP_Estado.Data = CDate(IIf(row.Item("data") Is DBNull.Value, Nothing, row.Item("data")))
+					Lista.Add(umCP_Estado)
 				Next
 			End If
 		End Using

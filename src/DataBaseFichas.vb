@@ -26,7 +26,7 @@ Public Class DataBaseFichas
     ''' <summary>
     ''' Usado para Listas de Metodos de Dal, para diminuir acessos a DB
     ''' </summary>
-    Private ListaCach As List(Of DataBaseFicha)
+    Private ListaCache As List(Of DataBaseFicha)
     ''' <summary>
     ''' Time of the last completed load, compared with Now to expire the cache after 60 minutes.
     ''' </summary>
@@ -60,10 +60,10 @@ Public Class DataBaseFichas
     ''' </summary>
     Public Function Lista() As List(Of DataBaseFicha)
 
-        If ListaCach Is Nothing OrElse ListaCach.Count = 0 OrElse DataUpdate.AddMinutes(60) < Now Then
+        If ListaCache Is Nothing OrElse ListaCache.Count = 0 OrElse DataUpdate.AddMinutes(60) < Now Then
             ' The cache is replaced before reading. If the read throws, the next call sees an
             ' empty list and tries again.
-            ListaCach = New List(Of DataBaseFicha)
+            ListaCache = New List(Of DataBaseFicha)
 
             Using cnn As New VistaDBConnection(cnnStr)
                 cnn.Open()
@@ -120,7 +120,7 @@ Public Class DataBaseFichas
                                 If Not String.IsNullOrEmpty(item.Servicos) Then item.Servicos = item.Servicos.Trim()
 
                                 ' Rows without a Nome never enter the list.
-                                If Not String.IsNullOrEmpty(item.Nome) Then ListaCach.Add(item)
+                                If Not String.IsNullOrEmpty(item.Nome) Then ListaCache.Add(item)
 
                             Next
                             ' Set only after every row has been mapped, so a failed read does not
@@ -138,7 +138,7 @@ Public Class DataBaseFichas
 
         ' The cached list object itself is returned. A change made by one caller is seen by every
         ' later caller until the next reload.
-        Return ListaCach
+        Return ListaCache
     End Function
 
     ''' <summary>

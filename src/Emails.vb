@@ -16,12 +16,12 @@ Public Class Emails
             ' If ExecuteNonQuery throws, Commit is never reached and disposing the transaction
             ' rolls the write back.
             Using updateTR As SqlClient.SqlTransaction = oCnn.BeginTransaction
-                Using cmdCliente As New SqlClient.SqlCommand("RegistarEnvioEmail", oCnn, updateTR)
-                    cmdCliente.CommandType = CommandType.StoredProcedure
+                Using cmd As New SqlClient.SqlCommand("RegistarEnvioEmail", oCnn, updateTR)
+                    cmd.CommandType = CommandType.StoredProcedure
                     ' The whole message travels as one serialized parameter, typed by AddWithValue
                     ' from that value.
-                    cmdCliente.Parameters.AddWithValue("@umEmail", Transportes.Global.Common.TextFormat.TextFormatHelper.SerializeObject(Of Classes.Email)(umEmail))
-                    cmdCliente.ExecuteNonQuery()
+                    cmd.Parameters.AddWithValue("@umEmail", Transportes.Global.Common.TextFormat.TextFormatHelper.SerializeObject(Of Classes.Email)(umEmail))
+                    cmd.ExecuteNonQuery()
                 End Using
                 updateTR.Commit()
             End Using

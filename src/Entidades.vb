@@ -52,40 +52,40 @@ Public Class Entidades
     End Sub
 
     Public Function CarregarDadosEntidade(Dados As DataSet) As Classes.Entidade
-        Dim uma As Classes.Entidade = Nothing
+        Dim umaEntidade As Classes.Entidade = Nothing
         If (Dados IsNot Nothing) Then
             If (Dados.Tables.Count > 11) Then
                 If (Dados.Tables(0).Rows.Count > 0) Then
-                    uma = DAL.DALConn.getFicha(Of Classes.Entidade)(Dados.Tables(0))
-                    If (uma IsNot Nothing) Then
-                        uma.AreasNegocio = (From x As DataRow In Dados.Tables(1)
+                    umaEntidade = DAL.DALConn.getFicha(Of Classes.Entidade)(Dados.Tables(0))
+                    If (umaEntidade IsNot Nothing) Then
+                        umaEntidade.AreasNegocio = (From x As DataRow In Dados.Tables(1)
                                 Select New String(CType(x("Area"), Char()))).ToList()
 
-                        uma.Morada = (From x As DataRow In Dados.Tables(2)
+                        umaEntidade.Morada = (From x As DataRow In Dados.Tables(2)
                             Select New Classes.EntidadeMorada With {.Entidade = NullValue(x("Entidade")), .Tipo = NullValue(x("Tipo")), .Descricao = NullValue(x("Descricao")),
                                         .Morada = New Classes.clsMorada With {.Morada = NullValue(x("Morada")), .Nome = NullValue(x("Nome")), .Contacto = NullValue(x("Contacto")), .Telefone = NullValue(x("Telefone")), .Telemovel = NullValue(x("Telemovel")), .Morada1 = NullValue(x("Morada1")), .Morada2 = NullValue(x("Morada2")), .CodigoPostal = NullValue(x("CodigoPostal")), .Cidade = NullValue(x("Cidade")), .Pais = NullValue(x("Pais")), .Estado = NullValue(x("Estado")), .Email = NullValue(x("Email"))}}).FirstOrDefault()
 
-                        uma.Moradas = (From x As DataRow In Dados.Tables(3)
+                        umaEntidade.Moradas = (From x As DataRow In Dados.Tables(3)
                             Select New Classes.EntidadeMorada With {.Entidade = NullValue(x("Entidade")), .Tipo = NullValue(x("Tipo")), .Descricao = NullValue(x("Descricao")), .Morada = New Classes.clsMorada With {.Morada = NullValue(x("Morada"))}}).ToList()
 
-                        uma.Reunioes = (From x As DataRow In Dados.Tables(4)
+                        umaEntidade.Reunioes = (From x As DataRow In Dados.Tables(4)
                                              Select New Classes.Reuniao With {.Reuniao = NullValue(x("Reuniao")), .DataReuniao = NullValue(x("DataReuniao"))}).ToList()
 
-                        uma.Tabelas = DALConn.getLista(Of Classes.EntidadeAnexo)(Dados.Tables(5))
-                        uma.Servicos = DALConn.getLista(Of Classes.clsClienteServico)(Dados.Tables(6))
-                        uma.ContasExternas = DALConn.getFicha(Of Classes.EntidadeContaExterna)(Dados.Tables(7))
-                        uma.Utilizadores = DALConn.getLista(Of Classes.clsUtilizadores)(Dados.Tables(8))
-                        uma.FichaDataBase = DALConn.getFicha(Of Classes.DataBaseFicha)(Dados.Tables(9))
-                        uma.LinksDataBase = (From x In Dados.Tables(10).Rows
+                        umaEntidade.Tabelas = DALConn.getLista(Of Classes.EntidadeAnexo)(Dados.Tables(5))
+                        umaEntidade.Servicos = DALConn.getLista(Of Classes.clsClienteServico)(Dados.Tables(6))
+                        umaEntidade.ContasExternas = DALConn.getFicha(Of Classes.EntidadeContaExterna)(Dados.Tables(7))
+                        umaEntidade.Utilizadores = DALConn.getLista(Of Classes.clsUtilizadores)(Dados.Tables(8))
+                        umaEntidade.FichaDataBase = DALConn.getFicha(Of Classes.DataBaseFicha)(Dados.Tables(9))
+                        umaEntidade.LinksDataBase = (From x In Dados.Tables(10).Rows
                                              Select New String(CType(x("Ficheiro"), Char()))).ToList()
 
-                        uma.DiasRecolha = DALConn.getLista(Of Classes.UtilizadorDiaRecolha)(Dados.Tables(11))
+                        umaEntidade.DiasRecolha = DALConn.getLista(Of Classes.UtilizadorDiaRecolha)(Dados.Tables(11))
 
                     End If
                 End If
             End If
         End If
-        Return uma
+        Return umaEntidade
     End Function
 
     Public Function Ficha(ByVal Entidade As Guid) As Classes.Entidade
@@ -430,9 +430,9 @@ Public Class Entidades
         Using dt As New DataTable
             Using cnn As New SqlClient.SqlConnection(StringCnn)
                 cnn.Open()
-                Using cmdLista As New SqlClient.SqlDataAdapter("getListaEntidadesSituacoes", cnn)
-                    cmdLista.SelectCommand.CommandType = CommandType.StoredProcedure
-                    cmdLista.Fill(dt)
+                Using da As New SqlClient.SqlDataAdapter("getListaEntidadesSituacoes", cnn)
+                    da.SelectCommand.CommandType = CommandType.StoredProcedure
+                    da.Fill(dt)
                 End Using
             End Using
             Devolver = (From x In dt.Rows Select New String(CType(x.item("Situacao"), Char()))).ToList()

@@ -21,29 +21,29 @@ Public Class PedidosCartaPorte
     ''' together with its addresses. Both Morada keys must already be set before this call.
     ''' </summary>
     Private Sub CarregarADPInserir(ByRef cnn As SqlConnection, ByRef trans As SqlTransaction, ByVal Pedido As Classes.PedidoCartaPorte)
-        Using dmd As New SqlCommand("InserirPedidoCartaPorte", cnn, trans)
-            dmd.CommandType = CommandType.StoredProcedure
+        Using cmd As New SqlCommand("InserirPedidoCartaPorte", cnn, trans)
+            cmd.CommandType = CommandType.StoredProcedure
             ' AddWithValue takes the SQL type from each value. A property left as Nothing is sent
             ' as an unsupplied parameter, not as NULL. Only Referencia and Observacoes go through
             ' NullValueDB.
-            dmd.Parameters.AddWithValue("@Cliente", Pedido.Cliente)
-            dmd.Parameters.AddWithValue("@CartaPorte", Pedido.CartaPorte)
-            dmd.Parameters.AddWithValue("@Referencia", NullValueDB(Pedido.Referencia))
-            dmd.Parameters.AddWithValue("@Servico", Pedido.Servico)
-            dmd.Parameters.AddWithValue("@MoradaRemetente", Pedido.MoradaRemetente.Morada)
-            dmd.Parameters.AddWithValue("@MoradaDestinatario", Pedido.MoradaDestinatario.Morada)
-            dmd.Parameters.AddWithValue("@COD", Pedido.COD)
-            dmd.Parameters.AddWithValue("@DAC", Pedido.DAC)
-            dmd.Parameters.AddWithValue("@Observacoes", NullValueDB(Pedido.Observacoes))
-            dmd.Parameters.AddWithValue("@TipoPacote", Pedido.TipoPacote)
-            dmd.Parameters.AddWithValue("@DescricaoVolumes", Pedido.DescricaoVolumes)
-            dmd.Parameters.AddWithValue("@NCaixas", Pedido.NCaixas)
-            dmd.Parameters.AddWithValue("@PesoTotal", Pedido.PesoTotal)
-            dmd.Parameters.AddWithValue("@Comprimento", Pedido.Comprimento)
-            dmd.Parameters.AddWithValue("@Largura", Pedido.Largura)
-            dmd.Parameters.AddWithValue("@Altura", Pedido.Altura)
+            cmd.Parameters.AddWithValue("@Cliente", Pedido.Cliente)
+            cmd.Parameters.AddWithValue("@CartaPorte", Pedido.CartaPorte)
+            cmd.Parameters.AddWithValue("@Referencia", NullValueDB(Pedido.Referencia))
+            cmd.Parameters.AddWithValue("@Servico", Pedido.Servico)
+            cmd.Parameters.AddWithValue("@MoradaRemetente", Pedido.MoradaRemetente.Morada)
+            cmd.Parameters.AddWithValue("@MoradaDestinatario", Pedido.MoradaDestinatario.Morada)
+            cmd.Parameters.AddWithValue("@COD", Pedido.COD)
+            cmd.Parameters.AddWithValue("@DAC", Pedido.DAC)
+            cmd.Parameters.AddWithValue("@Observacoes", NullValueDB(Pedido.Observacoes))
+            cmd.Parameters.AddWithValue("@TipoPacote", Pedido.TipoPacote)
+            cmd.Parameters.AddWithValue("@DescricaoVolumes", Pedido.DescricaoVolumes)
+            cmd.Parameters.AddWithValue("@NCaixas", Pedido.NCaixas)
+            cmd.Parameters.AddWithValue("@PesoTotal", Pedido.PesoTotal)
+            cmd.Parameters.AddWithValue("@Comprimento", Pedido.Comprimento)
+            cmd.Parameters.AddWithValue("@Largura", Pedido.Largura)
+            cmd.Parameters.AddWithValue("@Altura", Pedido.Altura)
 
-            dmd.ExecuteNonQuery()
+            cmd.ExecuteNonQuery()
         End Using
     End Sub
 
@@ -52,7 +52,7 @@ Public Class PedidosCartaPorte
     ''' disposing the transaction rolls every row back. An empty list commits nothing.
     ''' </summary>
     Public Sub Inserir(ByVal Lista As System.Collections.Generic.List(Of Classes.PedidoCartaPorte))
-        Dim dalM As dalMoradas = dalMoradas.GetInstance
+        Dim Moradas As dalMoradas = dalMoradas.GetInstance
         Using cnn As New SqlConnection(StringCnn)
             cnn.Open()
             Using trans As SqlTransaction = cnn.BeginTransaction
@@ -61,9 +61,9 @@ Public Class PedidosCartaPorte
                     ' objects keep the new keys after the call. Addresses are inserted first
                     ' because the request is saved with their keys.
                     Pedido.MoradaRemetente.Morada = Guid.NewGuid
-                    dalM.Inserir(Pedido.MoradaRemetente, cnn, trans)
+                    Moradas.Inserir(Pedido.MoradaRemetente, cnn, trans)
                     Pedido.MoradaDestinatario.Morada = Guid.NewGuid
-                    dalM.Inserir(Pedido.MoradaDestinatario, cnn, trans)
+                    Moradas.Inserir(Pedido.MoradaDestinatario, cnn, trans)
                     CarregarADPInserir(cnn, trans, Pedido)
                 Next
                 trans.Commit()
@@ -76,14 +76,14 @@ Public Class PedidosCartaPorte
     ''' Does the same steps as the list overload, for a single request.
     ''' </summary>
     Public Sub Inserir(ByVal Pedido As Classes.PedidoCartaPorte)
-        Dim dalM As dalMoradas = dalMoradas.GetInstance
+        Dim Moradas As dalMoradas = dalMoradas.GetInstance
         Using cnn As New SqlConnection(StringCnn)
             cnn.Open()
             Using trans As SqlTransaction = cnn.BeginTransaction
                 Pedido.MoradaRemetente.Morada = Guid.NewGuid
-                dalM.Inserir(Pedido.MoradaRemetente, cnn, trans)
+                Moradas.Inserir(Pedido.MoradaRemetente, cnn, trans)
                 Pedido.MoradaDestinatario.Morada = Guid.NewGuid
-                dalM.Inserir(Pedido.MoradaDestinatario, cnn, trans)
+                Moradas.Inserir(Pedido.MoradaDestinatario, cnn, trans)
                 CarregarADPInserir(cnn, trans, Pedido)
                 trans.Commit()
                 cnn.Close()

@@ -534,10 +534,10 @@ Public Class TaxasCombustivel
                 ' The cell is converted to text and parsed back using the current culture. A
                 ' decimal 1.459 becomes "1,459" under a Portuguese culture and parses back to
                 ' 1.459 on the same machine.
-                Dim deg As String = ds.Tables(1).Rows(0)(0)
+                Dim Valor As String = ds.Tables(1).Rows(0)(0)
                 ' When parsing fails, TryParse stores 0, and VB's ByRef copy-out writes that into
                 ' ValorGasoleoReferencia. With no row, the value keeps its default.
-                Decimal.TryParse(deg, res.ValorGasoleoReferencia)
+                Decimal.TryParse(Valor, res.ValorGasoleoReferencia)
             End If
         End Using
         Return res
@@ -560,16 +560,16 @@ Public Class TaxasCombustivel
             End Using
             res.Taxas = getLista(Of TaxaCombustivel)(ds.Tables(0), "")
             If ds.Tables(1) IsNot Nothing AndAlso ds.Tables(1).Rows.Count > 0 Then
-                Dim deg As String = ds.Tables(1).Rows(0)(0)
-                Decimal.TryParse(deg, res.ValorGasoleoReferencia)
+                Dim Valor As String = ds.Tables(1).Rows(0)(0)
+                Decimal.TryParse(Valor, res.ValorGasoleoReferencia)
             End If
             If ds.Tables(2) IsNot Nothing AndAlso ds.Tables(2).Rows.Count > 0 Then
                 ' The date goes through the same text round trip as the price, so the current
                 ' culture must be able to read back what it wrote.
-                Dim deg As String = ds.Tables(2).Rows(0)(0)
+                Dim Data As String = ds.Tables(2).Rows(0)(0)
                 ' A failed parse sets res.Data to Date.MinValue. With no row in the third set, the
                 ' date keeps its default.
-                Date.TryParse(deg, res.Data)
+                Date.TryParse(Data, res.Data)
             End If
         End Using
         Return res

@@ -7,7 +7,7 @@ Partial Public Class dalCartas_Porte
     ''' <summary> Devolve um objecto com o n em causa. </summary>
     Public Function PesquisaNumeroCartaPorteExt(Numero_Carta_Porte_Ext As String, Empresa As String) As clsCartas_Porte
         ' Stays Nothing when no row matches, and callers get Nothing back.
-        Dim Lista As clsCartas_Porte = Nothing
+        Dim Carta As clsCartas_Porte = Nothing
         Using cn As New SqlConnection(StringCnn)
             cn.Open()
 
@@ -22,18 +22,18 @@ Partial Public Class dalCartas_Porte
                     ' Only the first matching row is read. Further rows for the same external
                     ' number and company are ignored.
                     If dr.Read Then
-                        Lista = New clsCartas_Porte()
+                        Carta = New clsCartas_Porte()
                         ' Columns are read by ordinal, so the procedure must return Serie,
                         ' Carta_Porte and CartaPorte first, in that order. CStr throws on a NULL
                         ' Serie.
-                        Lista.Serie = CStr(dr.Item(0))
-                        Lista.Carta_Porte = dr.Item(1)
-                        Lista.CartaPorte = dr.Item(2)
+                        Carta.Serie = CStr(dr.Item(0))
+                        Carta.Carta_Porte = dr.Item(1)
+                        Carta.CartaPorte = dr.Item(2)
                     End If
                 End Using
             End Using
         End Using
-        Return Lista
+        Return Carta
     End Function
 
     ''' <summary>

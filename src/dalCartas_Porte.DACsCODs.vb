@@ -14,15 +14,15 @@ Partial Public Class dalCartas_Porte
             ' them as one batch. If no waybill is selected, the transaction commits nothing and
             ' this id is still returned.
             newGuid = Guid.NewGuid
-            Using ECM As New SqlClient.SqlConnection(DALConn.StringCnn)
-                ECM.Open()
-                Using trans As SqlTransaction = ECM.BeginTransaction
+            Using cnn As New SqlClient.SqlConnection(DALConn.StringCnn)
+                cnn.Open()
+                Using trans As SqlTransaction = cnn.BeginTransaction
                     For Each umCliente As clsCliente_Carta_Porte_DACs In Lista
                         For Each umaCarta As clsCarta_Porte_DACs In umCliente.Cartas_Porte
                             If umaCarta.Selecionada Then
                                 ' The command must carry trans, because SqlClient refuses a
                                 ' command on this connection while its transaction is open.
-                                Dim cmd As New SqlClient.SqlCommand("Registo_Envio_Cartas_Portes_DACs", ECM, trans)
+                                Dim cmd As New SqlClient.SqlCommand("Registo_Envio_Cartas_Portes_DACs", cnn, trans)
                                 cmd.CommandType = CommandType.StoredProcedure
                                 cmd.Parameters.AddWithValue("@ID_Envio", newGuid)
                                 cmd.Parameters.AddWithValue("@Carta_Porte", umaCarta.Carta_Porte)
@@ -47,14 +47,14 @@ Partial Public Class dalCartas_Porte
     Public Function Ver_Cartas_Portes_DACs_Abertas_Exportar(Empresa As String) As DataTable
         Dim Tabela As New DataTable
         Dim Lista As New List(Of clsCliente_Carta_Porte_DACs)
-        Using ECM As New SqlConnection(DALConn.StringCnn)
-            ECM.Open()
-            Using da As New SqlDataAdapter("Ver_Cartas_Porte_DACs_Abertas", ECM)
+        Using cnn As New SqlConnection(DALConn.StringCnn)
+            cnn.Open()
+            Using da As New SqlDataAdapter("Ver_Cartas_Porte_DACs_Abertas", cnn)
                 da.SelectCommand.CommandType = CommandType.StoredProcedure
                 ' A Nothing or empty Empresa is sent as NULL rather than as text.
                 da.SelectCommand.Parameters.AddWithValue("@Empresa", If(String.IsNullOrEmpty(Empresa), DBNull.Value, Empresa))
                 da.Fill(Tabela)
-                ECM.Close()
+                cnn.Close()
             End Using
         End Using
         Return Tabela
@@ -123,16 +123,16 @@ Partial Public Class dalCartas_Porte
     ''' </summary>
     Public Function Ver_Cartas_Portes_DACs_Falta_Assinatura(Empresa As String) As List(Of clsCliente_Carta_Porte_DACs)
         Dim Lista As New List(Of clsCliente_Carta_Porte_DACs)
-        Using ECM As New SqlConnection(DALConn.StringCnn)
-            ECM.Open()
-            Using cmd As New SqlClient.SqlDataAdapter("Ver_Cartas_Porte_DACs_Falta_Assinatura", ECM)
+        Using cnn As New SqlConnection(DALConn.StringCnn)
+            cnn.Open()
+            Using cmd As New SqlClient.SqlDataAdapter("Ver_Cartas_Porte_DACs_Falta_Assinatura", cnn)
                 Dim dt As New DataTable
                 cmd.SelectCommand.CommandType = CommandType.StoredProcedure
                 cmd.SelectCommand.Parameters.AddWithValue("@Empresa", If(String.IsNullOrEmpty(Empresa), DBNull.Value, Empresa))
                 cmd.Fill(dt)
                 ' The fill is complete before the connection closes, so the grouping below works
                 ' only on the in-memory table.
-                ECM.Close()
+                cnn.Close()
 
                 If dt IsNot Nothing Then
                     For Each umaRow As DataRow In dt.Rows
@@ -182,9 +182,9 @@ Partial Public Class dalCartas_Porte
     ''' NULL, not as blanks or zeros.
     ''' </summary>
     Public Sub Alterar_Carta_Porte_DACs(umaCarta_Porte As clsCarta_Porte_DACs)
-        Using ECM As New SqlClient.SqlConnection(DALConn.StringCnn)
-            ECM.Open()
-            Using cmd As New SqlClient.SqlCommand("Alterar_Cartas_Porte_DAC", ECM)
+        Using cnn As New SqlClient.SqlConnection(DALConn.StringCnn)
+            cnn.Open()
+            Using cmd As New SqlClient.SqlCommand("Alterar_Cartas_Porte_DAC", cnn)
                 cmd.CommandType = CommandType.StoredProcedure
                 ' A Carta_Porte of 0 is sent as NULL.
                 cmd.Parameters.AddWithValue("@Carta_Porte", If(umaCarta_Porte.Carta_Porte = 0, DBNull.Value, umaCarta_Porte.Carta_Porte))
@@ -209,9 +209,9 @@ Partial Public Class dalCartas_Porte
     ''' Valor.
     ''' </summary>
     Public Sub Alterar_Carta_Porte_CODs(umaCarta_Porte As clsCarta_Porte_CODs)
-        Using ECM As New SqlClient.SqlConnection(DALConn.StringCnn)
-            ECM.Open()
-            Using cmd As New SqlClient.SqlCommand("Alterar_Cartas_Porte_COD", ECM)
+        Using cnn As New SqlClient.SqlConnection(DALConn.StringCnn)
+            cnn.Open()
+            Using cmd As New SqlClient.SqlCommand("Alterar_Cartas_Porte_COD", cnn)
                 cmd.CommandType = CommandType.StoredProcedure
                 cmd.Parameters.AddWithValue("@Carta_Porte", If(umaCarta_Porte.Carta_Porte = 0, DBNull.Value, umaCarta_Porte.Carta_Porte))
                 cmd.Parameters.AddWithValue("@Serie", If(String.IsNullOrEmpty(umaCarta_Porte.Serie), DBNull.Value, umaCarta_Porte.Serie))
@@ -240,15 +240,15 @@ Partial Public Class dalCartas_Porte
     Public Function Ver_Cartas_Portes_CODs_Abertas_Exportar(Empresa As String) As DataTable
         Dim Tabela As New DataTable
         Dim Lista As New List(Of clsCliente_Carta_Porte_CODs)
-        Using ECM As New SqlConnection(DALConn.StringCnn)
-            ECM.Open()
-            Using da As New SqlDataAdapter("Ver_Cartas_Porte_CODs_Abertas", ECM)
+        Using cnn As New SqlConnection(DALConn.StringCnn)
+            cnn.Open()
+            Using da As New SqlDataAdapter("Ver_Cartas_Porte_CODs_Abertas", cnn)
                 da.SelectCommand.CommandType = CommandType.StoredProcedure
                 ' A Nothing or empty Empresa is sent as NULL.
                 da.SelectCommand.Parameters.AddWithValue("@Empresa", If(String.IsNullOrEmpty(Empresa), DBNull.Value, Empresa))
                 Dim dt As New DataTable
                 da.Fill(Tabela)
-                ECM.Close()
+                cnn.Close()
             End Using
         End Using
         Return Tabela
@@ -261,13 +261,13 @@ Partial Public Class dalCartas_Porte
         Dim newGuid As New Guid
         If Lista IsNot Nothing Then
             newGuid = Guid.NewGuid
-            Using ECM As New SqlClient.SqlConnection(DALConn.StringCnn)
-                ECM.Open()
-                Using trans As SqlTransaction = ECM.BeginTransaction
+            Using cnn As New SqlClient.SqlConnection(DALConn.StringCnn)
+                cnn.Open()
+                Using trans As SqlTransaction = cnn.BeginTransaction
                     For Each umCliente As clsCliente_Carta_Porte_CODs In Lista
                         For Each umaCarta As clsCarta_Porte_CODs In umCliente.Cartas_Porte
                             If umaCarta.Selecionada Then
-                                Dim cmd As New SqlClient.SqlCommand("Registo_Envio_Cartas_Portes_CODs", ECM, trans)
+                                Dim cmd As New SqlClient.SqlCommand("Registo_Envio_Cartas_Portes_CODs", cnn, trans)
                                 cmd.CommandType = CommandType.StoredProcedure
                                 cmd.Parameters.AddWithValue("@ID_Envio", newGuid)
                                 cmd.Parameters.AddWithValue("@Carta_Porte", umaCarta.Carta_Porte)

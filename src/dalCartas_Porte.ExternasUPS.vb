@@ -21,12 +21,12 @@ Partial Public Class dalCartas_Porte
 
         Dim ds As New DataSet
         Try
-            Using cliente As New SqlClient.SqlConnection(DALConn.StringCnn)
+            Using cn As New SqlClient.SqlConnection(DALConn.StringCnn)
                 ' The connection is opened here and closed when the Using ends. All mapping below
                 ' works on the filled DataSet after the connection is gone.
-                cliente.Open()
+                cn.Open()
 
-                Using da = New SqlClient.SqlDataAdapter("Ver_Cartas_Porte_N_Ext_UPS", cliente)
+                Using da = New SqlClient.SqlDataAdapter("Ver_Cartas_Porte_N_Ext_UPS", cn)
                     da.SelectCommand.CommandType = CommandType.StoredProcedure
                     ' Each code is split into its own element, for example "ABC12345" becomes
                     ' <SERIE>ABC</SERIE><NUMERO>12345</NUMERO>. An empty list still sends one

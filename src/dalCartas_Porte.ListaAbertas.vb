@@ -13,7 +13,7 @@ Partial Public Class dalCartas_Porte
     ''' </summary>
     Public Function ListaAbertas() As List(Of clsCliente_Cartas_Porte)
 
-        Dim lista_Json As New List(Of clsCliente_Cartas_Porte)
+        Dim lista_Clientes As New List(Of clsCliente_Cartas_Porte)
 
         Using ds As New DataSet
             Using cn As New SqlConnection(DALConn.StringCnn)
@@ -33,7 +33,7 @@ Partial Public Class dalCartas_Porte
             For Each dr As DataRow In ds.Tables(0).Rows
                 ' The note is attached to whatever entry Pesquisa_Cliente_Lista returns for this
                 ' row's username. The whole row is passed along with it.
-                Dim Utilizador as  clsCliente_Cartas_Porte = Pesquisa_Cliente_Lista(lista_Json, dr("username"), dr)
+                Dim Utilizador as  clsCliente_Cartas_Porte = Pesquisa_Cliente_Lista(lista_Clientes, dr("username"), dr)
 
 
                 Dim CP As New clsSCartas_Porte
@@ -113,7 +113,7 @@ Partial Public Class dalCartas_Porte
 
             Next
         End Using
-        Return lista_Json
+        Return lista_Clientes
 
     End Function
 

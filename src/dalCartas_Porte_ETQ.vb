@@ -21,31 +21,31 @@ Partial Public Class dalCartas_Porte
 
                     mySQLCommand.CommandType = CommandType.StoredProcedure
 
-                    Dim param4 As New SqlClient.SqlParameter("@CartaPorte", SqlDbType.NVarChar, 20)
-                    param4.Value = umaCarta_Porte.CartaPorte
-                    param4.Direction = ParameterDirection.Output
+                    Dim paramCarta_Porte As New SqlClient.SqlParameter("@CartaPorte", SqlDbType.NVarChar, 20)
+                    paramCarta_Porte.Value = umaCarta_Porte.CartaPorte
+                    paramCarta_Porte.Direction = ParameterDirection.Output
 
-                    Dim param1 As New SqlClient.SqlParameter("@Carta_Porte", SqlDbType.Int)
-                    param1.Value = umaCarta_Porte.Carta_Porte
-                    param1.Direction = ParameterDirection.Output
+                    Dim paramNumCarta_Porte As New SqlClient.SqlParameter("@Carta_Porte", SqlDbType.Int)
+                    paramNumCarta_Porte.Value = umaCarta_Porte.Carta_Porte
+                    paramNumCarta_Porte.Direction = ParameterDirection.Output
 
-                    Dim param2 As New SqlClient.SqlParameter("@Serie", SqlDbType.NVarChar, 5)
-                    param2.Value = If(String.IsNullOrEmpty(umaCarta_Porte.Serie), DBNull.Value, umaCarta_Porte.Serie)
+                    Dim paramSerie As New SqlClient.SqlParameter("@Serie", SqlDbType.NVarChar, 5)
+                    paramSerie.Value = If(String.IsNullOrEmpty(umaCarta_Porte.Serie), DBNull.Value, umaCarta_Porte.Serie)
                     ' An empty Serie is sent as output only, so the procedure picks the series. A
                     ' given Serie goes in and may be replaced on return.
-                    param2.Direction = If(String.IsNullOrEmpty(umaCarta_Porte.Serie), ParameterDirection.Output, ParameterDirection.InputOutput)
+                    paramSerie.Direction = If(String.IsNullOrEmpty(umaCarta_Porte.Serie), ParameterDirection.Output, ParameterDirection.InputOutput)
 
-                    mySQLCommand.Parameters.Add(param1)
-                    mySQLCommand.Parameters.Add(param2)
-                    mySQLCommand.Parameters.Add(param4)
+                    mySQLCommand.Parameters.Add(paramNumCarta_Porte)
+                    mySQLCommand.Parameters.Add(paramSerie)
+                    mySQLCommand.Parameters.Add(paramCarta_Porte)
                     mySQLCommand.ExecuteNonQuery()
 
                     ' The output values overwrite the caller's object. Commit happens only after
                     ' they are read. An exception before Commit leaves the transaction uncommitted
                     ' when the Using block disposes it.
-                    umaCarta_Porte.Serie = param2.Value
-                    umaCarta_Porte.Carta_Porte = param1.Value
-                    umaCarta_Porte.CartaPorte = param4.Value
+                    umaCarta_Porte.Serie = paramSerie.Value
+                    umaCarta_Porte.Carta_Porte = paramNumCarta_Porte.Value
+                    umaCarta_Porte.CartaPorte = paramCarta_Porte.Value
                     trans.Commit()
                 End Using
             End Using

@@ -67,13 +67,13 @@ Public Class dalCodigos_Postais
             If reader IsNot Nothing Then
                 Do While reader.Read
 
-                    Dim MedidaProduto As New clsCodigos_Postais
+                    Dim umCodigo_Postal As New clsCodigos_Postais
                     ' CStr throws on DBNull, so NULL columns are turned into Nothing first. IIf
                     ' evaluates both branches, so each column is read twice.
-                    MedidaProduto.Pais = CStr(IIf(reader("Pais") Is DBNull.Value, Nothing, reader("Pais")))
-                    MedidaProduto.Codigo_Postal = CStr(IIf(reader("Codigo_Postal") Is DBNull.Value, Nothing, reader("Codigo_Postal")))
-                    MedidaProduto.Localidade = CStr(IIf(reader("Localidade") Is DBNull.Value, Nothing, reader("Localidade")))
-                    listaCodigos.Add(MedidaProduto)
+                    umCodigo_Postal.Pais = CStr(IIf(reader("Pais") Is DBNull.Value, Nothing, reader("Pais")))
+                    umCodigo_Postal.Codigo_Postal = CStr(IIf(reader("Codigo_Postal") Is DBNull.Value, Nothing, reader("Codigo_Postal")))
+                    umCodigo_Postal.Localidade = CStr(IIf(reader("Localidade") Is DBNull.Value, Nothing, reader("Localidade")))
+                    listaCodigos.Add(umCodigo_Postal)
 
 
                 Loop
@@ -86,7 +86,7 @@ Public Class dalCodigos_Postais
 
 
     Public Function Ver_Codigos_Postais(Pais As String, Codigo_Postal As String) As DataTable
-        Dim MedidasProdutos As DataTable = Nothing
+        Dim CodigosPostais As DataTable = Nothing
 
         ' Enterprise Library passes these values to the procedure's parameters by position, so the
         ' argument order must stay Pais, then Codigo_Postal.
@@ -94,16 +94,16 @@ Public Class dalCodigos_Postais
             If ds IsNot Nothing AndAlso ds.Tables.Count > 0 Then
                 ' Only the first result table is returned. The result is Nothing when the
                 ' procedure returns no table.
-                MedidasProdutos = ds.Tables.Item(0)
+                CodigosPostais = ds.Tables.Item(0)
             End If
         End Using
 
-        Return MedidasProdutos
+        Return CodigosPostais
     End Function
 
 
     Public Function Ficha(Pais As String, Codigo_Postal As String, Localidade As String) As clsCodigos_Postais
-        Dim MedidaProduto As clsCodigos_Postais = Nothing
+        Dim umCodigo_Postal As clsCodigos_Postais = Nothing
 
         Using comando As DbCommand = defaultDB.GetStoredProcCommand("ver_Codigo_Postal")
             defaultDB.AddInParameter(comando, "Pais", DbType.String, If(Not String.IsNullOrEmpty(Pais), Pais, DBNull.Value))
@@ -113,16 +113,16 @@ Public Class dalCodigos_Postais
                 If reader IsNot Nothing Then
                     ' Only the first row is used. Nothing is returned when no row matches.
                     If reader.Read Then
-                        MedidaProduto = New clsCodigos_Postais
-                        MedidaProduto.Pais = CStr(IIf(reader("Pais") Is DBNull.Value, Nothing, reader("Pais")))
-                        MedidaProduto.Codigo_Postal = CStr(IIf(reader("Codigo_Postal") Is DBNull.Value, Nothing, reader("Codigo_Postal")))
-                        MedidaProduto.Localidade = CStr(IIf(reader("Localidade") Is DBNull.Value, Nothing, reader("Localidade")))
+                        umCodigo_Postal = New clsCodigos_Postais
+                        umCodigo_Postal.Pais = CStr(IIf(reader("Pais") Is DBNull.Value, Nothing, reader("Pais")))
+                        umCodigo_Postal.Codigo_Postal = CStr(IIf(reader("Codigo_Postal") Is DBNull.Value, Nothing, reader("Codigo_Postal")))
+                        umCodigo_Postal.Localidade = CStr(IIf(reader("Localidade") Is DBNull.Value, Nothing, reader("Localidade")))
                     End If
                 End If
             End Using
         End Using
 
-        Return MedidaProduto
+        Return umCodigo_Postal
     End Function
 
     Public Sub GravarInternos(CodigosPostais As List(Of CodigoPostalInterno))

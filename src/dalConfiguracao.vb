@@ -45,7 +45,7 @@ Inherits dalBase
 		Using cnn As New SqlConnection(DALConn.StringCnn)
 			cnn.Open()
 			Using trans As SqlTransaction = cnn.BeginTransaction
-				Dim zsLista As String = ""
+				Dim Contas As String = ""
 
 				InserirParametro(cnn, trans, "SMTP_Server", Parametros.SMTP_Server)
 				InserirParametro(cnn, trans, "SMTP_User", Parametros.SMTP_User)
@@ -79,12 +79,12 @@ Inherits dalBase
 				' Joins the accounts with ";" and drops the trailing separator, e.g. {"A","B"}
 				' gives "A;B;" then "A;B". An empty list stays "". An account that contains ";"
 				' comes back as two accounts when loaded.
-				zsLista = ""
+				Contas = ""
 				For Each text As String In Parametros.UPS_Contas
-					zsLista = zsLista & text & ";"
+					Contas = Contas & text & ";"
 				Next
-				If zsLista.EndsWith(";") = True Then zsLista = zsLista.Substring(0, zsLista.Length - 1)
-				InserirParametro(cnn, trans, "UPS_Contas", zsLista)
+				If Contas.EndsWith(";") = True Then Contas = Contas.Substring(0, Contas.Length - 1)
+				InserirParametro(cnn, trans, "UPS_Contas", Contas)
 
 				InserirParametro(cnn, trans, "UPS_User", Parametros.UPS_User)
 				InserirParametro(cnn, trans, "UPS_Password", Parametros.UPS_Password)
@@ -97,15 +97,15 @@ Inherits dalBase
 				InserirParametro(cnn, trans, "ChronopostFolder", Parametros.ChronopostFolder)
 
 				' Ochoa
-				zsLista = ""
+				Contas = ""
 				For Each text As String In Parametros.Ochoa_Contas
-					zsLista = zsLista & text & ";"
+					Contas = Contas & text & ";"
 				Next
-				If zsLista.EndsWith(";") = True Then zsLista = zsLista.Substring(0, zsLista.Length - 1)
+				If Contas.EndsWith(";") = True Then Contas = Contas.Substring(0, Contas.Length - 1)
 				' The Ochoa account list is saved under "Ochoa_Conta" and the single account under
 				' "Ochoa_Conta_". Parametros reads the same two keys, so a rename must be made on
 				' both sides.
-				InserirParametro(cnn, trans, "Ochoa_Conta", zsLista)
+				InserirParametro(cnn, trans, "Ochoa_Conta", Contas)
 				InserirParametro(cnn, trans, "Ochoa_Conta_", Parametros.Ochoa_Conta)
 				InserirParametro(cnn, trans, "Ochoa_Password", Seguranca.Encriptar(Parametros.Ochoa_Password))
 
@@ -114,22 +114,22 @@ Inherits dalBase
 				InserirParametro(cnn, trans, "Medur_Praca", Parametros.Medur_Praca)
 
 				' Transporta
-				zsLista = ""
+				Contas = ""
 				For Each item As String In Parametros.Transporta_Contas
-					zsLista = zsLista & item & ";"
+					Contas = Contas & item & ";"
 				Next
-				If zsLista.EndsWith(";") = True Then zsLista = zsLista.Substring(0, zsLista.Length - 1)
-				InserirParametro(cnn, trans, "Transporta_Contas", zsLista)
+				If Contas.EndsWith(";") = True Then Contas = Contas.Substring(0, Contas.Length - 1)
+				InserirParametro(cnn, trans, "Transporta_Contas", Contas)
 				InserirParametro(cnn, trans, "TransportaContaDAC", Parametros.TransportaContaDAC)
 				InserirParametro(cnn, trans, "TransportaFolder", Parametros.TransportaFolder)
 
 				' Redur
-				zsLista = ""
+				Contas = ""
 				For Each item As String In Parametros.Redur_Contas
-					zsLista = zsLista & item & ";"
+					Contas = Contas & item & ";"
 				Next
-				If zsLista.EndsWith(";") = True Then zsLista = zsLista.Substring(0, zsLista.Length - 1)
-				InserirParametro(cnn, trans, "Redur_Contas", zsLista)
+				If Contas.EndsWith(";") = True Then Contas = Contas.Substring(0, Contas.Length - 1)
+				InserirParametro(cnn, trans, "Redur_Contas", Contas)
 				InserirParametro(cnn, trans, "Redur_Prefixo_Cliente", Parametros.Redur_Prefixo_Cliente)
 				InserirParametro(cnn, trans, "Redur_Codigo_Cliente", Parametros.Redur_Codigo_Cliente)
 				InserirParametro(cnn, trans, "Redur_Codigo_Remetente", Parametros.Redur_Codigo_Remetente)
@@ -139,12 +139,12 @@ Inherits dalBase
 				InserirParametro(cnn, trans, "RedurFolder", Parametros.RedurFolder)
 
 				' GLS
-				zsLista = ""
+				Contas = ""
 				For Each item As String In Parametros.GLS_Contas
-					zsLista = zsLista & item & ";"
+					Contas = Contas & item & ";"
 				Next
-				If zsLista.EndsWith(";") = True Then zsLista = zsLista.Substring(0, zsLista.Length - 1)
-				InserirParametro(cnn, trans, "GLS_Contas", zsLista)
+				If Contas.EndsWith(";") = True Then Contas = Contas.Substring(0, Contas.Length - 1)
+				InserirParametro(cnn, trans, "GLS_Contas", Contas)
 				InserirParametro(cnn, trans, "GLSFile", Parametros.GLSFile)
 				InserirParametro(cnn, trans, "GLSFolder", Parametros.GLSFolder)
 

@@ -53,11 +53,11 @@ Public Class dalEmpresa_Servicos
         Using Tabela As New DataTable
             Using connection As New SqlClient.SqlConnection(StringCnn)
                 connection.Open()
-                Using cmd As New SqlClient.SqlDataAdapter("ver_Empresa_Servicos", connection)
-                    cmd.SelectCommand.CommandType = CommandType.StoredProcedure
+                Using da As New SqlClient.SqlDataAdapter("ver_Empresa_Servicos", connection)
+                    da.SelectCommand.CommandType = CommandType.StoredProcedure
                     ' AddWithValue takes the parameter type from the value passed in.
-                    cmd.SelectCommand.Parameters.AddWithValue("@Empresa", Empresa)
-                    cmd.Fill(Tabela)
+                    da.SelectCommand.Parameters.AddWithValue("@Empresa", Empresa)
+                    da.Fill(Tabela)
                 End Using
             End Using
             ' The table is already filled, so the rows are mapped after the connection has closed.

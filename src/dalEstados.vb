@@ -131,7 +131,7 @@ Public Class dalEstados
     ''' </summary>
     Public Function ListaIncidencias(ByVal Tipo As TiposIncidencia) As List(Of Incidencia)
         Dim Lista As List(Of Incidencia)
-        Using Estados As New DataTable
+        Using Incidencias As New DataTable
             Using CNN As New SqlClient.SqlConnection(StringCnn)
                 ' The connection is opened before Fill, so Fill leaves it open; it is then
                 ' closed explicitly, and the Using block closes it if Fill throws.
@@ -139,13 +139,13 @@ Public Class dalEstados
                 Using dap As New SqlClient.SqlDataAdapter("verIncidencias", CNN)
                     dap.SelectCommand.CommandType = CommandType.StoredProcedure
                     dap.SelectCommand.Parameters.AddWithValue("@Tipo", If(Tipo = TiposIncidencia.Proc, "P", "R"))
-                    dap.Fill(Estados)
+                    dap.Fill(Incidencias)
                     CNN.Close()
                 End Using
             End Using
             ' The list must be built here, before the table is disposed at the end of its
             ' Using block.
-            Lista = getLista(Of Incidencia)(Estados)
+            Lista = getLista(Of Incidencia)(Incidencias)
         End Using
         Return Lista
     End Function

@@ -734,14 +734,14 @@ Public Class dalServicos : Inherits dalBase
         Dim ds As New DataSet()
         Using cnn As New SqlClient.SqlConnection(StringCnn)
             cnn.Open()
-            Using daTotais As New SqlClient.SqlDataAdapter("getEmpresaClienteTabelaPrecos", cnn)
-                daTotais.SelectCommand.CommandType = CommandType.StoredProcedure
-                daTotais.SelectCommand.Parameters.AddWithValue("@Cliente", Cliente)
+            Using da As New SqlClient.SqlDataAdapter("getEmpresaClienteTabelaPrecos", cnn)
+                da.SelectCommand.CommandType = CommandType.StoredProcedure
+                da.SelectCommand.Parameters.AddWithValue("@Cliente", Cliente)
 
                 ' The list of service codes is serialized into a single text parameter.
-                daTotais.SelectCommand.Parameters.AddWithValue("@Servicos", TextFormatHelper.SerializeObject(Servicos))
-                daTotais.SelectCommand.Parameters.AddWithValue("@Tipo", Tipo)
-                daTotais.Fill(ds)
+                da.SelectCommand.Parameters.AddWithValue("@Servicos", TextFormatHelper.SerializeObject(Servicos))
+                da.SelectCommand.Parameters.AddWithValue("@Tipo", Tipo)
+                da.Fill(ds)
             End Using
 
         End Using
@@ -816,12 +816,12 @@ Public Class dalServicos : Inherits dalBase
 
             ' The row is located by carta_porte, and the new volumetric value and weight are
             ' written together. There is no client-side transaction.
-            Using cmd2 As SqlClient.SqlCommand = New SqlClient.SqlCommand("SetVolumetriaServico", cnn)
-                cmd2.CommandType = CommandType.StoredProcedure
-                cmd2.Parameters.AddWithValue("@CartaPorte", carta_porte)
-                cmd2.Parameters.AddWithValue("@ValorVolumetria", volumetria)
-                cmd2.Parameters.AddWithValue("@Peso", peso)
-                cmd2.ExecuteNonQuery()
+            Using cmd As SqlClient.SqlCommand = New SqlClient.SqlCommand("SetVolumetriaServico", cnn)
+                cmd.CommandType = CommandType.StoredProcedure
+                cmd.Parameters.AddWithValue("@CartaPorte", carta_porte)
+                cmd.Parameters.AddWithValue("@ValorVolumetria", volumetria)
+                cmd.Parameters.AddWithValue("@Peso", peso)
+                cmd.ExecuteNonQuery()
 
             End Using
 
@@ -835,12 +835,12 @@ Public Class dalServicos : Inherits dalBase
 
             ' Serie and carta_porte are sent together to locate the rows, and the weight is
             ' written to them.
-            Using cmd2 As SqlClient.SqlCommand = New SqlClient.SqlCommand("setVolumetriaServicoCpPacotes", cnn)
-                cmd2.CommandType = CommandType.StoredProcedure
-                cmd2.Parameters.AddWithValue("@CartaPorte", carta_porte)
-                cmd2.Parameters.AddWithValue("@Serie", serie)
-                cmd2.Parameters.AddWithValue("@Peso", peso)
-                cmd2.ExecuteNonQuery()
+            Using cmd As SqlClient.SqlCommand = New SqlClient.SqlCommand("setVolumetriaServicoCpPacotes", cnn)
+                cmd.CommandType = CommandType.StoredProcedure
+                cmd.Parameters.AddWithValue("@CartaPorte", carta_porte)
+                cmd.Parameters.AddWithValue("@Serie", serie)
+                cmd.Parameters.AddWithValue("@Peso", peso)
+                cmd.ExecuteNonQuery()
 
             End Using
 

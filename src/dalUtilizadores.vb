@@ -33,7 +33,7 @@ Public Class dalUtilizadores
     End Function
 
     Public Function getCarregarAvisoExtendAreaUtilizador(Codigo_Postal As String, PaisOrigem As String, Localidade As String) As List(Of String)
-        Using dtPassagens As New DataTable
+        Using dtAvisos As New DataTable
             Using SQLconnection As New SqlConnection(DAL.DALConn.StringCnn)
                 SQLconnection.Open()
                 Using ad As New SqlDataAdapter("getCarregarAvisoExtendAreaUtilizador", SQLconnection)
@@ -43,15 +43,15 @@ Public Class dalUtilizadores
                     ad.SelectCommand.Parameters.AddWithValue("@Codigo_Postal", If(String.IsNullOrEmpty(Codigo_Postal), "", Codigo_Postal))
                     ad.SelectCommand.Parameters.AddWithValue("@PaisOrigem", If(String.IsNullOrEmpty(PaisOrigem), "", PaisOrigem))
                     ad.SelectCommand.Parameters.AddWithValue("@Localidade", If(String.IsNullOrEmpty(Localidade), "", Localidade))
-                    ad.Fill(dtPassagens)
+                    ad.Fill(dtAvisos)
                 End Using
                 SQLconnection.Close()
             End Using
             ' The table always exists here, so no rows means an empty list, not Nothing.
-            If (dtPassagens IsNot Nothing) Then
+            If (dtAvisos IsNot Nothing) Then
                 ' Each "Extra" value is converted through Char() into a new string. A DBNull value
                 ' throws InvalidCastException at the cast.
-                Return (From x In dtPassagens.Rows Select New String(CType(x("Extra"), Char()))).ToList
+                Return (From x In dtAvisos.Rows Select New String(CType(x("Extra"), Char()))).ToList
             End If
         End Using
         Return Nothing
@@ -387,13 +387,13 @@ Public Class dalUtilizadores
         End If
         Using SQLconnection As New SqlConnection(DALConn.StringCnn)
             SQLconnection.Open()
-            Dim mydt As Integer
+            Dim NumeroUtilizadores As Integer
             ' No CommandType is set, so the name runs as a text batch. That executes the procedure
             ' by name, and only works because it takes no parameters.
             Using SQLcommand As New SqlCommand("getTotalUtilizadores", SQLconnection)
                 ' The scalar result converts implicitly to Integer. An empty result gives Nothing,
                 ' which converts to 0.
-                mydt = SQLcommand.ExecuteScalar
+                NumeroUtilizadores = SQLcommand.ExecuteScalar
             End Using
             ' The list reloads only when the row count from getTotalUtilizadores differs from the
             ' cached count, or when the last load is more than 60 minutes old. Loaded at 10:00, it
@@ -401,7 +401,7 @@ Public Class dalUtilizadores
             ' not seen until then.
             ' One call at a time checks and refills the shared list.
             SyncLock Me
-                If (ListaUtilizadores.Count <> mydt OrElse DataUpdate.AddMinutes(60) < Now) Then
+                If (ListaUtilizadores.Count <> NumeroUtilizadores OrElse DataUpdate.AddMinutes(60) < Now) Then
                     ' Clear and refill act on the same list instance that earlier calls returned, so
                     ' callers still holding it see its contents change.
                     ListaUtilizadores.Clear()
@@ -452,25 +452,25 @@ Public Class dalUtilizadores
         Dim u As clsUtilizadores = Nothing
         Using SQLconnection As New SqlConnection(DALConn.StringCnn)
             SQLconnection.Open()
-            Using myData1 As New DataSet
+            Using myData As New DataSet
                 Using ad As New SqlDataAdapter("ver_Utilizador", SQLconnection)
                     ad.SelectCommand.CommandType = CommandType.StoredProcedure
                     ad.SelectCommand.Parameters.AddWithValue("Username", Username)
-                    ad.Fill(myData1)
+                    ad.Fill(myData)
                 End Using
                 SQLconnection.Close()
 
                 ' Only two result sets are checked for here, but Tables(2) is read further down.
                 ' ver_Utilizador must return a third set whenever the first has a row.
-                If (Not myData1 Is Nothing AndAlso myData1.Tables.Count > 1 AndAlso myData1.Tables(0).Rows.Count > 0) Then
-                    u = carregar_Ficha(myData1.Tables(0).Rows(0))
+                If (Not myData Is Nothing AndAlso myData.Tables.Count > 1 AndAlso myData.Tables(0).Rows.Count > 0) Then
+                    u = carregar_Ficha(myData.Tables(0).Rows(0))
 
                     ' When the second set is empty, ContasTerceiros keeps the value the new object
                     ' started with. This mapping fills only Conta, CodigoPostal and Pais. Login
                     ' also fills PaisNome.
-                    If (myData1.Tables(1).Rows.Count > 0) Then
+                    If (myData.Tables(1).Rows.Count > 0) Then
                         u.ContasTerceiros = New List(Of clsContaTerceiros)
-                        For Each dr As DataRow In myData1.Tables(1).Rows
+                        For Each dr As DataRow In myData.Tables(1).Rows
                             Dim umaContaTerceiros As New clsContaTerceiros
                             umaContaTerceiros.Conta = If(dr.Item("Conta") Is DBNull.Value, "", dr.Item("Conta"))
                             umaContaTerceiros.CodigoPostal = If(dr.Item("CodigoPostal") Is DBNull.Value, "", dr.Item("CodigoPostal"))
@@ -480,7 +480,7 @@ Public Class dalUtilizadores
                     End If
 
                     ' Third result set: the pickup days.
-                    u.DiasRecolha = DALConn.getLista(Of UtilizadorDiaRecolha)(myData1.Tables(2), "")
+                    u.DiasRecolha = DALConn.getLista(Of UtilizadorDiaRecolha)(myData.Tables(2), "")
 
                 End If
             End Using
@@ -518,7 +518,7 @@ Public Class dalUtilizadores
     ''' version go with the credentials.
     ''' </summary>
     Public Function Login(ByVal Utilizador As String, ByVal Password As String, ByVal Aplicacao As String, ByVal Versao As String) As clsUtilizadores
-        Dim ulst As clsUtilizadores = Nothing
+        Dim umUtilizador As clsUtilizadores = Nothing
         Using ds As DataSet = New DataSet
             Using SQLconnection As New SqlConnection(DALConn.StringCnn)
                 SQLconnection.Open()
@@ -535,52 +535,52 @@ Public Class dalUtilizadores
             ' Tables(0) is read directly, so Login2 must always return at least one result set. No
             ' row means failed sign-in, and Nothing is returned.
             If (ds IsNot Nothing AndAlso ds.Tables(0).Rows.Count > 0) Then
-                ulst = New clsUtilizadores
+                umUtilizador = New clsUtilizadores
                 ' DataRow column lookup ignores case when names are unique, so "username" and
                 ' "UserName" resolve to the same column.
-                ulst.Username = IIf(ds.Tables(0).Rows(0).Item("username") Is DBNull.Value, "", ds.Tables(0).Rows(0).Item("UserName"))
-                ulst.Nome = IIf(ds.Tables(0).Rows(0).Item("Nome") Is DBNull.Value, "", ds.Tables(0).Rows(0).Item("Nome"))
-                ulst.Cargo = IIf(ds.Tables(0).Rows(0).Item("cargo") Is DBNull.Value, "", ds.Tables(0).Rows(0).Item("Cargo"))
-                ulst.Email = IIf(ds.Tables(0).Rows(0).Item("Email") Is DBNull.Value, "", ds.Tables(0).Rows(0).Item("Email"))
-                ulst.Contacto = IIf(ds.Tables(0).Rows(0).Item("Contacto") Is DBNull.Value, "", ds.Tables(0).Rows(0).Item("Contacto"))
-                ulst.Telefone = IIf(ds.Tables(0).Rows(0).Item("Telefone") Is DBNull.Value, "", ds.Tables(0).Rows(0).Item("Telefone"))
-                ulst.Morada = IIf(ds.Tables(0).Rows(0).Item("Morada") Is DBNull.Value, "", ds.Tables(0).Rows(0).Item("Morada"))
-                ulst.Codigo_Postal = IIf(ds.Tables(0).Rows(0).Item("Codigo_Postal") Is DBNull.Value, "", ds.Tables(0).Rows(0).Item("Codigo_Postal"))
-                ulst.Localidade = IIf(ds.Tables(0).Rows(0).Item("Localidade") Is DBNull.Value, "", ds.Tables(0).Rows(0).Item("Localidade"))
-                ulst.Pais = IIf(ds.Tables(0).Rows(0).Item("Pais") Is DBNull.Value, "", ds.Tables(0).Rows(0).Item("Pais"))
-                ulst.ContaTerceiros = If(ds.Tables(0).Rows(0).Item("ContaTerceiros") Is DBNull.Value, "", ds.Tables(0).Rows(0).Item("ContaTerceiros"))
-                ulst.PagamentoPortes = If(ds.Tables(0).Rows(0).Item("PagamentoPortes") Is DBNull.Value, 1, ds.Tables(0).Rows(0).Item("PagamentoPortes"))
-                ulst.PagamentoDespesasAlfandegarias = If(ds.Tables(0).Rows(0).Item("PagamentoDespesasAlfandegarias") Is DBNull.Value, 2, ds.Tables(0).Rows(0).Item("PagamentoDespesasAlfandegarias"))
-                ulst.PagamentoDespesasAlfandegariasConta = If(ds.Tables(0).Rows(0).Item("PagamentoDespesasAlfandegariasConta") Is DBNull.Value, "", ds.Tables(0).Rows(0).Item("PagamentoDespesasAlfandegariasConta"))
-                ulst.Filial = If(ds.Tables(0).Rows(0).Item("Filial") Is DBNull.Value, "", ds.Tables(0).Rows(0).Item("Filial"))
+                umUtilizador.Username = IIf(ds.Tables(0).Rows(0).Item("username") Is DBNull.Value, "", ds.Tables(0).Rows(0).Item("UserName"))
+                umUtilizador.Nome = IIf(ds.Tables(0).Rows(0).Item("Nome") Is DBNull.Value, "", ds.Tables(0).Rows(0).Item("Nome"))
+                umUtilizador.Cargo = IIf(ds.Tables(0).Rows(0).Item("cargo") Is DBNull.Value, "", ds.Tables(0).Rows(0).Item("Cargo"))
+                umUtilizador.Email = IIf(ds.Tables(0).Rows(0).Item("Email") Is DBNull.Value, "", ds.Tables(0).Rows(0).Item("Email"))
+                umUtilizador.Contacto = IIf(ds.Tables(0).Rows(0).Item("Contacto") Is DBNull.Value, "", ds.Tables(0).Rows(0).Item("Contacto"))
+                umUtilizador.Telefone = IIf(ds.Tables(0).Rows(0).Item("Telefone") Is DBNull.Value, "", ds.Tables(0).Rows(0).Item("Telefone"))
+                umUtilizador.Morada = IIf(ds.Tables(0).Rows(0).Item("Morada") Is DBNull.Value, "", ds.Tables(0).Rows(0).Item("Morada"))
+                umUtilizador.Codigo_Postal = IIf(ds.Tables(0).Rows(0).Item("Codigo_Postal") Is DBNull.Value, "", ds.Tables(0).Rows(0).Item("Codigo_Postal"))
+                umUtilizador.Localidade = IIf(ds.Tables(0).Rows(0).Item("Localidade") Is DBNull.Value, "", ds.Tables(0).Rows(0).Item("Localidade"))
+                umUtilizador.Pais = IIf(ds.Tables(0).Rows(0).Item("Pais") Is DBNull.Value, "", ds.Tables(0).Rows(0).Item("Pais"))
+                umUtilizador.ContaTerceiros = If(ds.Tables(0).Rows(0).Item("ContaTerceiros") Is DBNull.Value, "", ds.Tables(0).Rows(0).Item("ContaTerceiros"))
+                umUtilizador.PagamentoPortes = If(ds.Tables(0).Rows(0).Item("PagamentoPortes") Is DBNull.Value, 1, ds.Tables(0).Rows(0).Item("PagamentoPortes"))
+                umUtilizador.PagamentoDespesasAlfandegarias = If(ds.Tables(0).Rows(0).Item("PagamentoDespesasAlfandegarias") Is DBNull.Value, 2, ds.Tables(0).Rows(0).Item("PagamentoDespesasAlfandegarias"))
+                umUtilizador.PagamentoDespesasAlfandegariasConta = If(ds.Tables(0).Rows(0).Item("PagamentoDespesasAlfandegariasConta") Is DBNull.Value, "", ds.Tables(0).Rows(0).Item("PagamentoDespesasAlfandegariasConta"))
+                umUtilizador.Filial = If(ds.Tables(0).Rows(0).Item("Filial") Is DBNull.Value, "", ds.Tables(0).Rows(0).Item("Filial"))
 
-                ulst.AgendamentoEntrega = If(ds.Tables(0).Rows(0).Item("AgendamentoEntrega") Is DBNull.Value, False, ds.Tables(0).Rows(0).Item("AgendamentoEntrega"))
-                ulst.CTTExpressoCentro = If(ds.Tables(0).Rows(0).Item("CTTExpressoCentro") Is DBNull.Value, "", ds.Tables(0).Rows(0).Item("CTTExpressoCentro"))
-                ulst.RotaRecolha = If(ds.Tables(0).Rows(0).Item("RotaRecolha") Is DBNull.Value, Nothing, ds.Tables(0).Rows(0).Item("RotaRecolha"))
-                ulst.RotaEntrega = If(ds.Tables(0).Rows(0).Item("RotaEntrega") Is DBNull.Value, Nothing, ds.Tables(0).Rows(0).Item("RotaEntrega"))
-                ulst.DataEntrega = If(ds.Tables(0).Rows(0).Item("DataEntrega") Is DBNull.Value, Nothing, ds.Tables(0).Rows(0).Item("DataEntrega"))
-                ulst.HoraLimiteRecolha = If(ds.Tables(0).Rows(0).Item("HoraLimiteRecolha") Is DBNull.Value, Nothing, ds.Tables(0).Rows(0).Item("HoraLimiteRecolha"))
-                ulst.RecolhaFema = If(ds.Tables(0).Rows(0).Item("RecolhaFema") Is DBNull.Value, False, ds.Tables(0).Rows(0).Item("RecolhaFema"))
-                ulst.AgendamentoRecolha = If(ds.Tables(0).Rows(0).Item("AgendamentoRecolha") Is DBNull.Value, False, ds.Tables(0).Rows(0).Item("AgendamentoRecolha"))
-                ulst.PagamentoAto = If(ds.Tables(0).Rows(0).Item("PagamentoAto") Is DBNull.Value, False, ds.Tables(0).Rows(0).Item("PagamentoAto"))
-                ulst.FilialExterna = If(ds.Tables(0).Rows(0).Item("FilialExterna") Is DBNull.Value, False, ds.Tables(0).Rows(0).Item("FilialExterna"))
-                ulst.AtualizarDados = If(ds.Tables(0).Rows(0).Item("AtualizarDados") Is DBNull.Value, False, ds.Tables(0).Rows(0).Item("AtualizarDados"))
+                umUtilizador.AgendamentoEntrega = If(ds.Tables(0).Rows(0).Item("AgendamentoEntrega") Is DBNull.Value, False, ds.Tables(0).Rows(0).Item("AgendamentoEntrega"))
+                umUtilizador.CTTExpressoCentro = If(ds.Tables(0).Rows(0).Item("CTTExpressoCentro") Is DBNull.Value, "", ds.Tables(0).Rows(0).Item("CTTExpressoCentro"))
+                umUtilizador.RotaRecolha = If(ds.Tables(0).Rows(0).Item("RotaRecolha") Is DBNull.Value, Nothing, ds.Tables(0).Rows(0).Item("RotaRecolha"))
+                umUtilizador.RotaEntrega = If(ds.Tables(0).Rows(0).Item("RotaEntrega") Is DBNull.Value, Nothing, ds.Tables(0).Rows(0).Item("RotaEntrega"))
+                umUtilizador.DataEntrega = If(ds.Tables(0).Rows(0).Item("DataEntrega") Is DBNull.Value, Nothing, ds.Tables(0).Rows(0).Item("DataEntrega"))
+                umUtilizador.HoraLimiteRecolha = If(ds.Tables(0).Rows(0).Item("HoraLimiteRecolha") Is DBNull.Value, Nothing, ds.Tables(0).Rows(0).Item("HoraLimiteRecolha"))
+                umUtilizador.RecolhaFema = If(ds.Tables(0).Rows(0).Item("RecolhaFema") Is DBNull.Value, False, ds.Tables(0).Rows(0).Item("RecolhaFema"))
+                umUtilizador.AgendamentoRecolha = If(ds.Tables(0).Rows(0).Item("AgendamentoRecolha") Is DBNull.Value, False, ds.Tables(0).Rows(0).Item("AgendamentoRecolha"))
+                umUtilizador.PagamentoAto = If(ds.Tables(0).Rows(0).Item("PagamentoAto") Is DBNull.Value, False, ds.Tables(0).Rows(0).Item("PagamentoAto"))
+                umUtilizador.FilialExterna = If(ds.Tables(0).Rows(0).Item("FilialExterna") Is DBNull.Value, False, ds.Tables(0).Rows(0).Item("FilialExterna"))
+                umUtilizador.AtualizarDados = If(ds.Tables(0).Rows(0).Item("AtualizarDados") Is DBNull.Value, False, ds.Tables(0).Rows(0).Item("AtualizarDados"))
                 ' Particular, the three Notificacao columns and DeFerias are assigned with no
                 ' DBNull check. Login2 must never return null in them.
-                ulst.Particular = ds.Tables(0).Rows(0).Item("Particular")
+                umUtilizador.Particular = ds.Tables(0).Rows(0).Item("Particular")
 
-                ulst.NotificacaoEmail = ds.Tables(0).Rows(0).Item("NotificacaoEmail")
-                ulst.NotificacaoSMS = ds.Tables(0).Rows(0).Item("NotificacaoSMS")
-                ulst.NotificacaoTelefone = ds.Tables(0).Rows(0).Item("NotificacaoTelefone")
+                umUtilizador.NotificacaoEmail = ds.Tables(0).Rows(0).Item("NotificacaoEmail")
+                umUtilizador.NotificacaoSMS = ds.Tables(0).Rows(0).Item("NotificacaoSMS")
+                umUtilizador.NotificacaoTelefone = ds.Tables(0).Rows(0).Item("NotificacaoTelefone")
 
                 ' This second assignment repeats the null-safe one a few lines up.
-                ulst.AgendamentoEntrega = If(ds.Tables(0).Rows(0).Item("AgendamentoEntrega") Is DBNull.Value, False, ds.Tables(0).Rows(0).Item("AgendamentoEntrega"))
+                umUtilizador.AgendamentoEntrega = If(ds.Tables(0).Rows(0).Item("AgendamentoEntrega") Is DBNull.Value, False, ds.Tables(0).Rows(0).Item("AgendamentoEntrega"))
 
-                ulst.DeFerias = ds.Tables(0).Rows(0).Item("DeFerias")
-                ulst.Cotacao = If(ds.Tables(0).Rows(0).Item("Cotacao") Is DBNull.Value, False, ds.Tables(0).Rows(0).Item("Cotacao"))
+                umUtilizador.DeFerias = ds.Tables(0).Rows(0).Item("DeFerias")
+                umUtilizador.Cotacao = If(ds.Tables(0).Rows(0).Item("Cotacao") Is DBNull.Value, False, ds.Tables(0).Rows(0).Item("Cotacao"))
 
                 If (ds.Tables(1).Rows.Count > 0) Then
-                    ulst.ContasTerceiros = New List(Of clsContaTerceiros)
+                    umUtilizador.ContasTerceiros = New List(Of clsContaTerceiros)
                     For Each dr As DataRow In ds.Tables(1).Rows
                         Dim umaContaTerceiros As New clsContaTerceiros
                         umaContaTerceiros.Conta = If(dr.Item("Conta") Is DBNull.Value, "", dr.Item("Conta"))
@@ -590,20 +590,20 @@ Public Class dalUtilizadores
                         ' In this result set the country name comes in the Nome column.
                         umaContaTerceiros.PaisNome = If(dr.Item("Nome") Is DBNull.Value, "", dr.Item("Nome"))
 
-                        ulst.ContasTerceiros.Add(umaContaTerceiros)
+                        umUtilizador.ContasTerceiros.Add(umaContaTerceiros)
                     Next
                 End If
 
                 ' The third result set gives one Cargo per row. Tables(2) is read whenever a user
                 ' row exists, and a DBNull Cargo fails the Char() conversion.
-                ulst.Cargos = ( _
+                umUtilizador.Cargos = ( _
                     From dr As Object In ds.Tables(2).Rows _
                     Select New String(CType(dr("Cargo"), Char())) _
                 ).ToList()
 
             End If
         End Using
-        Return ulst
+        Return umUtilizador
     End Function
 
     ''' <summary>
@@ -614,11 +614,11 @@ Public Class dalUtilizadores
         Dim u As clsSimples = Nothing
         Using myComm As System.Data.Common.DbCommand = DALConn.defaultDB.GetStoredProcCommand("ver_Utilizador")
             DALConn.defaultDB.AddInParameter(myComm, "Username", DbType.String, Username)
-            Using myData1 As IDataReader = DALConn.defaultDB.ExecuteReader(myComm)
-                If Not myData1 Is Nothing AndAlso myData1.Read Then
+            Using myData As IDataReader = DALConn.defaultDB.ExecuteReader(myComm)
+                If Not myData Is Nothing AndAlso myData.Read Then
                     u = New clsSimples
                     u.Codigo = Username
-                    u.Nome = IIf(myData1.Item("Nome") Is DBNull.Value, Nothing, myData1.Item("Nome"))
+                    u.Nome = IIf(myData.Item("Nome") Is DBNull.Value, Nothing, myData.Item("Nome"))
                 End If
             End Using
         End Using
@@ -633,11 +633,11 @@ Public Class dalUtilizadores
         Dim u As clsSimples = Nothing
         Using myComm As System.Data.Common.DbCommand = DALConn.defaultDB.GetStoredProcCommand("ver_Utilizador_Faturacao")
             DALConn.defaultDB.AddInParameter(myComm, "Conta_Faturacao", DbType.String, Conta_Faturacao)
-            Using myData1 As IDataReader = DALConn.defaultDB.ExecuteReader(myComm)
-                If Not myData1 Is Nothing AndAlso myData1.Read Then
+            Using myData As IDataReader = DALConn.defaultDB.ExecuteReader(myComm)
+                If Not myData Is Nothing AndAlso myData.Read Then
                     u = New clsSimples
                     u.Codigo = Conta_Faturacao
-                    u.Nome = IIf(myData1.Item("Nome") Is DBNull.Value, Nothing, myData1.Item("Nome"))
+                    u.Nome = IIf(myData.Item("Nome") Is DBNull.Value, Nothing, myData.Item("Nome"))
                 End If
             End Using
         End Using

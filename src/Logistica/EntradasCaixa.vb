@@ -19,7 +19,7 @@ Public Class EntradasCaixa
     Public Function getClientePackingListsEntradaCaixas(ByVal Cliente As String) As List(Of PackingListCaixa)
         Dim lista As List(Of PackingListCaixa) = Nothing
 
-        Using x As New DataTable
+        Using dt As New DataTable
             Using cnn As New SqlConnection(StringCnn)
                 cnn.Open()
                 Using sqlDA As New SqlDataAdapter("getClientePackingListsEntradaCaixas", cnn)
@@ -28,13 +28,13 @@ Public Class EntradasCaixa
                         ' The customer code is sent as an NVarChar parameter, the type
                         ' AddWithValue infers from a String.
                         .SelectCommand.Parameters.AddWithValue("@Cliente", Cliente)
-                        .Fill(x)
+                        .Fill(dt)
                     End With
                     cnn.Close()
                 End Using
             End Using
-            If x IsNot Nothing Then
-                lista = getLista(Of PackingListCaixa)(x, "")
+            If dt IsNot Nothing Then
+                lista = getLista(Of PackingListCaixa)(dt, "")
             End If
         End Using
         Return lista
@@ -47,20 +47,20 @@ Public Class EntradasCaixa
     Public Function getClienteCaixasEntradaCaixas(ByVal PackingList As String) As List(Of EntradaCaixa)
         Dim lista As List(Of EntradaCaixa) = Nothing
 
-        Using x As New DataTable
+        Using dt As New DataTable
             Using cnn As New SqlConnection(StringCnn)
                 cnn.Open()
                 Using sqlDA As New SqlDataAdapter("getClienteCaixasEntradaCaixas", cnn)
                     With sqlDA
                         .SelectCommand.CommandType = System.Data.CommandType.StoredProcedure
                         .SelectCommand.Parameters.AddWithValue("@PackingList", PackingList)
-                        .Fill(x)
+                        .Fill(dt)
                     End With
                     cnn.Close()
                 End Using
             End Using
-            If x IsNot Nothing Then
-                lista = getLista(Of EntradaCaixa)(x, "")
+            If dt IsNot Nothing Then
+                lista = getLista(Of EntradaCaixa)(dt, "")
             End If
         End Using
         Return lista

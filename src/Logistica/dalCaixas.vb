@@ -287,15 +287,15 @@ Public Class dalCaixas
                 ' Clients come out in the order their first row arrives from ver_Caixas, because
                 ' Distinct keeps first occurrences.
                 For Each itemCliente In (From x In myDataTable.Rows Select DALConn.NullValue(x("Cliente")) Distinct).ToList
-                    Dim enderecoLoja As String = CType(itemCliente, String)
+                    Dim codCliente As String = CType(itemCliente, String)
                     Dim cliLocalizadores As New clsClienteLocalizadores
                     lResultado.Add(cliLocalizadores)
-                    cliLocalizadores.Cliente = enderecoLoja
+                    cliLocalizadores.Cliente = codCliente
 
                     ' Locators are grouped by their upper-case form, so rows "ab1" and "AB1" of
                     ' one client fall into a single group named "AB1". Each box still keeps the
                     ' locator casing of its own row.
-                    For Each itemLocalizador In (From x In myDataTable.Rows Where DALConn.NullValue(x("Cliente")) = enderecoLoja Select DALConn.NullValue(x("Localizador")).ToString.ToUpper Distinct).ToList
+                    For Each itemLocalizador In (From x In myDataTable.Rows Where DALConn.NullValue(x("Cliente")) = codCliente Select DALConn.NullValue(x("Localizador")).ToString.ToUpper Distinct).ToList
                         Dim codLocalizador As String = CType(itemLocalizador, String)
                         Dim locCaixas As New clsLocalizadorCaixas
                         cliLocalizadores.Localizadores.Add(locCaixas)
@@ -304,7 +304,7 @@ Public Class dalCaixas
                         ' Each locator group rescans the whole table, so the cost grows with rows
                         ' times groups. A client with 500 rows in 50 locators makes 50 full
                         ' passes.
-                        For Each rowCaixa As DataRow In (From x In myDataTable.Rows Where DALConn.NullValue(x("Cliente")) = enderecoLoja And DALConn.NullValue(x("Localizador")).ToString.ToUpper = codLocalizador).ToList
+                        For Each rowCaixa As DataRow In (From x In myDataTable.Rows Where DALConn.NullValue(x("Cliente")) = codCliente And DALConn.NullValue(x("Localizador")).ToString.ToUpper = codLocalizador).ToList
                             Dim caixa As New clsCaixa
                             caixa.Caixa = DALConn.NullValue(rowCaixa("Caixa"))
                             caixa.Cliente = CType(DALConn.NullValue(rowCaixa("Cliente")), String)
